@@ -1,0 +1,84 @@
+Imports System.Collections.Generic
+Imports System.Collections.ObjectModel
+Imports System.Collections.Specialized
+
+Imports Obdedex.MeasurementFramework.Values
+Imports Obdedex.MeasurementFramework.Types
+Imports Obdedex.MeasurementFramework.Profiles
+Imports Obdedex.MeasurementFramework.Common
+
+Namespace Obdedex.MeasurementFramework.Measurement
+    ' hält sich mit den ItemsSources der verwendeten Collections synchron (vs. ObservedMeasurementItemCollectionReadShortcut)
+
+    Public Class ObservedMeasurementItemCollectionFilterIncludeAbstractType
+        Inherits ObservedMeasurementItemCollectionFilter
+
+        ''' <summary>
+        ''' Must be set by FilterInclude before UpdateCollection runs.
+        ''' </summary>
+        Private _includesViewingProfile As ObservableCollection(Of AbstractType)
+
+        Public Sub New(measurementItems As MeasurementItemCollection)
+            MyBase.New(measurementItems)
+        End Sub
+
+        ''' <summary>
+        ''' A second call replaces the include list. The handler on the previous list is removed
+        ''' first, so that list no longer triggers updates.
+        ''' </summary>
+        Public Function FilterInclude(includes As ObservableCollection(Of AbstractType)) As MeasurementItemCollection
+            If includes Is Nothing Then
+                Throw New ArgumentNullException(NameOf(includes))
+            End If
+
+            RemoveHandlerIncludesViewingProfileCollectionChanged()
+
+            _includesViewingProfile = includes
+            AddHandler _includesViewingProfile.CollectionChanged, AddressOf IncludesViewingProfileCollectionChanged
+
+            UpdateCollection(Me, Nothing)
+
+            Return FilteredMeasurementItems
+        End Function
+
+        Protected Overrides Sub UpdateCollection(sender As Object, e As NotifyCollectionChangedEventArgs)
+            ' The lock keeps concurrent change notifications from interleaving their rebuilds of
+            ' the filtered list.
+            SyncLock LockObject
+                Dim filtered As New List(Of MeasurementItem)
+
+                ' Bulk opeation with multiple collection change events eventually
+                For Each type As AbstractType In _includesViewingProfile
+                    ' Items are appended per type in include-list order, so a type listed twice
+                    ' contributes its items twice.
+                    filtered.AddRange(MeasurementItems(type))
+                Next
+
+                FilteredMeasurementItems.ClearAndAdd(filtered)
+            End SyncLock
+        End Sub
+
+        Private Sub IncludesViewingProfileCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
+            ' Any change to the include list rebuilds everything; the event details are ignored.
+            UpdateCollection(Me, Nothing)
+        End Sub
+
+#Region " IDisposable Support "
+
+
+        ' IDisposable
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            MyBase.Dispose(disposing)
+
+            RemoveHandlerIncludesViewingProfileCollectionChanged()
+        End Sub
+
+#End Region
+
+        Private Sub RemoveHandlerIncludesViewingProfileCollectionChanged()
+            If _includesViewingProfile IsNot Nothing Then
+                RemoveHandler _includesViewingProfile.CollectionChanged, AddressOf IncludesViewingProfileCollectionChanged
+            End If
+        End Sub
+    End Class
+End Namespace

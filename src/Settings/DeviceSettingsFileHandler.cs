@@ -1,0 +1,6 @@
+namespace Obdedex.MeasurementFramework.Settings {
+	public class DeviceSettingsFileHandler {
+		public DeviceSettingsFileHandler() {
+		}
+	}
+}
