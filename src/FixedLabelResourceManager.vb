@@ -25,7 +25,7 @@ Namespace Obdedex.MeasurementFramework
             End Get
         End Property
 
-        Public ReadOnly Property Label(ByVal identifier As String) As String Implements ILabelResourceManager.Label
+        Public ReadOnly Property Label(ByVal identifier As String) As String Implements ILabelResourceManager.Item
             Get
                 Return GetString(_label, _label, identifier)
             End Get

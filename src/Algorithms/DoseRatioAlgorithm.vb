@@ -72,7 +72,7 @@ Public Class DoseRatioAlgorithm
         Return nu
     End Function
 
-    Private Function GetIntegralUnit(wave As ValueOfWave, prefix As UnitPrefix) As Unit
+    Private Function GetIntegralUnit(wave As ValueOfWave, prefix As IUnitPrefix) As Unit
         Dim measurementItemInput = New WaveAlgorithmInput(wave)
         Dim integraUnit As AtomUnit = Me._waveIntegralAlgorithm.GetResultUnit(measurementItemInput)
         Dim x = New Unit(integraUnit.Prefix.GetPrefixForFactor(Convert.ToInt32(prefix.Prefix)),

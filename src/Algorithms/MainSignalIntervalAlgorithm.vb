@@ -57,9 +57,9 @@ Public Class MainSignalIntervalAlgorithm
 
     Private Function AllUnitsAreSecond(input As SeveralItemsAlgorithmInput(Of ValueOfDouble)) As Boolean
         For i As Integer = 0 To input.Count - 1
-            ' Units are compared by reference to the shared Second instance, so an equal but
-            ' separate unit object fails.
-            If input.Item(i).Unit IsNot Units.StandardUnits.Second Then Return False
+            ' Units are compared by value, because StandardUnits.Second is a new instance on each
+            ' read.
+            If Not input.Item(i).Unit.Equals(Units.StandardUnits.Second) Then Return False
         Next
         Return True
     End Function
@@ -72,7 +72,7 @@ Public Class MainSignalIntervalAlgorithm
         ' Equal times give a zero-length interval, which is invalid. The same holds for a single
         ' value of 0 or below.
         Return value.Data.StartTimeInSeconds < value.Data.StopTimeInSeconds AndAlso
-                value.Unit Is Units.StandardUnits.Second
+                value.Unit.Equals(Units.StandardUnits.Second)
     End Function
 End Class
 End Namespace

@@ -55,14 +55,14 @@ Namespace Obdedex.MeasurementFramework.Algorithms
             If (input.TriggerWave Is input.Wave AndAlso pulse.MaxValueInZeroToZeroRangeIsValid) Then
                 maximum = pulse.MaxValueInZeroToZeroRange
             Else
-                maximum = GetMaximumForPulse(input.Wave.Data.Wave, pulse)
+                maximum = GetMaximumForPulse(input.Wave.Data.Wave, pulse, GetIntervalStartIndex(input.Wave, input.MainSignalInterval))
             End If
             Return maximum
         End Function
-        Protected Shared Function GetMaximumForPulse(ByVal wave As Single(), ByVal pulse As Pulse) As Single
+        Protected Shared Function GetMaximumForPulse(ByVal wave As Single(), ByVal pulse As Pulse, ByVal offset As Integer) As Single
             Dim maximum As Single = Single.MinValue
             ' Both ends of ZeroRange are inclusive sample indices into the wave array.
-            For i As Integer = pulse.ZeroRange.Min To pulse.ZeroRange.Max
+            For i As Integer = pulse.ZeroRange.Min + offset To pulse.ZeroRange.Max + offset
                 If (wave(i) > maximum) Then
                     maximum = wave(i)
                 End If
@@ -85,14 +85,14 @@ Namespace Obdedex.MeasurementFramework.Algorithms
             Dim result As ValueOfDouble
             Dim valueOfPulses As ValueOfPulse = PulseDetection.Calculate(input)
             If (PulseDetection.IsValidResult(valueOfPulses)) Then
-                Dim average As Double = GetAverage(valueOfPulses.Data.Pulses, input.Wave)
+                Dim average As Double = GetAverage(valueOfPulses.Data.Pulses, input.Wave, input.MainSignalInterval)
                 result = New ValueOfDouble(average, valueOfPulses.SignificantDigits, GetResultUnit(input))
             Else
                 result = New ValueOfDouble(Double.NaN, 1, GetResultUnit(input))
             End If
             Return result
         End Function
-        Friend Shared Function GetAverage(ByVal pulses As IEnumerable(Of Pulse), ByVal wave As ValueOfWave) As Double
+        Friend Shared Function GetAverage(ByVal pulses As IEnumerable(Of Pulse), ByVal wave As ValueOfWave, ByVal mainSignalInterval As ValueOfTimeInterval) As Double
             Dim average As Double = Double.NaN
             If ((pulses IsNot Nothing) _
                 AndAlso (pulses.Count <> 0) _
@@ -100,12 +100,13 @@ Namespace Obdedex.MeasurementFramework.Algorithms
                 AndAlso (wave.Data IsNot Nothing)) Then
                 Dim sum As Double = 0
                 Dim countOfPoints As Integer = 0
+                Dim offset As Integer = GetIntervalStartIndex(wave, mainSignalInterval)
                 ' All samples from all pulses are pooled, so longer pulses weigh more. Example: a
                 ' 3-sample pulse summing to 6 and a 1-sample pulse of 4 give (6 + 4) / 4 = 2.5,
                 ' not the per-pulse mean 3.0.
                 For Each currentPulse In pulses
                     ' ThresholdRange bounds are inclusive sample indices.
-                    For i = currentPulse.ThresholdRange.Min To currentPulse.ThresholdRange.Max
+                    For i = currentPulse.ThresholdRange.Min + offset To currentPulse.ThresholdRange.Max + offset
                         sum += wave.Data.Wave(i)
                         countOfPoints += 1
                     Next

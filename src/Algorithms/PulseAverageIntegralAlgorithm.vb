@@ -26,7 +26,7 @@ Public Class PulseAverageIntegralAlgorithm
             Return New ValueOfDouble(Double.NaN, 1, GetResultUnit(input))
         End If
 
-        Dim pulseAverageIntegral = GetAverageIntegralPerPulse(pulseResult.Data.Pulses, input.Wave)
+        Dim pulseAverageIntegral = GetAverageIntegralPerPulse(pulseResult.Data.Pulses, input.Wave, input.MainSignalInterval)
 
         Return New ValueOfDouble(pulseAverageIntegral, input.Number.SignificantDigits, GetResultUnit(input))
     End Function
@@ -36,10 +36,11 @@ Public Class PulseAverageIntegralAlgorithm
     ''' consecutive pulses. Example: pulse sums 10 and 6, gap sum 4, interval 0.001 s: 16*0.001/2 +
     ''' 4*0.001/1 = 0.012. With no pulses the first term is 0/0, which gives NaN.
     ''' </summary>
-    Friend Shared Function GetAverageIntegralPerPulse(pulses As IEnumerable(Of Pulse), wave As ValueOfWave) As Double
+    Friend Shared Function GetAverageIntegralPerPulse(pulses As IEnumerable(Of Pulse), wave As ValueOfWave, mainSignalInterval As ValueOfTimeInterval) As Double
+        Dim offset As Integer = GetIntervalStartIndex(wave, mainSignalInterval)
         Dim sum As Double = 0D
         For Each pulse As Pulse In pulses
-            For i = pulse.ZeroRange.Min To pulse.ZeroRange.Max
+            For i = pulse.ZeroRange.Min + offset To pulse.ZeroRange.Max + offset
                 Dim value = wave.Data.Wave(i)
                 ' NaN samples are skipped so that one gap in the data does not turn the whole sum
                 ' into NaN.
@@ -53,8 +54,8 @@ Public Class PulseAverageIntegralAlgorithm
             For i = 0 To pulses.Count - 2
                 ' Gaps start after one zero range and end before the next, so no sample is counted
                 ' both inside and between pulses.
-                Dim start = pulses(i).ZeroRange.Max + 1
-                For j = start To pulses(i + 1).ZeroRange.Min - 1
+                Dim start = pulses(i).ZeroRange.Max + 1 + offset
+                For j = start To pulses(i + 1).ZeroRange.Min - 1 + offset
                     Dim value = wave.Data.Wave(j)
                     If ValueIsValid(value) Then sumBetween += value
                 Next

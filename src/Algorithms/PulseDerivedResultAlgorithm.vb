@@ -41,5 +41,14 @@ Namespace Obdedex.MeasurementFramework.Algorithms
                          AndAlso (value.Data > 0) _
                          AndAlso (value.Data < Double.MaxValue)))
         End Function
+        ''' <summary>
+        ''' Pulse ranges index the trigger wave cut to the main signal interval. This is the index of
+        ''' the interval's start in the given wave, computed as the detection cuts, clamped to 0.
+        ''' </summary>
+        Friend Shared Function GetIntervalStartIndex(ByVal wave As ValueOfWave, ByVal mainSignalInterval As ValueOfTimeInterval) As Integer
+            Dim sampleInterval As Double = wave.Data.SampleInterval
+            Dim startIndex As Integer = CInt((mainSignalInterval.Data.StartTimeInSeconds / sampleInterval) - (wave.Data.StartTime / sampleInterval))
+            Return Math.Max(startIndex, 0)
+        End Function
     End Class
 End Namespace

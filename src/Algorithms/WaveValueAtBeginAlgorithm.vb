@@ -43,7 +43,7 @@ Namespace Obdedex.MeasurementFramework.Algorithms
         ''' The caller must pass a non-empty array.
         ''' </summary>
         Protected Sub SetValue(waveArray As Single(),
-                                         result As ValueBase)
+                                         result As ValueOfDouble)
             result.SetData(waveArray.First())
         End Sub
 

@@ -32,7 +32,7 @@ Namespace Obdedex.MeasurementFramework.Converters
                     If format.SupportsStringRepresentation Then
                         ' The unit is localized with the thread's UI culture. The culture passed
                         ' in by the binding is not used.
-                        Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, Threading.Thread.CurrentThread.CurrentUICulture)
+                        Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, System.Threading.Thread.CurrentThread.CurrentUICulture)
                         Dim unit As String = formattedMeasurementItemForStringRepresentation.Unit
                         ' Read every needed property before Dispose. The unit string is copied out
                         ' first and returned afterwards.

@@ -32,7 +32,7 @@ Namespace Obdedex.MeasurementFramework.Converters
                     If format.SupportsStringRepresentation Then
                         ' Number formatting follows the thread's CurrentCulture. The culture
                         ' argument of the binding is not used.
-                        Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, Threading.Thread.CurrentThread.CurrentCulture)
+                        Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, System.Threading.Thread.CurrentThread.CurrentCulture)
                         Dim value As String = formattedMeasurementItemForStringRepresentation.Value
                         ' The value string is taken before Dispose, so the returned text stays
                         ' valid after the formatted object is released.

@@ -32,7 +32,7 @@ Namespace Obdedex.MeasurementFramework.Converters
                     If format.SupportsStringRepresentation Then
                         ' The value and the unit both use the thread's CurrentCulture, not the
                         ' binding culture.
-                        Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, Threading.Thread.CurrentThread.CurrentCulture)
+                        Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, System.Threading.Thread.CurrentThread.CurrentCulture)
                         Dim value As String = formattedMeasurementItemForStringRepresentation.Value
                         Dim unit As String = formattedMeasurementItemForStringRepresentation.Unit
                         formattedMeasurementItemForStringRepresentation.Dispose()

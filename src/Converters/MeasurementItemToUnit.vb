@@ -36,7 +36,7 @@ Namespace Obdedex.MeasurementFramework.Converters
                         If format.SupportsStringRepresentation Then
                             ' The unit is localized with the thread's UI culture. The culture
                             ' argument of the binding is not used.
-                            Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, Threading.Thread.CurrentThread.CurrentUICulture)
+                            Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, System.Threading.Thread.CurrentThread.CurrentUICulture)
                             Dim unit As String = formattedMeasurementItemForStringRepresentation.Unit
                             ' The unit is read before Dispose, so the returned string does not
                             ' depend on the released object.

@@ -33,7 +33,7 @@ Namespace Obdedex.MeasurementFramework.Converters
                     If format.SupportsStringRepresentation Then
                         ' Number formatting follows the thread's CurrentCulture. The culture
                         ' argument of the binding is not used.
-                        Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, Threading.Thread.CurrentThread.CurrentCulture)
+                        Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, System.Threading.Thread.CurrentThread.CurrentCulture)
                         Dim value1 = formattedMeasurementItemForStringRepresentation.Value
                         ' The value is read before Dispose, so the returned string outlives the
                         ' formatted object.

@@ -102,7 +102,7 @@ Namespace Obdedex.MeasurementFramework.Formats
                 Throw New ArgumentNullException("item", "The measurement item has a null result.")
             End If
             If item.Result.[GetType]().IsSubclassOfRawGeneric(GetType(ValueWithPrecisionAndUnit(Of ))) Then
-                Return item.Result.Unit
+                Return DirectCast(item.Result, IHaveAUnit).Unit
             End If
             Return StandardUnits.Empty
         End Function

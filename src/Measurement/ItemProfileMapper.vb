@@ -40,7 +40,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             _profile = profile
 
             AddHandler _measurementItems.CollectionChanged, AddressOf OnMeasurementItemCollectionChanged
-            AddHandler _profile.Items.CollectionChanged, _onProfileItemCollectionChanged
+            AddHandler DirectCast(_profile.Items, INotifyCollectionChanged).CollectionChanged, _onProfileItemCollectionChanged
 
             ' Items is filled before the constructor returns.
             Rebuild()
@@ -126,7 +126,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
                 End If
 
                 If _profile.Items IsNot Nothing Then
-                    RemoveHandler _profile.Items.CollectionChanged, _onProfileItemCollectionChanged
+                    RemoveHandler DirectCast(_profile.Items, INotifyCollectionChanged).CollectionChanged, _onProfileItemCollectionChanged
                 End If
 
                 _measurementItems = Nothing

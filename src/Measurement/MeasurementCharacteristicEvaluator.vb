@@ -44,7 +44,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             As MeasurementCharacteristic
 
             Dim defaultResult = MeasurementCharacteristic.Rad
-            For Each measurement In measurements
+            For Each measurement As SingleMeasurement In measurements
                 If IsFluoro(measurement) Then
                     defaultResult = MeasurementCharacteristic.Fluoro
                 End If
@@ -128,7 +128,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             measurements As IEnumerable(Of SingleMeasurement)) _
             As ReadOnlyCollection(Of SensorType)
             Dim result As New List(Of SensorType)
-            For Each measurement In measurements
+            For Each measurement As SingleMeasurement In measurements
                 For Each sensor In measurement.MeasurementItemCollection.SensorTypes
                     If Not result.Contains(sensor) Then
                         result.Add(sensor)

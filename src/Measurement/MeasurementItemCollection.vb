@@ -64,7 +64,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
         ''' match subclasses of SensorType, ItemType or DeviceType. Items whose ItemType category
         ''' equals the argument are added as well, so an item can appear twice in the result.
         ''' </summary>
-        Default Public ReadOnly Property Items(abstractType As AbstractType) As ReadOnlyCollection(Of MeasurementItem)
+        Default Public Overloads ReadOnly Property Item(abstractType As AbstractType) As ReadOnlyCollection(Of MeasurementItem)
             Get
                 ' From collection all items
                 ' Combine both results
@@ -94,7 +94,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             End Get
         End Property
 
-        Default Public ReadOnly Property Items(sensorType As SensorType) As ReadOnlyCollection(Of MeasurementItem)
+        Default Public Overloads ReadOnly Property Item(sensorType As SensorType) As ReadOnlyCollection(Of MeasurementItem)
             Get
                 If Not _sensorTypeDictionary.ContainsKey(sensorType) Then
                     Return New ReadOnlyCollection(Of MeasurementItem)(New Collection(Of MeasurementItem))
@@ -105,7 +105,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             End Get
         End Property
 
-        Default Public ReadOnly Property Items(itemType As ItemType) As ReadOnlyCollection(Of MeasurementItem)
+        Default Public Overloads ReadOnly Property Item(itemType As ItemType) As ReadOnlyCollection(Of MeasurementItem)
             Get
                 If Not _itemTypeDictionary.ContainsKey(itemType) Then
                     Return New ReadOnlyCollection(Of MeasurementItem)(New Collection(Of MeasurementItem))
@@ -114,7 +114,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             End Get
         End Property
 
-        Default Public ReadOnly Property Items(deviceType As DeviceType) As ReadOnlyCollection(Of MeasurementItem)
+        Default Public Overloads ReadOnly Property Item(deviceType As DeviceType) As ReadOnlyCollection(Of MeasurementItem)
             Get
                 If Not _deviceTypeDictionary.ContainsKey(deviceType) Then
                     Return New ReadOnlyCollection(Of MeasurementItem)(New Collection(Of MeasurementItem))
@@ -126,9 +126,9 @@ Namespace Obdedex.MeasurementFramework.Measurement
         ''' <summary>
         ''' The sensor type is matched by reference, not by Equals.
         ''' </summary>
-        Default Public ReadOnly Property Items(itemType As ItemType, sensorType As SensorType) As ReadOnlyCollection(Of MeasurementItem)
+        Default Public Overloads ReadOnly Property Item(itemType As ItemType, sensorType As SensorType) As ReadOnlyCollection(Of MeasurementItem)
             Get
-                Dim lh = From x In Items(itemType)
+                Dim lh = From x In Item(itemType)
                          Where x.IdentifierTriple.SensorType Is sensorType
 
                 If Not lh.Any() Then
@@ -148,14 +148,14 @@ Namespace Obdedex.MeasurementFramework.Measurement
             End Get
         End Property
 
-        Public Overloads ReadOnly Property Item(itemIdentifier As MeasurementItemIdentifierTriple) As MeasurementItem
+        Default Public Overloads ReadOnly Property Item(itemIdentifier As MeasurementItemIdentifierTriple) As MeasurementItem
             Get
                 ' Throws KeyNotFoundException when the identifier is not in the collection.
                 Return _identifierDictionary(itemIdentifier)
             End Get
         End Property
 
-        Public Overloads ReadOnly Property Item(index As Integer) As MeasurementItem
+        Default Public Overloads ReadOnly Property Item(index As Integer) As MeasurementItem
             Get
                 Return MyBase.Item(index)
             End Get
@@ -212,6 +212,14 @@ Namespace Obdedex.MeasurementFramework.Measurement
             End Get
         End Property
 
+
+        ''' <summary>
+        ''' True when at least one item has <paramref name="itemType"/> as its item type or as its
+        ''' item type's category (the AbstractType lookup of the default indexer).
+        ''' </summary>
+        Public Function OnlyContainsItemOfCategory(itemType As ItemType) As Boolean
+            Return Me(CType(itemType, AbstractType)).Count > 0
+        End Function
 
         Public ReadOnly Property IndexOf(i As MeasurementItem) As Integer
             Get
@@ -407,7 +415,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             ' The returned collection wraps the list held by the item type table. Clearing that
             ' table drops its reference without emptying the list, so the identifier items are
             ' still there for AddRange.
-            Dim idItems As ReadOnlyCollection(Of MeasurementItem) = Items(StandardItemTypes.MeasurementId)
+            Dim idItems As ReadOnlyCollection(Of MeasurementItem) = Item(StandardItemTypes.MeasurementId)
             ClearItems()
             AddRange(idItems)
         End Sub
@@ -744,7 +752,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
         Public Overloads Function GetHashCode(obj As MeasurementItemCollection) As Integer Implements IEqualityComparer(Of MeasurementItemCollection).GetHashCode
             Dim hash As Integer = 17
 
-            For Each m As MeasurementItem In Me
+            For Each m As MeasurementItem In obj
                 hash = hash Xor m.GetHashCode()
             Next
             Return hash

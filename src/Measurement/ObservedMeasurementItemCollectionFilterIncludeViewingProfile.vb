@@ -74,13 +74,13 @@ Namespace Obdedex.MeasurementFramework.Measurement
 
             ' Adding or removing entries in the profile triggers a rebuild. Replacing the Items
             ' property itself arrives through PropertyChanged.
-            AddHandler includes.Items.CollectionChanged, _updateDelegate
+            AddHandler DirectCast(includes.Items, INotifyCollectionChanged).CollectionChanged, _updateDelegate
 
         End Sub
 
         Private Sub RemoveHandlerViewingProfileItemsCollectionChanged()
             If _includesViewingProfile IsNot Nothing Then
-                RemoveHandler _includesViewingProfile.Items.CollectionChanged, _updateDelegate
+                RemoveHandler DirectCast(_includesViewingProfile.Items, INotifyCollectionChanged).CollectionChanged, _updateDelegate
             End If
         End Sub
 

@@ -98,7 +98,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
                 Dim acutalRoi = creator.CreateFromRoi(startTime, endTime)
                 MapRoiResultsToMainResults(originalMeasurement, acutalRoi, itemTypesMap)
                 If (originalCollection.OnlyContainsItemOfCategory(Me._configuration.IsExtendedMeasurementItemType) AndAlso
-                    originalCollection(Me._configuration.PreMainSignalIntervalItemType).First IsNot Nothing) Then
+                    originalCollection(Me._configuration.PreMainSignalIntervalItemType).FirstOrDefault IsNot Nothing) Then
                     acutalRoi.SetOrAddMeasurementItem(originalCollection(Me._configuration.PreMainSignalIntervalItemType).First)
 
                 End If

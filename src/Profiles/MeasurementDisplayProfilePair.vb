@@ -130,7 +130,8 @@ Namespace Obdedex.MeasurementFramework.Profiles
         Private Shared Function GetProfileItems(measurementItemCollection As MeasurementItemCollection, profile As ViewingProfile) As MeasurementItemCollection
             With New ItemProfileMapper(measurementItemCollection, profile)
                 ' The result is read before the mapper is disposed.
-                GetProfileItems = .ItemsFriend
+                GetProfileItems = New MeasurementItemCollection
+                GetProfileItems.AddRange(.ItemsFriend)
                 .Dispose()
             End With
         End Function

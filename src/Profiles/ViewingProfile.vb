@@ -46,6 +46,8 @@ End Class
 
 <Serializable()>
 <DataContract([Namespace]:="http://ns.obdedex.de/MMF/", Name:="ViewingProfile")>
+<KnownType(GetType(AutoProfile))>
+<KnownType(GetType(CustomProfile))>
 Public Class ViewingProfile
     Implements INotifyPropertyChanged, IDisposable
 
@@ -221,6 +223,7 @@ Public Class ViewingProfile
     Private Sub OnDeserialized(context As StreamingContext)
         ' hook up readonly collection accordingly to deserialized (accessible) collection
         _readOnlyItems = New ReadOnlyObservableCollection(Of MeasurementItemIdentifierTriple)(_internalItems)
+        AddHandler _internalItems.CollectionChanged, AddressOf ItemsCollectionChanged
     End Sub
 
     Private Sub ItemsCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)

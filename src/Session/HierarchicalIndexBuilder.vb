@@ -15,8 +15,8 @@ Namespace Obdedex.MeasurementFramework.Session
     ''' time.
     ''' </summary>
     Public Shared Sub BuildHierarchicalIndices(session As MeasurementCollection)
-      For Each measurement In session.Items
-        BuildAndAddIndex(session.Items, measurement)
+      For Each m As SingleMeasurement In session.Items
+        BuildAndAddIndex(session.Items, m)
       Next
     End Sub
 

@@ -285,7 +285,7 @@ Public Class SessionLoader
             stream.Position = 0
 
             Using reader = New IO.StreamReader(stream)
-                CheckMMFSessionVersion(zip, reader)
+                CheckMMFSessionVersion(fileName, reader)
 
                 ' These defaults stay when a line is missing or its label does not match: the
                 ' file's last write time, a fresh id and an empty title.
@@ -329,12 +329,12 @@ Public Class SessionLoader
         Catch ex As Exception
             ' Every failure, including the version check, is rewrapped here, so the specific cause
             ' is the inner exception.
-            Throw New SessionLoaderException("Could not load session info.", zip.Name, ex)
+            Throw New SessionLoaderException("Could not load session info.", fileName, ex)
         End Try
         Return infoDictionary
     End Function
 
-    Private Shared Sub CheckMMFSessionVersion(zip As ZipFile, reader As IO.StreamReader)
+    Private Shared Sub CheckMMFSessionVersion(fileName As String, reader As IO.StreamReader)
         ' The first line holds the version as its first tab-separated token. An empty info entry
         ' makes ReadLine return Nothing and fails here.
         Dim versionEntry As String = reader.ReadLine()
@@ -343,7 +343,7 @@ Public Class SessionLoader
         ' Versions up to 1.0 are accepted; 1.1 is rejected.
         If version > 1.0R Then
             ' there are future measurement framework versions with changes not supported by this version
-            Throw New SessionLoaderException("Loaded file is a valid Session file but in a version cannot be handled (MMF session version of file too high).", zip.Name)
+            Throw New SessionLoaderException("Loaded file is a valid Session file but in a version cannot be handled (MMF session version of file too high).", fileName)
         End If
     End Sub
 

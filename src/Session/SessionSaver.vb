@@ -11,7 +11,7 @@ Namespace Obdedex.MeasurementFramework.Session
     ''' at a time, and the base class FileHandlingIsActive flag enforces this.
     ''' </summary>
     Public Class SessionSaver : Inherits SessionFileHandling
-        Private Shared ReadOnly Log As New Obdedex.LogWrapper.Logger("Obdedex.MeasurementFramework.Session.SessionSaver")
+        Private Shared ReadOnly Log As New Global.Obdedex.LogWrapper.Logger("Obdedex.MeasurementFramework.Session.SessionSaver")
 
         ''' <summary>
         ''' Saves the MeasurementSession in zip (*.MMF.zip) format. 

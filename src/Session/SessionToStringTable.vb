@@ -13,7 +13,7 @@ Namespace Obdedex.MeasurementFramework.Session
     Public Class SessionToStringTable
         Private Shared ReadOnly ItemToValueConverter As New MeasurementItemToFixScaleValue
         Private Shared ReadOnly ItemToUnitConverter As New MeasurementItemToFixScaleUnit
-        Private Shared ReadOnly Log As New Obdedex.LogWrapper.Logger("Obdedex.MeasurementFramework.Session.SessionToStringTable")
+        Private Shared ReadOnly Log As New Global.Obdedex.LogWrapper.Logger("Obdedex.MeasurementFramework.Session.SessionToStringTable")
 
         ''' <summary>
         ''' Stored by reference and enumerated again on every Convert call, so later changes to the

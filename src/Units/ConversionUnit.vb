@@ -3,7 +3,7 @@ Namespace Obdedex.MeasurementFramework.Units
     Public Class ConversionUnit
         Inherits ConversionUnitBase
 
-        Public Sub New(name As String, symbol As String, factor As Double, summand As Double, prefix As b, innerUnit As AtomUnit)
+        Public Sub New(name As String, symbol As String, factor As Double, summand As Double, prefix As Prefix, innerUnit As AtomUnit)
             MyBase.New(name, symbol, factor, summand, prefix, innerUnit)
         End Sub
 

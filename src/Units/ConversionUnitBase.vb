@@ -24,7 +24,7 @@ Namespace Obdedex.MeasurementFramework.Units
         Protected MustOverride Function ConvertNestedUnit(valueOfDouble As Values.ValueOfDouble) As Values.ValueOfDouble
         Protected MustOverride Function ConvertOneUnit(valueOfDouble As Values.ValueOfDouble) As Values.ValueOfDouble
 
-        Public Sub New(name As String, symbol As String, factor As Double, summand As Double, prefix As b, innerUnit As AtomUnit)
+        Public Sub New(name As String, symbol As String, factor As Double, summand As Double, prefix As Prefix, innerUnit As AtomUnit)
             MyBase.New(name, symbol, prefix, innerUnit.ToUnitWithExponent())
             _factor = factor
             _summand = summand

@@ -7,7 +7,7 @@ Namespace Obdedex.MeasurementFramework.Units
     ''' </summary>
     <DataContract(Name:="EmptyPrefix", [Namespace]:="http://ns.obdedex.de/MMF/")>
     Friend Class EmptyPrefix
-        Inherits b
+        Inherits Prefix
 
         <DataMember(Name:="Prefix")>
         Private _prefix As EmptyPrefixEnum = EmptyPrefixEnum.None
@@ -54,6 +54,14 @@ Namespace Obdedex.MeasurementFramework.Units
 
         Public Sub New()
             MyBase.New(EmptyPrefixEnum.None)
+        End Sub
+
+        ''' <summary>
+        ''' Used by Prefix.GetPrefixForFactor, which creates the prefix through its enum value.
+        ''' </summary>
+        Public Sub New(prefix As EmptyPrefixEnum)
+            MyBase.New(prefix)
+            Me._prefix = prefix
         End Sub
 
     End Class

@@ -9,15 +9,16 @@ Namespace Obdedex.MeasurementFramework.Units
     <KnownType(GetType(SIMetricPrefix))>
     <KnownType(GetType(SITimePrefix))>
     Public MustInherit Class Prefix
+        Implements IUnitPrefix
 
         ''' <summary>
         ''' A value of the prefix
         ''' </summary>
-        Public MustOverride ReadOnly Property Prefix() As [Enum]
+        Public MustOverride ReadOnly Property Prefix() As [Enum] Implements IUnitPrefix.Prefix
         ''' <summary>
         ''' The factor of one unit of one prefix instance
         ''' </summary>
-        Public MustOverride ReadOnly Property Factor() As Double
+        Public MustOverride ReadOnly Property Factor() As Double Implements IUnitPrefix.Factor
         ''' <summary>
         ''' The symbol of the prefix (e.g. mm <> milli meter)
         ''' </summary>

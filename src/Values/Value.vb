@@ -37,7 +37,7 @@ Namespace Obdedex.MeasurementFramework.Values
         Public Overrides Function Clone() As ValueBase
             Dim clonedData As T
             ' For a reference-type T, Data must not be Nothing at this point.
-            If Data.GetType.IsAssignableFrom(GetType(ICloneable)) Then
+            If TypeOf Data Is ICloneable Then
                 clonedData = CType(DirectCast(Data, ICloneable).Clone, T)
             Else
                 clonedData = Data

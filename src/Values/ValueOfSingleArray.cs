@@ -3,7 +3,6 @@ using System.Linq;
 using Obdedex.MeasurementFramework;
 using Obdedex.MeasurementFramework.Common;
 using Obdedex.MeasurementFramework.Formats;
-using Obdedex.MeasurementFramework.Values.Containers;
 using Obdedex.MeasurementFramework.Units;
 
 namespace Obdedex.MeasurementFramework.Values {

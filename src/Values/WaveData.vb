@@ -40,6 +40,8 @@ Public Class WaveData
         End Get
         Protected Set(value As Single())
             _wave = value
+            _minValue = Single.NaN
+            _maxValue = Single.NaN
             OnPropertyChanged(New PropertyChangedEventArgs(WavePopertyName))
         End Set
     End Property
@@ -104,7 +106,7 @@ Public Class WaveData
     ''' </summary>
     Public Overrides ReadOnly Property MinValue() As Double
         Get
-            If Single.IsNaN(_minValue) OrElse _maxValue = 0 Then
+            If Single.IsNaN(_minValue) OrElse _minValue = 0 Then
                 If _wave.Count <> 0 Then
                     _minValue = _wave.Min()
                 End If

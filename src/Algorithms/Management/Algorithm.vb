@@ -37,7 +37,7 @@ Public MustInherit Class Algorithm(Of TInput As AlgorithmInput, TResult As Value
         Return Me.Calculate(CType(input, AlgorithmInput))
     End Function
 
-    Public Function CanCalculate(input As AlgorithmInput) As Boolean
+    Public Function CanCalculate(input As AlgorithmInput) As Boolean Implements IAlgorithmBase.CanCalculate
         If (Not CanBeConvertedToT(input)) Then Return False
         Return CanCalculateInternal(CType(input, TInput))
     End Function

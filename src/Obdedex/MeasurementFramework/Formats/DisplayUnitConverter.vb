@@ -62,11 +62,11 @@ Namespace Obdedex.MeasurementFramework.Obdedex.MeasurementFramework.Formats
         ''' </summary>
         Public Function ConvertToDisplayUnit(inputValue As Values.ValueOfDouble) As Values.ValueOfDouble
             ' Reference comparison against the shared Empty instance.
-            If _format.DisplayUnit IsNot Units.StandardConversionUnits.Empty Then
+            If Not _format.DisplayUnit.Equals(Units.StandardConversionUnits.Empty) Then
                 Return _format.DisplayUnit.ConvertValue(inputValue)
             End If
             If _unitConversions(inputValue.Unit) Then
-                Return _unitConversions(inputValue.Unit).ConvertValue(inputValue)
+                Return _unitConversions.Item(inputValue.Unit).ConvertValue(inputValue)
             End If
             If _unitConversions.ContainsKeyThatIsSubpart(inputValue.Unit) Then
                 Return ConvertToDisplayUnit(inputValue, _unitConversions.ItemWithKeyThatIsSubpart(CType(inputValue.Unit, Units.Unit)))

@@ -127,7 +127,7 @@ Namespace Obdedex.MeasurementFramework.Obdedex.MeasurementFramework.Formats
                 ' Only a task that is still running is flagged. The task reference is cleared in
                 ' either case, so a second abort never flags it again.
                 If (Not renderingTask.IsCompleted AndAlso Not renderingTask.IsFaulted) Then
-                    i.Value.SignalCancellation = True
+                    i.Value.IsCanceled = True
                     Log.Debug($"Render task cancellation signaled. #{i.Value.RenderLoopId}")
                 End If
                 i.Value.RenderingTask = Nothing

@@ -5,7 +5,7 @@ Namespace Obdedex.MeasurementFramework.Formats.Rendering.ROI.RoiValuesCalculator
     Public Class LabelPostPrefixes
 
         Public Sub New(ByVal idPrefix As String)
-            If String.IsNullOrWhiteSpace("idPrefix") Then Throw New ArgumentNullException("idPrefix")
+            If String.IsNullOrWhiteSpace(idPrefix) Then Throw New ArgumentNullException("idPrefix")
 
             _idPrefix = idPrefix
         End Sub

@@ -1,0 +1,103 @@
+Imports Obdedex.MeasurementFramework.Algorithms.Management
+Imports Obdedex.MeasurementFramework.Units
+Imports Obdedex.MeasurementFramework.Values
+
+Namespace Obdedex.MeasurementFramework.Algorithms
+
+    ''' <summary>
+    ''' Returns the last sample of the wave in the wave's unit, or NaN for a missing or empty wave.
+    ''' Results are not cached.
+    ''' </summary>
+    Public Class WaveValueAtEndAlgorithm
+        Inherits Algorithm(Of WaveAlgorithmInput, ValueOfDouble)
+        Implements IEquatable(Of WaveValueAtEndAlgorithm)
+
+#Region "Constructor"
+
+        ''' <summary>Initializes a new instance of the <see cref="WaveValueAtEndAlgorithm"/> class.</summary>
+        Public Sub New()
+
+        End Sub
+
+#End Region
+
+
+#Region "Methods"
+
+#Region "Algorithm Implementation"
+
+        ''' <inheritdoc cref="Algorithm(Of TInput, TResult).CalculateInternal" />
+        Protected Overrides Function CalculateInternal(input As WaveAlgorithmInput) As ValueOfDouble
+            Dim result As New ValueOfDouble(input.Wave.SignificantDigits, input.Wave.Unit)
+            Dim waveArray = input.Wave.Data.Wave
+            ' This guard is needed before Last, which throws on an empty array.
+            If waveArray Is Nothing OrElse waveArray.Count = 0 Then
+                result.SetData(Double.NaN)
+            Else
+                SetValue(waveArray, result)
+            End If
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' The caller must pass a non-empty array.
+        ''' </summary>
+        Protected Sub SetValue(waveArray As Single(),
+                                         result As ValueOfDouble)
+            result.SetData(waveArray.Last())
+        End Sub
+
+        ''' <inheritdoc cref="Algorithm(Of TInput, TResult).CanCalculateInternal" />
+        Protected Overrides Function CanCalculateInternal(input As WaveAlgorithmInput) As Boolean
+            Return True
+        End Function
+
+        ''' <inheritdoc cref="Algorithm(Of TInput, TResult).GetResultUnitInternal" />
+        Protected Overrides Function GetResultUnitInternal(input As WaveAlgorithmInput) As AtomUnit
+            Return input.Wave.Unit
+        End Function
+
+        ''' <inheritdoc cref="Algorithm(Of TInput, TResult).IsValidResultInternal" />
+        Protected Overrides Function IsValidResultInternal(value As ValueOfDouble) As Boolean
+            Return Not Double.IsNaN(value.Data)
+        End Function
+
+#End Region
+
+#Region "Equals & GetHashcode"
+
+#Region "IEquatable Implementation"
+
+        ''' <inheritdoc />
+        Public Overloads Function Equals(other As WaveValueAtEndAlgorithm) As Boolean _
+        Implements IEquatable(Of WaveValueAtEndAlgorithm).Equals
+            ' The class holds no state, so any two instances are equal; this matches the constant
+            ' hash code.
+            Return True
+        End Function
+
+        ''' <inheritdoc />
+        Public Overrides Function Equals(obj As Object) As Boolean
+            If ReferenceEquals(Nothing, obj) Then Return False
+            If ReferenceEquals(Me, obj) Then Return True
+            ' Instances of a derived type are never equal to this type, because the exact types
+            ' must match.
+            If obj.GetType() IsNot Me.GetType() Then Return False
+            Return Me.Equals(CType(obj, WaveValueAtEndAlgorithm))
+        End Function
+
+#End Region
+
+        ''' <inheritdoc />
+        Public Overrides Function GetHashCode() As Integer
+            ' Any constant works here as long as every instance returns the same one.
+            Return 289.GetHashCode()
+        End Function
+
+#End Region
+
+#End Region
+
+    End Class
+
+End Namespace

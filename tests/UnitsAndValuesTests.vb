@@ -1,0 +1,214 @@
+Imports System.Collections.Specialized
+Imports Obdedex.MeasurementFramework
+Imports Obdedex.MeasurementFramework.Common
+Imports Obdedex.MeasurementFramework.Measurement
+Imports Obdedex.MeasurementFramework.Types
+Imports Obdedex.MeasurementFramework.Units
+Imports Obdedex.MeasurementFramework.Values
+
+Namespace Obdedex.MeasurementFramework.Tests
+
+    ''' <summary>
+    ''' Units and prefixes, unit conversion, typed values and waves, cutting waves, the internal
+    ''' appendix table and the bulk collection of the Common namespace.
+    ''' </summary>
+    Public Class UnitsAndValuesTests
+
+        Private Shared Function DoseTriple() As MeasurementItemIdentifierTriple
+            Return New MeasurementItemIdentifierTriple(StandardItemTypes.Dose, StandardSensorTypes.DeviceInfo, StandardDeviceTypes.Empty)
+        End Function
+
+        Private Shared Function ResetsOf(collection As ObservableCollectionAddRange(Of String)) As List(Of NotifyCollectionChangedAction)
+            Dim actions As New List(Of NotifyCollectionChangedAction)
+            AddHandler collection.CollectionChanged, Sub(sender, e) actions.Add(e.Action)
+            Return actions
+        End Function
+
+        ' --- Jobs ---
+
+        <Fact>
+        Public Sub Kilogram_SymbolIsKg()
+            Assert.Equal("kg", StandardUnits.Kilogram.SymbolForPrefixAndUnit())
+        End Sub
+
+        <Fact>
+        Public Sub PrefixForAFactorOf1000_IsKilo()
+            Dim shifted As Prefix = New SIMetricPrefix(MetricPrefix.None).GetPrefixForFactor(3)
+
+            Assert.Equal(New SIMetricPrefix(MetricPrefix.Kilo), shifted)
+            Assert.Equal(1000.0, shifted.Factor)
+        End Sub
+
+        <Fact>
+        Public Sub SecondToMinute_Converts120SecondsInTheNumeratorTo2Minutes()
+            Dim grayTimesSecond As New Unit(StandardUnits.Gray.ToUnitWithExponent(), StandardUnits.Second.ToUnitWithExponent())
+            Dim converted As ValueOfDouble = StandardConversionUnits.SecondToMinute.ConvertValue(New ValueOfDouble(120, 3, grayTimesSecond))
+
+            Assert.Equal(2.0, converted.Data, 10)
+            Assert.Equal("min", StandardConversionUnits.SecondToMinute.SymbolForPrefixAndUnit())
+        End Sub
+
+        <Fact>
+        Public Sub ValueOfDouble_CloneEqualsTheOriginalAndIsAnotherObject()
+            Dim original As New ValueOfDouble(1.5, 3, StandardUnits.Meter)
+            Dim copy As ValueBase = original.Clone()
+
+            Assert.NotSame(original, copy)
+            Assert.Equal(original, copy)
+        End Sub
+
+        <Fact>
+        Public Sub ValueOfWave_GetValueByTime_ReturnsTheNearestSample()
+            Dim wave As New ValueOfWave(New WaveData(New Single() {1, 2, 3, 4}, 10, 0.5), 3, StandardUnits.Gray)
+
+            Assert.Equal(3.0, wave.GetValueByTime(11.1))
+            Assert.True(Double.IsNaN(wave.GetValueByTime(20)))
+        End Sub
+
+        <Fact>
+        Public Sub WaveCutter_KeepsTheSamplesOfTheWindow()
+            Dim samples As Single() = Enumerable.Range(0, 10).Select(Function(i) CSng(i)).ToArray()
+            Dim item As New MeasurementItem(New ValueOfWave(New WaveData(samples, 0, 0.5), 3, StandardUnits.Gray), DoseTriple())
+
+            Dim cut As MeasurementItem = WaveCutter.Cut(item, 1.0, 2.5)
+            Dim cutWave As WaveData = DirectCast(cut.Result, ValueOfWave).Data
+
+            Assert.Equal(New Single() {2, 3, 4, 5}, cutWave.Wave)
+            Assert.Equal(1.0, cutWave.StartTime)
+            Assert.Equal(0.5, cutWave.SampleInterval)
+            Assert.Equal(10, DirectCast(item.Result, ValueOfWave).Data.Wave.Length)
+        End Sub
+
+        <Fact>
+        Public Sub InternalAppendix_ListsOriginalAndUpdatedValuesWithUnits()
+            Dim original As New MeasurementItem(New ValueOfDouble(3, 3, StandardUnits.Gray), DoseTriple())
+            Dim updated As New MeasurementItem(New ValueOfDouble(4, 3, StandardUnits.Gray), DoseTriple())
+
+            Dim table As String = InternalAppendixBuilder.GetAppendix(New List(Of Tuple(Of MeasurementItem, MeasurementItem)) From {Tuple.Create(original, updated)})
+
+            Dim lines As String() = table.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+            Assert.Equal("Identifier;Original;OriginalUnit;Updated;UpdatedUnit", lines(0))
+            Assert.Equal("DeviceTypeEmpty/Dose/DeviceInfo;3;Gy;4;Gy", lines(1))
+            Assert.Equal(2, lines.Length)
+        End Sub
+
+        <Fact>
+        Public Sub ObservableCollectionAddRange_RaisesOneResetPerBulkOperation()
+            Dim collection As New ObservableCollectionAddRange(Of String)
+            Dim actions = ResetsOf(collection)
+
+            collection.AddRange({"a", "b", "a"})
+            collection.AddOrSetRange({"b", "c"})
+            collection.ClearAndAdd({"x", "x"})
+
+            Assert.Equal(Enumerable.Repeat(NotifyCollectionChangedAction.Reset, 3), actions)
+            Assert.Equal({"x", "x"}, collection)
+        End Sub
+
+        ' --- Rules and error paths ---
+
+        <Fact>
+        Public Sub ObservableCollectionAddRange_AddOrSetRange_ReplacesContainedItemsAndAppendsOthers()
+            Dim collection As New ObservableCollectionAddRange(Of String)
+            collection.AddRange({"a", "b", "a"})
+
+            collection.AddOrSetRange({"b", "c"})
+
+            Assert.Equal({"a", "b", "a", "c"}, collection)
+        End Sub
+
+        <Fact>
+        Public Sub ObservableCollectionAddRange_ClearWithoutNotify_RaisesNothing()
+            Dim collection As New ObservableCollectionAddRange(Of String)
+            collection.AddRange({"a"})
+            Dim actions = ResetsOf(collection)
+
+            collection.ClearWithoutNotify()
+
+            Assert.Empty(collection)
+            Assert.Empty(actions)
+        End Sub
+
+        <Fact>
+        Public Sub AtomUnit_ZeroExponentThrows()
+            Assert.Throws(Of ArgumentException)(Function() StandardUnits.Meter.ToUnitWithExponent(0))
+        End Sub
+
+        <Fact>
+        Public Sub Prefix_ShiftToAnUndefinedPowerThrows()
+            ' The prefix is built through Activator, which wraps the constructor's exception.
+            Dim thrown = Assert.Throws(Of Reflection.TargetInvocationException)(Function() New SIMetricPrefix(MetricPrefix.Kilo).GetPrefixForFactor(1))
+            Assert.IsType(Of ArgumentException)(thrown.InnerException)
+        End Sub
+
+        <Fact>
+        Public Sub EmptyPrefix_KeepsTheUnitSymbol()
+            Assert.Equal("cts", New AtomUnit("Counts", "cts", Prefix.Empty()).SymbolForPrefixAndUnit())
+        End Sub
+
+        <Fact>
+        Public Sub TimePrefix_PositiveValuesReplaceTheUnitSymbol_OthersArePowersOfTen()
+            Assert.True(New SITimePrefix(TimePrefix.Hour).PrefixReplacesUnitSymbol)
+            Assert.Equal(3600.0, New SITimePrefix(TimePrefix.Hour).Factor)
+            Assert.False(New SITimePrefix(TimePrefix.Milli).PrefixReplacesUnitSymbol)
+            Assert.Equal(0.001, New SITimePrefix(TimePrefix.Milli).Factor, 12)
+        End Sub
+
+        <Fact>
+        Public Sub Range_MinAboveMaxThrows()
+            Assert.Throws(Of ArgumentOutOfRangeException)(Function() New Range(Of Double)(2, 1))
+        End Sub
+
+        <Fact>
+        Public Sub Clone_DeepCopiesICloneableData()
+#Disable Warning BC40000 ' ValueOfSingleArray is obsolete
+            Dim original As New ValueOfSingleArray(New Single() {1, 2, 3}, 3, StandardUnits.Volt)
+#Enable Warning BC40000
+            Dim copy = DirectCast(original.Clone(), ValueOfSingleArray)
+
+            Assert.NotSame(original.Data, copy.Data)
+            Assert.Equal(original.Data, copy.Data)
+        End Sub
+
+        <Fact>
+        Public Sub WaveData_MinAndMaxFollowAWaveChange()
+            Dim filtered As New BandwidthFilteredWave(New WaveData(New Single() {1, 2, 3}, 0, 1))
+            filtered.SetValues(New Single() {5, 7, 9}, 1, 10)
+            Assert.Equal(5.0, filtered.MinValue)
+            Assert.Equal(9.0, filtered.MaxValue)
+
+            filtered.SetValues(New Single() {-2, 0, 4}, 1, 10)
+
+            Assert.Equal(-2.0, filtered.MinValue)
+            Assert.Equal(4.0, filtered.MaxValue)
+        End Sub
+
+        <Fact>
+        Public Sub WaveIndexCalculator_GivesInclusiveIndicesClampedToTheWave()
+            Dim calculator As New Formats.Rendering.ROI.RoiValuesCalculator.WaveIndexCalculator(New WaveData(New Single(9) {}, 0, 0.1))
+
+            Assert.Equal(3, calculator.CalculateStartIndex(0.25))
+            Assert.Equal(2, calculator.CalculateStopIndex(0.25))
+            Assert.Equal(3, calculator.CalculateStopIndex(0.3))
+            Assert.Equal(0, calculator.CalculateStartIndex(-5))
+            Assert.Equal(9, calculator.CalculateStopIndex(100))
+        End Sub
+
+        <Fact>
+        Public Sub ExceptionExtensions_ReturnsAStoredShortLabelOrNothing()
+            Dim withLabel As New InvalidOperationException("long text")
+            withLabel.Data("ShortLabel") = "Timeout"
+
+            Assert.Equal("Timeout", withLabel.GetShortLabelFromExceptionIfExists())
+            Assert.Null(New InvalidOperationException().GetShortLabelFromExceptionIfExists())
+        End Sub
+
+        <Fact>
+        Public Sub TypeExtensions_IsSubclassOfRawGeneric_FindsTheOpenGenericAmongBaseTypes()
+            Assert.True(GetType(ValueOfDouble).IsSubclassOfRawGeneric(GetType(ValueWithPrecisionAndUnit(Of ))))
+            Assert.False(GetType(ValueOfString).IsSubclassOfRawGeneric(GetType(ValueWithPrecisionAndUnit(Of ))))
+        End Sub
+
+    End Class
+
+End Namespace
