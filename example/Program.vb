@@ -106,9 +106,13 @@ Module Program
         For Each item As MeasurementItem In measurement.MeasurementItemCollection
             Dim name As String = item.IdentifierTriple.ItemType.LabelResource.Label
             Dim text As String
-            If TypeOf item.Result Is ValueOfWave OrElse TypeOf item.Result Is ValueOfTimeInterval Then
-                ' Waves and intervals are drawn by the WPF formats; here they are summarised.
-                text = item.Result.ToString()
+            ' Waves and intervals are drawn by the WPF formats; here they are summarised.
+            If TypeOf item.Result Is ValueOfWave Then
+                Dim wave As WaveData = DirectCast(item.Result, ValueOfWave).Data
+                text = String.Format(culture, "wave of {0} samples, {1} s to {2} s", wave.Wave.Length, wave.StartTime, wave.EndTime)
+            ElseIf TypeOf item.Result Is ValueOfTimeInterval Then
+                Dim interval As TimeIntervalData = DirectCast(item.Result, ValueOfTimeInterval).Data
+                text = String.Format(culture, "{0} s to {1} s", interval.StartTimeInSeconds, interval.StopTimeInSeconds)
             Else
                 Dim formatted = StandardFormatFactory.StandardFormats(item).FormatToStringRepresentation(item, culture)
                 text = (formatted.Value & " " & formatted.Unit).Trim()

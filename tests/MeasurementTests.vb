@@ -86,7 +86,8 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal(2, items(StandardItemTypes.Dose).Count)
             Assert.Equal(2, items(SensorA).Count)
             Assert.Single(items(StandardItemTypes.Dose, SensorB))
-            Assert.Single(items(CType(StandardItemTypeCategories.Flag, AbstractType)))
+            ' The MeasurementId item and the virtual-measurement flag are both in the Flag category.
+            Assert.Equal(2, items(CType(StandardItemTypeCategories.Flag, AbstractType)).Count)
             Assert.True(items.OnlyContainsItemOfCategory(StandardItemTypes.VirtualMeasurementFlag))
             Assert.False(items.OnlyContainsItemOfCategory(StandardItemTypes.Modality))
             Assert.Contains(SensorB, items.SensorTypes)
