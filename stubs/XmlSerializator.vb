@@ -40,9 +40,10 @@ Namespace Obdedex.BuildingBlocks.Serializator
         End Function
 
         ''' <summary>
-        ''' Reads the entries; an entry named in <paramref name="types"/> is read as that type, the
-        ''' recorded one is not used for it. The reader stands after the wrapper's start tag; it is
-        ''' left on the wrapper's end tag, which the caller reads.
+        ''' Reads the entries; an entry named in <paramref name="types"/> is read as that type: an
+        ''' IXmlSerializable type is created and reads the element itself (the recorded type is not
+        ''' used), any other type through a serializer for it. The reader stands after the wrapper's
+        ''' start tag; it is left on the wrapper's end tag, which the caller reads.
         ''' </summary>
         Public Function ReadXml(ByVal reader As XmlReader, ByVal types As XmlElementTypeDictionary) As XmlElementDictionary
             If reader Is Nothing Then

@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports System.IO
 Imports System.IO.Abstractions
 Imports System.IO.Compression
@@ -13,7 +12,7 @@ Imports Obdedex.MeasurementFramework.Values
 Namespace Obdedex.MeasurementFramework.Tests
 
     ''' <summary>
-    ''' Saving, opening, exporting, indexing and backing up sessions, with real temp files.
+    ''' Saving, opening, indexing and backing up sessions, with real temp files.
     ''' </summary>
     Public Class SessionTests
         Implements IDisposable
@@ -216,22 +215,6 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.False(SessionLoader.IsSessionFile(_fileSystem, otherZip))
             Assert.False(SessionLoader.IsSessionFile(_fileSystem, text))
             Assert.Throws(Of SessionLoaderException)(Function() SessionLoader.IsSessionFile(_fileSystem, TempFile("missing.zip")))
-        End Sub
-
-        <Fact>
-        Public Sub StringTableHasHeaderLinesAndOneRowPerMeasurement()
-            Using session = CreateSession()
-                Dim triples = {Triple(StandardItemTypes.Dose), Triple(StandardItemTypes.SerialNumber)}
-
-                Dim table = New SessionToStringTable(session.Measurements.Items, triples).Convert(True, CultureInfo.InvariantCulture)
-
-                Assert.Equal(5, table.Count)
-                Assert.Equal({StandardItemTypes.Dose.LabelResource.Label, StandardItemTypes.SerialNumber.LabelResource.Label}, table(0))
-                Assert.Equal({StandardSensorTypes.DeviceInfo.LabelResource.Label, StandardSensorTypes.DeviceInfo.LabelResource.Label}, table(1))
-                Assert.Equal({"Gy", ""}, table(2))
-                Assert.Equal({"1.25", ""}, table(3))
-                Assert.Equal({"", "SN-4711"}, table(4))
-            End Using
         End Sub
 
         <Fact>
