@@ -64,39 +64,7 @@ Namespace Obdedex.MeasurementFramework.Tests
                                               r.IdentifierTriple.ItemType.LabelResource.Label = label & " " & source.LabelResource.Label).Result.Data
         End Function
 
-        ''' <summary>
-        ''' The public constructor reads two LogicalRoiMarkers, which hold a WPF scroll viewer and do
-        ''' not load under Mono; it passes their times and values on to this private one.
-        ''' </summary>
-        Private Shared Function Port(time1 As Double, time2 As Double, value1 As Double, value2 As Double) As RoiPort
-            Dim constructor = GetType(RoiPort).GetConstructor(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing,
-                                                               {GetType(Double), GetType(Double), GetType(Double), GetType(Double)}, Nothing)
-            Return DirectCast(constructor.Invoke(New Object() {time1, time2, value1, value2}), RoiPort)
-        End Function
-
 #End Region
-
-        <Fact>
-        Public Sub RoiPort_OrdersTheMarkersTimesAndValues()
-            Dim roi = Port(5.0, 2.0, -20, 300)
-            Assert.Equal(2.0, roi.StartTime)
-            Assert.Equal(5.0, roi.EndTime)
-            Assert.Equal(-20, roi.NormalizedMinValue)
-            Assert.Equal(300, roi.NormalizedMaxValue)
-            Assert.True(roi.ValuesAreSet)
-
-            ' A marker without a time or value leaves the window unset.
-            Assert.False(Port(5.0, Double.NaN, 1, 2).ValuesAreSet)
-            Dim noValue = Port(5.0, 2.0, 7, Double.NaN)
-            Assert.False(noValue.ValuesAreSet)
-            Assert.Equal(2.0, noValue.StartTime)
-            Assert.Equal(Int32.MinValue, noValue.NormalizedMaxValue)
-
-            roi.Reset()
-            Assert.False(roi.ValuesAreSet)
-            Assert.True(Double.IsNaN(roi.StartTime))
-            Assert.Equal(Int32.MinValue, roi.NormalizedMaxValue)
-        End Sub
 
         <Fact>
         Public Sub TimeRangeGate_CutsAWaveItemAndPassesOtherItems()

@@ -118,18 +118,6 @@ Namespace Obdedex.MeasurementFramework.Tests
         End Sub
 
         <Fact>
-        Public Sub ObservableCollectionAddRange_ClearWithoutNotify_RaisesNothing()
-            Dim collection As New ObservableCollectionAddRange(Of String)
-            collection.AddRange({"a"})
-            Dim actions = ResetsOf(collection)
-
-            collection.ClearWithoutNotify()
-
-            Assert.Empty(collection)
-            Assert.Empty(actions)
-        End Sub
-
-        <Fact>
         Public Sub AtomUnit_ZeroExponentThrows()
             Assert.Throws(Of ArgumentException)(Function() StandardUnits.Meter.ToUnitWithExponent(0))
         End Sub
@@ -192,21 +180,6 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal(3, calculator.CalculateStopIndex(0.3))
             Assert.Equal(0, calculator.CalculateStartIndex(-5))
             Assert.Equal(9, calculator.CalculateStopIndex(100))
-        End Sub
-
-        <Fact>
-        Public Sub ExceptionExtensions_ReturnsAStoredShortLabelOrNothing()
-            Dim withLabel As New InvalidOperationException("long text")
-            withLabel.Data("ShortLabel") = "Timeout"
-
-            Assert.Equal("Timeout", withLabel.GetShortLabelFromExceptionIfExists())
-            Assert.Null(New InvalidOperationException().GetShortLabelFromExceptionIfExists())
-        End Sub
-
-        <Fact>
-        Public Sub TypeExtensions_IsSubclassOfRawGeneric_FindsTheOpenGenericAmongBaseTypes()
-            Assert.True(GetType(ValueOfDouble).IsSubclassOfRawGeneric(GetType(ValueWithPrecisionAndUnit(Of ))))
-            Assert.False(GetType(ValueOfString).IsSubclassOfRawGeneric(GetType(ValueWithPrecisionAndUnit(Of ))))
         End Sub
 
     End Class

@@ -14,13 +14,6 @@ Namespace Obdedex.MeasurementFramework.Zip
     Public Class ZipFile
         Implements IDisposable
 
-        ''' <summary>
-        ''' Length of the end of central directory record without its comment; the comment length
-        ''' is its last two bytes.
-        ''' </summary>
-        Private Const EndRecordLength As Integer = 22
-        Private Const EndRecordSignature As UInteger = &H6054B50UI
-
         Private ReadOnly _stream As Stream
         Private ReadOnly _archive As ZipArchive
         Private ReadOnly _isNewArchive As Boolean
@@ -31,9 +24,6 @@ Namespace Obdedex.MeasurementFramework.Zip
         ''' must be seekable for the comment to be written.
         ''' </summary>
         Public Sub New(ByVal output As Stream)
-            If output Is Nothing Then
-                Throw New ArgumentNullException(NameOf(output))
-            End If
             Me._stream = output
             Me._archive = New ZipArchive(output, ZipArchiveMode.Create, True)
             Me._isNewArchive = True
@@ -48,23 +38,6 @@ Namespace Obdedex.MeasurementFramework.Zip
         ''' The archive comment, written into the end record when a new archive is disposed.
         ''' </summary>
         Public Property Comment As String
-
-        ''' <summary>
-        ''' The file name of the stream (a file stream's Name), or an empty string for other streams.
-        ''' </summary>
-        Public ReadOnly Property Name As String
-            Get
-                Dim fileStream = TryCast(Me._stream, FileStream)
-                If fileStream IsNot Nothing Then
-                    Return fileStream.Name
-                End If
-                Dim abstractionsStream = TryCast(Me._stream, System.IO.Abstractions.FileSystemStream)
-                If abstractionsStream IsNot Nothing Then
-                    Return abstractionsStream.Name
-                End If
-                Return String.Empty
-            End Get
-        End Property
 
         ''' <summary>
         ''' The entry with exactly this name, or Nothing when the archive has none.
@@ -85,10 +58,6 @@ Namespace Obdedex.MeasurementFramework.Zip
         ''' seekable stream is read from its start and left at the position it had.
         ''' </summary>
         Public Shared Function IsZipFile(ByVal s As Stream) As Boolean
-            If s Is Nothing Then
-                Throw New ArgumentNullException(NameOf(s))
-            End If
-
             Dim oldPosition As Long = 0
             If s.CanSeek Then
                 oldPosition = s.Position
@@ -117,9 +86,6 @@ Namespace Obdedex.MeasurementFramework.Zip
         ''' propagate.
         ''' </summary>
         Public Shared Function Read(ByVal s As Stream) As ZipFile
-            If s Is Nothing Then
-                Throw New ArgumentNullException(NameOf(s))
-            End If
             Return New ZipFile(s, New ZipArchive(s, ZipArchiveMode.Read, True))
         End Function
 
@@ -131,9 +97,6 @@ Namespace Obdedex.MeasurementFramework.Zip
         ''' Stores <paramref name="content"/> from its current position as a new entry, then closes it.
         ''' </summary>
         Public Sub AddEntry(ByVal entryName As String, ByVal content As Stream)
-            If content Is Nothing Then
-                Throw New ArgumentNullException(NameOf(content))
-            End If
             Try
                 Using entryStream As Stream = Me._archive.CreateEntry(entryName, CompressionLevel.Optimal).Open()
                     content.CopyTo(entryStream)
@@ -165,7 +128,6 @@ Namespace Obdedex.MeasurementFramework.Zip
             If Me._isNewArchive AndAlso Not String.IsNullOrEmpty(Me.Comment) Then
                 Me.WriteComment()
             End If
-            GC.SuppressFinalize(Me)
         End Sub
 
         ''' <summary>
@@ -174,21 +136,7 @@ Namespace Obdedex.MeasurementFramework.Zip
         ''' </summary>
         Private Sub WriteComment()
             Dim commentBytes() As Byte = Encoding.UTF8.GetBytes(Me.Comment)
-            If commentBytes.Length > UShort.MaxValue Then
-                ReDim Preserve commentBytes(UShort.MaxValue - 1)
-            End If
-
-            Dim endOfArchive As Long = Me._stream.Position
-            If Me._stream.CanRead Then
-                Dim endRecord(EndRecordLength - 1) As Byte
-                Me._stream.Position = endOfArchive - EndRecordLength
-                Me._stream.Read(endRecord, 0, EndRecordLength)
-                If BitConverter.ToUInt32(endRecord, 0) <> EndRecordSignature Then
-                    Throw New InvalidDataException("The end of central directory record was not found.")
-                End If
-            End If
-
-            Me._stream.Position = endOfArchive - 2
+            Me._stream.Position -= 2
             Me._stream.WriteByte(CByte(commentBytes.Length And &HFF))
             Me._stream.WriteByte(CByte(commentBytes.Length >> 8))
             Me._stream.Write(commentBytes, 0, commentBytes.Length)
