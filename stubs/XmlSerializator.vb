@@ -46,10 +46,6 @@ Namespace Obdedex.BuildingBlocks.Serializator
         ''' start tag; it is left on the wrapper's end tag, which the caller reads.
         ''' </summary>
         Public Function ReadXml(ByVal reader As XmlReader, ByVal types As XmlElementTypeDictionary) As XmlElementDictionary
-            If reader Is Nothing Then
-                Throw New ArgumentNullException(NameOf(reader))
-            End If
-
             Dim result As New XmlElementDictionary()
             reader.MoveToContent()
             While reader.NodeType = XmlNodeType.Element
@@ -72,13 +68,6 @@ Namespace Obdedex.BuildingBlocks.Serializator
         ''' Writes one child element per entry into the element the caller has open.
         ''' </summary>
         Public Sub WriteXml(ByVal writer As XmlWriter, ByVal dictionary As XmlElementDictionary)
-            If writer Is Nothing Then
-                Throw New ArgumentNullException(NameOf(writer))
-            End If
-            If dictionary Is Nothing Then
-                Throw New ArgumentNullException(NameOf(dictionary))
-            End If
-
             For Each entry As KeyValuePair(Of String, Object) In dictionary
                 If entry.Value Is Nothing Then
                     Dim prefix As String = writer.LookupPrefix(XmlSchemaInstanceNamespace)

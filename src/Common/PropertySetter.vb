@@ -36,20 +36,13 @@ Namespace Obdedex.MeasurementFramework.Common
         ''' (e.g. a value type boxed to Object) is looked through.
         ''' </summary>
         Private Shared Function GetPropertyName(Of T)(propertyExpression As Expression(Of Func(Of T))) As String
-            If propertyExpression Is Nothing Then Throw New ArgumentNullException(NameOf(propertyExpression))
-
             Dim body As Expression = propertyExpression.Body
             Dim unary = TryCast(body, UnaryExpression)
             If unary IsNot Nothing AndAlso (unary.NodeType = ExpressionType.Convert OrElse unary.NodeType = ExpressionType.ConvertChecked) Then
                 body = unary.Operand
             End If
 
-            Dim member = TryCast(body, MemberExpression)
-            If member Is Nothing Then
-                Throw New ArgumentException("The expression has to read a property.", NameOf(propertyExpression))
-            End If
-
-            Return member.Member.Name
+            Return DirectCast(body, MemberExpression).Member.Name
         End Function
 
     End Class
