@@ -10,17 +10,6 @@ Namespace Obdedex.MeasurementFramework.Algorithms
     ''' </summary>
     Public Class WaveValueAtEndAlgorithm
         Inherits Algorithm(Of WaveAlgorithmInput, ValueOfDouble)
-        Implements IEquatable(Of WaveValueAtEndAlgorithm)
-
-#Region "Constructor"
-
-        ''' <summary>Initializes a new instance of the <see cref="WaveValueAtEndAlgorithm"/> class.</summary>
-        Public Sub New()
-
-        End Sub
-
-#End Region
-
 
 #Region "Methods"
 
@@ -60,38 +49,6 @@ Namespace Obdedex.MeasurementFramework.Algorithms
         ''' <inheritdoc cref="Algorithm(Of TInput, TResult).IsValidResultInternal" />
         Protected Overrides Function IsValidResultInternal(value As ValueOfDouble) As Boolean
             Return Not Double.IsNaN(value.Data)
-        End Function
-
-#End Region
-
-#Region "Equals & GetHashcode"
-
-#Region "IEquatable Implementation"
-
-        ''' <inheritdoc />
-        Public Overloads Function Equals(other As WaveValueAtEndAlgorithm) As Boolean _
-        Implements IEquatable(Of WaveValueAtEndAlgorithm).Equals
-            ' The class holds no state, so any two instances are equal; this matches the constant
-            ' hash code.
-            Return True
-        End Function
-
-        ''' <inheritdoc />
-        Public Overrides Function Equals(obj As Object) As Boolean
-            If ReferenceEquals(Nothing, obj) Then Return False
-            If ReferenceEquals(Me, obj) Then Return True
-            ' Instances of a derived type are never equal to this type, because the exact types
-            ' must match.
-            If obj.GetType() IsNot Me.GetType() Then Return False
-            Return Me.Equals(CType(obj, WaveValueAtEndAlgorithm))
-        End Function
-
-#End Region
-
-        ''' <inheritdoc />
-        Public Overrides Function GetHashCode() As Integer
-            ' Any constant works here as long as every instance returns the same one.
-            Return 289.GetHashCode()
         End Function
 
 #End Region

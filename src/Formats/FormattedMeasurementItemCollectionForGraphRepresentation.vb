@@ -47,14 +47,17 @@ Namespace Obdedex.MeasurementFramework.Formats
             Next
 
             For Each group In New SplitInViewGroups(graphItems).GetGroups()
-                Dim viewGroupData As ViewGroupData = CreateViewGroupData(group)
+                Dim viewGroupData As ViewGroupData = CreateViewGroupData(group, graphItems)
                 AddHandler viewGroupData.ViewPortChanged, AddressOf OnViewPortChanged
                 Me._viewGroups.Add(viewGroupData)
 
                 For Each item In group
                     Me._items.Add(formats.FormatDictionary(item).FormatToGraphRepresentation(item, culture, viewGroupData))
                 Next
+                group.Clear()
             Next
+            ' Item collections subscribe to their items; clearing the temporary ones unsubscribes them.
+            graphItems.Clear()
 
             Me._globalViewPortData = New GlobalViewPortData(Me._viewGroups)
 
@@ -107,11 +110,12 @@ Namespace Obdedex.MeasurementFramework.Formats
         End Function
 
         ''' <summary>
-        ''' The view port spans the times and values of the group's data (waves and other data
-        ''' over time, time intervals); an axis without data spans 0 to 0. Negative values are
-        ''' shown only when the data has some. The unit is that of the group.
+        ''' The view port spans the values of the group's data and the times of the data of all
+        ''' graph items (waves and other data over time, time intervals), so that every group is
+        ''' drawn on the one time axis of the global view port; an axis without data spans 0 to 0.
+        ''' Negative values are shown only when the data has some. The unit is that of the group.
         ''' </summary>
-        Private Shared Function CreateViewGroupData(group As MeasurementItemCollection) As ViewGroupData
+        Private Shared Function CreateViewGroupData(group As MeasurementItemCollection, allItems As MeasurementItemCollection) As ViewGroupData
             Dim minTime As Double = Double.PositiveInfinity
             Dim maxTime As Double = Double.NegativeInfinity
             Dim minValue As Double = Double.PositiveInfinity
@@ -126,10 +130,16 @@ Namespace Obdedex.MeasurementFramework.Formats
 
                 Dim dataOverTime = TryCast(item.Result.Data, DataOverTime)
                 If dataOverTime IsNot Nothing Then
-                    Include(minTime, maxTime, dataOverTime.StartTime)
-                    Include(minTime, maxTime, dataOverTime.EndTime)
                     Include(minValue, maxValue, dataOverTime.MinValue)
                     Include(minValue, maxValue, dataOverTime.MaxValue)
+                End If
+            Next
+
+            For Each item In allItems
+                Dim dataOverTime = TryCast(item.Result.Data, DataOverTime)
+                If dataOverTime IsNot Nothing Then
+                    Include(minTime, maxTime, dataOverTime.StartTime)
+                    Include(minTime, maxTime, dataOverTime.EndTime)
                 End If
 
                 Dim timeInterval = TryCast(item.Result.Data, TimeIntervalData)

@@ -84,10 +84,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         End Sub
 
         Private Shared Sub OnBrushChanged(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
-            Dim adorner = DirectCast(sender, RoiAdorner)
-            If adorner._shade IsNot Nothing Then
-                adorner._shade.HandleVisibility()
-            End If
+            DirectCast(sender, RoiAdorner)._shade.HandleVisibility()
         End Sub
 
 #End Region
@@ -120,7 +117,6 @@ Namespace Obdedex.MeasurementFramework.Formats
 
             CreateMarkers()
             AddEventHandler()
-            PublishRoiValues()
 
             ' Later loads and new waves are handled by the scroll viewer's events.
             If _scrollViewer.IsLoaded Then

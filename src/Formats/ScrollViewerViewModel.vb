@@ -1,5 +1,6 @@
 Imports System.Windows
 Imports System.Windows.Controls
+Imports System.Windows.Input
 Imports Obdedex.MeasurementFramework.Formats.Rendering
 Imports Obdedex.MeasurementFramework.Measurement
 
@@ -77,6 +78,15 @@ Namespace Obdedex.MeasurementFramework.Formats
             RaiseEvent CurrentMeasurementChanged(Me, e)
         End Sub
 
+        ''' <summary>
+        ''' ScrollViewer marks a left press handled once it takes the focus, which would keep it
+        ''' from the MouseLeftButtonDown handler of the zoom adorner. The focus is still taken.
+        ''' </summary>
+        Protected Overrides Sub OnMouseLeftButtonDown(e As MouseButtonEventArgs)
+            MyBase.OnMouseLeftButtonDown(e)
+            e.Handled = False
+        End Sub
+
 #Region "Conversions"
 
         ''' <summary>
@@ -126,11 +136,10 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' <summary>
         ''' Zooms every view group of the rendered waves to the rectangle, given in DIP of this
         ''' scroll viewer: its left and right edges become the visible time range, its bottom and
-        ''' top edges the visible normalized value range. Does nothing without rendered waves or
-        ''' for an empty rectangle.
+        ''' top edges the visible normalized value range. Does nothing without rendered waves.
         ''' </summary>
         Public Sub ZoomByRectangle(rect As Rect)
-            If RenderedWaves Is Nothing OrElse rect.IsEmpty Then Return
+            If RenderedWaves Is Nothing Then Return
 
             ' All four bounds are converted before the first group changes, because the global
             ' view port follows the groups.

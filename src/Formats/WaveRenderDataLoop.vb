@@ -28,10 +28,6 @@ Namespace Obdedex.MeasurementFramework.Formats
         Public Function Render(indices As RenderIndices) As ListOfPointsCollection
             Dim result As New ListOfPointsCollection()
             Dim samples As Single() = Me._wave.Wave
-            If samples Is Nothing OrElse samples.Length = 0 Then
-                Return result
-            End If
-
             Dim stepWidth As Integer = Math.Max(1, indices.StepCounter)
             Dim current As New Collection(Of Point)
             Dim previous As Point

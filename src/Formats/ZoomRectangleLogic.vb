@@ -43,7 +43,6 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' the mouse moves.
         ''' </summary>
         Public Sub MouseButtonDown(e As MouseButtonEventArgs, p As Point)
-            If e.ChangedButton <> MouseButton.Left Then Return
             _isDragging = True
             _startPoint = p
             SetRectangle(p)
@@ -67,7 +66,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         End Sub
 
         Public Sub MouseButtonUp(e As MouseButtonEventArgs, p As Point)
-            If Not _isDragging OrElse e.ChangedButton <> MouseButton.Left Then Return
+            If Not _isDragging Then Return
 
             SetRectangle(p)
             EndDrag()

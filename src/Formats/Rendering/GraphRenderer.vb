@@ -64,8 +64,7 @@ Namespace Obdedex.MeasurementFramework.Formats.Rendering
         End Function
 
         Private Shared Function GetFactor(pixels As Double, span As Double) As Double
-            If span <= 0 OrElse Double.IsNaN(span) OrElse Double.IsInfinity(span) OrElse
-                    Double.IsNaN(pixels) OrElse Double.IsInfinity(pixels) Then
+            If span <= 0 Then
                 Return 0
             End If
             Return pixels / span
