@@ -22,8 +22,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' </summary>
         Public ReadOnly Property MinTime As Double
             Get
-                If Not Me._viewGroups.Any() Then Return 0.0
-                Return Me._viewGroups.Min(Function(v) v.MinTime)
+                Return Me._viewGroups.Select(Function(v) v.MinTime).DefaultIfEmpty().Min()
             End Get
         End Property
 
@@ -32,8 +31,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' </summary>
         Public ReadOnly Property MaxTime As Double
             Get
-                If Not Me._viewGroups.Any() Then Return 0.0
-                Return Me._viewGroups.Max(Function(v) v.MaxTime)
+                Return Me._viewGroups.Select(Function(v) v.MaxTime).DefaultIfEmpty().Max()
             End Get
         End Property
 
@@ -42,8 +40,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' </summary>
         Public ReadOnly Property NormalizedValueMin As Integer
             Get
-                If Not Me._viewGroups.Any() Then Return 0
-                Return Me._viewGroups.Min(Function(v) v.NormalizedMinValue)
+                Return Me._viewGroups.Select(Function(v) v.NormalizedMinValue).DefaultIfEmpty().Min()
             End Get
         End Property
 
@@ -52,8 +49,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' </summary>
         Public ReadOnly Property NormalizedValueMax As Integer
             Get
-                If Not Me._viewGroups.Any() Then Return 0
-                Return Me._viewGroups.Max(Function(v) v.NormalizedMaxValue)
+                Return Me._viewGroups.Select(Function(v) v.NormalizedMaxValue).DefaultIfEmpty().Max()
             End Get
         End Property
 
@@ -62,8 +58,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' </summary>
         Public ReadOnly Property ExtendMinTime As Double
             Get
-                If Not Me._viewGroups.Any() Then Return 0.0
-                Return Me._viewGroups.Min(Function(v) OriginalOf(v).MinTime)
+                Return Me._viewGroups.Select(Function(v) OriginalOf(v).MinTime).DefaultIfEmpty().Min()
             End Get
         End Property
 
@@ -72,8 +67,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' </summary>
         Public ReadOnly Property ExtendMaxTime As Double
             Get
-                If Not Me._viewGroups.Any() Then Return 0.0
-                Return Me._viewGroups.Max(Function(v) OriginalOf(v).MaxTime)
+                Return Me._viewGroups.Select(Function(v) OriginalOf(v).MaxTime).DefaultIfEmpty().Max()
             End Get
         End Property
 
@@ -82,16 +76,12 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' </summary>
         Public ReadOnly Property ExtendNormalizedValueMax As Integer
             Get
-                If Not Me._viewGroups.Any() Then Return 0
-                Return Me._viewGroups.Max(Function(v) OriginalOf(v).NormalizedMaxValue)
+                Return Me._viewGroups.Select(Function(v) OriginalOf(v).NormalizedMaxValue).DefaultIfEmpty().Max()
             End Get
         End Property
 
         Private Shared Function OriginalOf(view As ViewGroupData) As ViewGroupData
-            If view.OriginalView IsNot Nothing Then
-                Return view.OriginalView
-            End If
-            Return view
+            Return If(view.OriginalView, view)
         End Function
     End Class
 End Namespace
