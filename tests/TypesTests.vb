@@ -4,6 +4,10 @@ Imports Obdedex.MeasurementFramework
 Imports Obdedex.MeasurementFramework.Types
 Imports Obdedex.MeasurementFramework.Units
 
+' The library's shared caches (LabelResourceManager's among them) are filled on the host's UI
+' thread and are not made for concurrent first use, so the test classes run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Namespace Obdedex.MeasurementFramework.Tests
 
     ''' <summary>
