@@ -45,7 +45,7 @@ Namespace Obdedex.MeasurementFramework.Algorithms
         End Function
 
         ''' <summary>Gives back the biggest value of the wave.</summary>
-        Private Function GetExtremum(wave As IEnumerable(Of Single)) As Single
+        Protected Overridable Function GetExtremum(wave As IEnumerable(Of Single)) As Single
             Dim result = wave.Max()
             Return result
         End Function

@@ -1,73 +1,15 @@
-Imports Obdedex.MeasurementFramework.Algorithms.Management
-Imports Obdedex.MeasurementFramework.Units
-Imports Obdedex.MeasurementFramework.Values
-
 Namespace Obdedex.MeasurementFramework.Algorithms
 
-    ''' <summary>Calculates the minimum value of the wave.</summary>
+    ''' <summary>Calculates the minimum value of the wave. The empty check, the cache, the unit and
+    ''' the validity come from <see cref="WaveMaxValueAlgorithm"/>; only the extremum differs.</summary>
     Public Class WaveMinValueAlgorithm
-        Inherits Algorithm(Of WaveAlgorithmInput, ValueOfDouble)
-
-#Region "Fields"
-
-        Private ReadOnly _cache As New AlgorithmCache(Of ValueOfDouble)
-
-#End Region
-
-#Region "Methods"
-
-#Region "Algorithm Implementations"
-
-        ''' <inheritdoc cref="Algorithm{TInput,TResult}.CalculateInternal" />
-        Protected Overrides Function CalculateInternal(input As WaveAlgorithmInput) As ValueOfDouble
-            Dim minValue As ValueOfDouble = Nothing
-            Dim wave = input.Wave.Data.Wave
-            ' The empty check comes before the cache and Min, because Min throws on an empty
-            ' sequence. The NaN result is not cached.
-            If wave.Count = 0 Then
-                Return GetValueOfDouble(Double.NaN, input)
-            End If
-            ' A miss is detected by minValue staying Nothing, not by the return value.
-            _cache.TryGetValue(input.Wave, minValue)
-            If minValue IsNot Nothing Then
-                Return minValue
-            End If
-            Dim extremum As Single = GetExtremum(wave)
-            minValue = GetValueOfDouble(extremum, input)
-            _cache.Add(input.Wave, minValue)
-            Return minValue
-        End Function
-
-        Private Function GetValueOfDouble(value As Double, input As WaveAlgorithmInput) As ValueOfDouble
-            ' The result keeps the wave's unit and significant digits, matching
-            ' GetResultUnitInternal.
-            Return New ValueOfDouble(value, input.Wave.SignificantDigits, input.Wave.Unit)
-        End Function
+        Inherits WaveMaxValueAlgorithm
 
         ''' <summary>Gives back the smallest value of the wave.</summary>
-        Private Function GetExtremum(wave As IEnumerable(Of Single)) As Single
+        Protected Overrides Function GetExtremum(wave As IEnumerable(Of Single)) As Single
             Dim result = wave.Min()
             Return result
         End Function
-
-        ''' <inheritdoc cref="Algorithm{TInput,TResult}.CanCalculateInternal" />
-        Protected Overrides Function CanCalculateInternal(input As WaveAlgorithmInput) As Boolean
-            Return True
-        End Function
-
-        ''' <inheritdoc cref="Algorithm{TInput,TResult}.GetResultUnitInternal" />
-        Protected Overrides Function GetResultUnitInternal(input As WaveAlgorithmInput) As AtomUnit
-            Return input.Wave.Unit
-        End Function
-
-        ''' <inheritdoc cref="Algorithm{TInput,TResult}.IsValidResultInternal" />
-        Protected Overrides Function IsValidResultInternal(value As ValueOfDouble) As Boolean
-            Return Not Double.IsNaN(value.Data)
-        End Function
-
-#End Region
-
-#End Region
 
     End Class
 

@@ -42,7 +42,7 @@ Namespace Obdedex.MeasurementFramework.Algorithms
         ''' <summary>
         ''' The caller must pass a non-empty array.
         ''' </summary>
-        Protected Sub SetValue(waveArray As Single(),
+        Protected Overridable Sub SetValue(waveArray As Single(),
                                          result As ValueOfDouble)
             result.SetData(waveArray.First())
         End Sub
