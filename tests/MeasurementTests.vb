@@ -213,33 +213,7 @@ Namespace Obdedex.MeasurementFramework.Tests
         ''' A device driving the protected error hooks of <see cref="MeasurementDevice"/>.
         ''' </summary>
         Private Class TestDevice
-            Inherits MeasurementDevice
-
-            Public Sub New()
-                MyBase.New(DeviceConcreteInformation.Empty())
-            End Sub
-
-            Public Overrides ReadOnly Property DeviceState As DeviceState
-                Get
-                    Return DeviceState.Unknown
-                End Get
-            End Property
-
-            Protected Overrides Property DeviceTypeInternal As DeviceType
-                Get
-                    Return StandardDeviceTypes.Empty
-                End Get
-                Set(value As DeviceType)
-                End Set
-            End Property
-
-            Public Overrides Sub OpenConnection()
-                SetConnectionState(True)
-            End Sub
-
-            Public Overrides Sub CloseConnection()
-                SetConnectionState(False)
-            End Sub
+            Inherits EmptyMeasurementDevice
 
             Public Sub RaiseError(text As String)
                 SetErrorText(text)
