@@ -131,20 +131,13 @@ Namespace Obdedex.MeasurementFramework.Formats
         End Function
 
         ''' <summary>
-        ''' Sum of the metric prefixes that a unit without its own symbol moves from its inner
-        ''' units (exponent 1) into its own prefix; 0 for other units.
+        ''' The inner prefixes that a unit without its own symbol shows on its own prefix; 0 for
+        ''' other units.
         ''' </summary>
         Private Shared Function GetInnerPrefixSum(unit As AtomUnit) As Integer
             Dim composite = TryCast(unit, Units.Unit)
             If composite Is Nothing OrElse composite.HasOwnSymbol Then Return 0
-
-            Dim sum As Integer = 0
-            For Each innerUnit In composite.InnerUnits
-                If innerUnit.Exponent = 1 AndAlso innerUnit.Unit.Prefix.GetType() Is GetType(SIMetricPrefix) Then
-                    sum += Convert.ToInt32(innerUnit.Unit.Prefix.Prefix)
-                End If
-            Next
-            Return sum
+            Return composite.GetInnerPrefixSum()
         End Function
 
         ''' <summary>

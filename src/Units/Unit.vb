@@ -139,7 +139,19 @@ Namespace Obdedex.MeasurementFramework.Units
         Private Function BuildPrefixFromInnerUnits(scaleFactor As Integer) As String
             ' This moves inner prefixes onto the unit's own prefix. For example, with Kilogram and
             ' Second^-2 and no own symbol, the kilo step is taken off the gram and added here.
-            Dim newScaleFactor As Integer = scaleFactor
+            Dim newScaleFactor As Integer = scaleFactor + Me.GetInnerPrefixSum()
+
+            ' MyBase here applies the summed factor to the prefix. The overridden Symbol then
+            ' supplies the symbol built from the inner units.
+            Return MyBase.SymbolForPrefixAndUnit(newScaleFactor)
+        End Function
+
+        ''' <summary>
+        ''' Sum of the prefixes that the symbol built from the inner units takes off them and shows
+        ''' on the unit's own prefix (the numeric format reads it too).
+        ''' </summary>
+        Friend Function GetInnerPrefixSum() As Integer
+            Dim newScaleFactor As Integer = 0
 
             For Each uWe In Me._innerUnits
                 ' This condition must match the one in GetSymbol. Otherwise a prefix would be
@@ -149,10 +161,7 @@ Namespace Obdedex.MeasurementFramework.Units
                     newScaleFactor += Convert.ToInt32(uWe.Unit.Prefix.Prefix)
                 End If
             Next
-
-            ' MyBase here applies the summed factor to the prefix. The overridden Symbol then
-            ' supplies the symbol built from the inner units.
-            Return MyBase.SymbolForPrefixAndUnit(newScaleFactor)
+            Return newScaleFactor
         End Function
 
         ''' <summary>
