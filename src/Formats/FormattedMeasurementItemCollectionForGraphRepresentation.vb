@@ -46,8 +46,11 @@ Namespace Obdedex.MeasurementFramework.Formats
                 End If
             Next
 
+            ' Every group is drawn on the one time axis of the global view port.
+            Dim minTime, maxTime As Double
+            GetTimeSpan(graphItems, minTime, maxTime)
             For Each group In New SplitInViewGroups(graphItems).GetGroups()
-                Dim viewGroupData As ViewGroupData = CreateViewGroupData(group, graphItems)
+                Dim viewGroupData As ViewGroupData = CreateViewGroupData(group, minTime, maxTime)
                 AddHandler viewGroupData.ViewPortChanged, AddressOf OnViewPortChanged
                 Me._viewGroups.Add(viewGroupData)
 
@@ -110,31 +113,12 @@ Namespace Obdedex.MeasurementFramework.Formats
         End Function
 
         ''' <summary>
-        ''' The view port spans the values of the group's data and the times of the data of all
-        ''' graph items (waves and other data over time, time intervals), so that every group is
-        ''' drawn on the one time axis of the global view port; an axis without data spans 0 to 0.
-        ''' Negative values are shown only when the data has some. The unit is that of the group.
+        ''' The times of the data of all graph items (waves and other data over time, time
+        ''' intervals); without such data the span is 0 to 0.
         ''' </summary>
-        Private Shared Function CreateViewGroupData(group As MeasurementItemCollection, allItems As MeasurementItemCollection) As ViewGroupData
-            Dim minTime As Double = Double.PositiveInfinity
-            Dim maxTime As Double = Double.NegativeInfinity
-            Dim minValue As Double = Double.PositiveInfinity
-            Dim maxValue As Double = Double.NegativeInfinity
-            Dim unit As AtomUnit = StandardUnits.Empty
-
-            For Each item In group
-                Dim unitValue = TryCast(item.Result, IHaveAUnit)
-                If unitValue IsNot Nothing AndAlso unitValue.Unit IsNot Nothing Then
-                    unit = unitValue.Unit
-                End If
-
-                Dim dataOverTime = TryCast(item.Result.Data, DataOverTime)
-                If dataOverTime IsNot Nothing Then
-                    Include(minValue, maxValue, dataOverTime.MinValue)
-                    Include(minValue, maxValue, dataOverTime.MaxValue)
-                End If
-            Next
-
+        Private Shared Sub GetTimeSpan(allItems As MeasurementItemCollection, ByRef minTime As Double, ByRef maxTime As Double)
+            minTime = Double.PositiveInfinity
+            maxTime = Double.NegativeInfinity
             For Each item In allItems
                 Dim dataOverTime = TryCast(item.Result.Data, DataOverTime)
                 If dataOverTime IsNot Nothing Then
@@ -153,6 +137,31 @@ Namespace Obdedex.MeasurementFramework.Formats
                 minTime = 0
                 maxTime = 0
             End If
+        End Sub
+
+        ''' <summary>
+        ''' The view port spans the values of the group's data and the given time span of all
+        ''' graph items; a value axis without data spans 0 to 0. Negative values are shown only
+        ''' when the data has some. The unit is that of the group.
+        ''' </summary>
+        Private Shared Function CreateViewGroupData(group As MeasurementItemCollection, minTime As Double, maxTime As Double) As ViewGroupData
+            Dim minValue As Double = Double.PositiveInfinity
+            Dim maxValue As Double = Double.NegativeInfinity
+            Dim unit As AtomUnit = StandardUnits.Empty
+
+            For Each item In group
+                Dim unitValue = TryCast(item.Result, IHaveAUnit)
+                If unitValue IsNot Nothing AndAlso unitValue.Unit IsNot Nothing Then
+                    unit = unitValue.Unit
+                End If
+
+                Dim dataOverTime = TryCast(item.Result.Data, DataOverTime)
+                If dataOverTime IsNot Nothing Then
+                    Include(minValue, maxValue, dataOverTime.MinValue)
+                    Include(minValue, maxValue, dataOverTime.MaxValue)
+                End If
+            Next
+
             If minValue > maxValue Then
                 minValue = 0
                 maxValue = 0
