@@ -10,7 +10,6 @@ Namespace Obdedex.MeasurementFramework.Formats.Rendering
     ''' <typeparam name="T">The type of the data rendered.</typeparam>
     Public MustInherit Class GraphRenderer(Of T)
         Private ReadOnly _viewPort As IViewPort
-        Private _size As Size
         Private _renderFactors As New GraphRenderFactors(New Size(0, 0), 0, 0)
 
         ''' <summary>
@@ -34,7 +33,7 @@ Namespace Obdedex.MeasurementFramework.Formats.Rendering
         ''' </summary>
         Public ReadOnly Property Size As Size
             Get
-                Return Me._size
+                Return Me._renderFactors.ScreenSize
             End Get
         End Property
 
@@ -54,7 +53,6 @@ Namespace Obdedex.MeasurementFramework.Formats.Rendering
         ''' empty collection.
         ''' </summary>
         Public Overridable Function RenderData(renderTargetSize As Size, data As T) As ListOfPointsCollection
-            Me._size = renderTargetSize
             Dim timeSpan As Double = Me._viewPort.MaxTime - Me._viewPort.MinTime
             Dim valueSpan As Double = Me._viewPort.MaxValue - Me._viewPort.MinValue
             Me._renderFactors = New GraphRenderFactors(renderTargetSize,
