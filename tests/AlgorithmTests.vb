@@ -118,6 +118,9 @@ Public Class AlgorithmTests
         Dim perNumberInput As New WaveAndDoubleAlgorithmInput(New ValueOfDouble(2.0, 3, StandardUnits.Volt), ramp.Wave)
         Assert.True(perNumber.CanCalculate(perNumberInput))
         Assert.Equal(2.0, perNumber.Calculate(perNumberInput).Data, 9)
+        ' A wave of a unit the integral has no translation for is not computable; it does not throw.
+        Dim grayWave As New ValueOfWave(ramp.Wave.Data, 4, StandardUnits.Gray)
+        Assert.False(perNumber.CanCalculate(New WaveAndDoubleAlgorithmInput(perNumberInput.Number, grayWave)))
 
         Dim doseRatio = New DoseRatioAlgorithm(integral)
         Dim twoWaves As New TwoWavesAlgorithmInput(ramp.Wave, Wave(0.5, 0, 0, 2, 4, 6, 8))
@@ -260,10 +263,16 @@ Public Class AlgorithmTests
         Add(measurement, WaveType, Wave(1, 0, 1, 7, 3))
         Add(measurement, ResultType, New ValueOfDouble(1.0, 4, StandardUnits.Volt))
         Configuration.Algorithms.Add(Factory(New WaveMaxValueAlgorithm(), ResultType, WaveType))
+        Dim replaced = DirectCast(ValueOf(measurement, ResultType), ValueOfDouble)
 
         MeasurementRecalculator.Recalculate(measurement, Configuration)
 
         Assert.Equal(7.0, DirectCast(ValueOf(measurement, ResultType), ValueOfDouble).Data)
+        ' The replaced item no longer reports result changes to the collection.
+        Dim reported = 0
+        AddHandler measurement.MeasurementItemCollection.AnyPropertyInAnyMeasurementItemResultChanged, Sub(sender, e) reported += 1
+        replaced.SetData(2.0)
+        Assert.Equal(0, reported)
         Dim appendix = TryCast(ValueOf(measurement, StandardItemTypes.InternalAppendix), ValueOfString)
         Assert.NotNull(appendix)
         Assert.False(String.IsNullOrEmpty(appendix.Data))

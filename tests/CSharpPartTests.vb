@@ -16,11 +16,10 @@ Public Class CSharpPartTests
         settings.Add(New XSettingsItem(identifier, setting))
 
         Dim dictionary As New ReadOnlySettingsDictionary(settings)
-        Dim found As XSettingsItem = dictionary(identifier)
+        ' An equal identifier finds the setting, not only the instance it was stored under.
+        Dim found As XSettingsItem = dictionary(New SettingsIdentifier("Port", identifier.Id))
 
-        Assert.Same(identifier, found.SettingsIdentifier)
         Assert.Equal("COM3", found.Setting.Value)
-        Assert.Equal(identifier.GetHashCode(), New SettingsIdentifier("Port", identifier.Id).GetHashCode())
     End Sub
 
     <Fact>

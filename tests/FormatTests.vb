@@ -77,11 +77,13 @@ Namespace Obdedex.MeasurementFramework.Tests
         End Sub
 
         <Fact>
-        Public Sub Numeric_Percentage()
+        Public Sub Numeric_Percentage_AlsoForItemsFormattedBefore()
             Dim triple = NewTriple()
-            StandardFormatFactory.StandardFormats.AddOrSet(triple, New FormatForValueOfNumeric() With {.UsePercentage = True})
-
+            Dim numeric As New FormatForValueOfNumeric()
+            StandardFormatFactory.StandardFormats.AddOrSet(triple, numeric)
             Dim formatted = Format(New ValueOfDouble(0.25639, 3, StandardUnits.Empty), triple)
+
+            numeric.UsePercentage = True
 
             Assert.Equal("25.6", formatted.Value)
             Assert.Equal("%", formatted.Unit)
@@ -108,11 +110,13 @@ Namespace Obdedex.MeasurementFramework.Tests
         End Sub
 
         <Fact>
-        Public Sub SensorType_ShowsItsLabel()
+        Public Sub SensorAndItemType_ShowTheirLabel()
             Labels.AddOrSetLabel("Probe7", "Probe seven")
             Dim sensor As New SensorType(Guid.NewGuid(), Labels.LabelResource("Probe7"))
 
             Assert.Equal("Probe seven", Format(New ValueOfSensorType(sensor)).Value)
+            ' An item type goes through the string format.
+            Assert.Equal("Probe seven", Format(New ValueOfItemType(New ItemType(Guid.NewGuid(), Labels.LabelResource("Probe7")))).Value)
         End Sub
 
         <Fact>

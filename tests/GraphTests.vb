@@ -58,6 +58,9 @@ Namespace Obdedex.MeasurementFramework.Tests
             Dim groups = New SplitInViewGroups(Items(dose, duration), pair, none).GetGroups()
             Assert.Equal(2, groups.Count)
             Assert.True(groups.All(Function(g) g.Count = 1))
+            ' A partner that is absent does not let an item join a group holding another partner.
+            Dim withAbsentPartner = {pair(0), Tuple.Create(StandardItemTypes.Dose, StandardItemTypes.StartTime)}
+            Assert.Equal(2, New SplitInViewGroups(Items(duration, dose), withAbsentPartner, none).GetGroups().Count)
 
             Dim contradicting = New SplitInViewGroups(Items(dose, duration), pair, pair)
             Assert.Throws(Of Formats.FormatException)(Sub() contradicting.GetGroups())

@@ -111,11 +111,18 @@ Namespace Obdedex.MeasurementFramework.Tests
             Using live As New ObservedMeasurementItemCollectionFilterIncludeAbstractType(source)
                 Dim filtered = live.FilterInclude(New ObservableCollection(Of AbstractType) From {StandardItemTypes.Dose})
                 Assert.Equal(2, filtered.Count)
+                Dim removed = source(Triple(StandardItemTypes.Dose, SensorA))
 
                 manipulator.RemoveItem(StandardItemTypes.Dose, SensorA, StandardDeviceTypes.Empty)
 
                 Assert.Single(filtered)
                 Assert.Equal(SensorB, filtered(0).IdentifierTriple.SensorType)
+                ' Only the item still held reports its result changes, and once.
+                Dim reported As New List(Of Object)
+                AddHandler filtered.AnyPropertyInAnyMeasurementItemResultChanged, Sub(sender, e) reported.Add(sender)
+                CType(removed.Result, ValueOfDouble).SetData(8.0)
+                CType(filtered(0).Result, ValueOfDouble).SetData(9.0)
+                Assert.Same(filtered(0).Result, Assert.Single(reported))
                 ' The one-off result keeps its copy.
                 Assert.Single(bySensor)
             End Using

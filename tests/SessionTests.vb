@@ -191,9 +191,16 @@ Namespace Obdedex.MeasurementFramework.Tests
         Public Sub IsSessionFileTellsSessionsFromOtherFilesAndXmlSessionsOpen()
             Dim zipSession = TempFile("session.zip")
             Dim xmlSession = TempFile("session.xml")
+            Dim previousDirectory = Environment.CurrentDirectory
             Using session = CreateSession()
-                session.SaveAs(_fileSystem, zipSession)
-                Call New SessionSaver().SaveAsXml(_fileSystem, session, xmlSession)
+                ' Bare file names are saved in the current folder.
+                Environment.CurrentDirectory = _directory
+                Try
+                    session.SaveAs(_fileSystem, "session.zip")
+                    Call New SessionSaver().SaveAsXml(_fileSystem, session, "session.xml")
+                Finally
+                    Environment.CurrentDirectory = previousDirectory
+                End Try
 
                 Using loaded = MeasurementSession.Open(_fileSystem, xmlSession)
                     Assert.Equal("", loaded.Title)

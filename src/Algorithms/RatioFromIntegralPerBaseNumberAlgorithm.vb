@@ -41,10 +41,11 @@ Public Class RatioFromIntegralPerBaseNumberAlgorithm
             Return False
 
         End If
-        ' The number's unit must equal the unit the integral would produce for this wave.
-        Return projectorType.Equals(_integralAlgorithm.GetResultUnit(New WaveAlgorithmInput(input.Wave))) AndAlso
-               _integralAlgorithm.CanCalculate(
-                   New WaveAlgorithmInput(input.Wave))
+        ' The number's unit must equal the unit the integral would produce for this wave. The
+        ' integral is asked first, because GetResultUnit throws for a wave it cannot compute.
+        Return _integralAlgorithm.CanCalculate(
+                   New WaveAlgorithmInput(input.Wave)) AndAlso
+               projectorType.Equals(_integralAlgorithm.GetResultUnit(New WaveAlgorithmInput(input.Wave)))
     End Function
 
     Protected Overrides Function GetResultUnitInternal(input As WaveAndDoubleAlgorithmInput) As AtomUnit

@@ -7,8 +7,8 @@ Namespace Obdedex.MeasurementFramework.Common
     ''' <summary>
     ''' An observable collection with bulk operations. Each bulk operation changes the inner list
     ''' without notifications and then raises a single Reset (plus PropertyChanged for "Count" and
-    ''' "Item[]"). Duplicates are not rejected. Subclasses decide through ContainsItem, AddRangeItem
-    ''' and IndexOfItem how items are matched, added and located.
+    ''' "Item[]"). Duplicates are not rejected. Subclasses decide through ContainsItem, AddRangeItem,
+    ''' SetRangeItem and IndexOfItem how items are matched, added, replaced and located.
     ''' </summary>
     ''' <typeparam name="T">The type of the items.</typeparam>
     Public Class ObservableCollectionAddRange(Of T)
@@ -49,7 +49,7 @@ Namespace Obdedex.MeasurementFramework.Common
 
             For Each item As T In items
                 If ContainsItem(item) Then
-                    Me.Items(IndexOfItem(item)) = item
+                    SetRangeItem(IndexOfItem(item), item)
                 Else
                     AddRangeItem(item)
                 End If
@@ -98,6 +98,15 @@ Namespace Obdedex.MeasurementFramework.Common
         ''' <param name="newItem">The item to add.</param>
         Protected Overridable Sub AddRangeItem(newItem As T)
             Me.Items.Add(newItem)
+        End Sub
+
+        ''' <summary>
+        ''' Replaces one item of a bulk operation in the inner list, without notification.
+        ''' </summary>
+        ''' <param name="index">The position of the item to replace.</param>
+        ''' <param name="newItem">The replacing item.</param>
+        Protected Overridable Sub SetRangeItem(index As Integer, newItem As T)
+            Me.Items(index) = newItem
         End Sub
 
         ''' <summary>

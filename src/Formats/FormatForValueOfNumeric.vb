@@ -23,6 +23,7 @@ Public Class FormatForValueOfNumeric
         End Get
         Set(ByVal value As Boolean)
             _UsePercentage = value
+            OnPropertyChanged("UsePercentage")
         End Set
     End Property
 

@@ -178,18 +178,14 @@ Namespace Obdedex.MeasurementFramework.Formats
         End Function
 
         ''' <summary>
-        ''' With no different-group partners, the first collection is always taken.
+        ''' The first collection that holds none of the different-group partners. With no partners,
+        ''' the first collection is always taken.
         ''' </summary>
         Private Shared Function GetFirstCollectionThatDontContainsItemForDifferenGroup(lists As List(Of MeasurementItemCollection), itemTypesForDifferentGroup As List(Of ItemType)) As MeasurementItemCollection
             For Each x In lists
-                If (itemTypesForDifferentGroup.Count = 0) Then
+                If Not itemTypesForDifferentGroup.Any(Function(y) x.Contains(y)) Then
                     Return x
                 End If
-                For Each y In itemTypesForDifferentGroup
-                    If (x.Contains(y) = False) Then
-                        Return x
-                    End If
-                Next
             Next
             Return Nothing
         End Function

@@ -291,8 +291,8 @@ Namespace Obdedex.MeasurementFramework.Measurement
 
         Public Overrides Sub ClearWithoutNotify()
             SyncLock _lockObject
-                MyBase.Items.Clear()
                 ResetHelper()
+                MyBase.Items.Clear()
             End SyncLock
         End Sub
 
@@ -304,6 +304,18 @@ Namespace Obdedex.MeasurementFramework.Measurement
             MyBase.Items.Add(newItem)
             Dim index = Count - 1
             AddToHelper(newItem, index)
+        End Sub
+
+        ''' <summary>
+        ''' Like SetItemMethod, the old item leaves the tables and loses its handlers before the
+        ''' new one goes in, but without a notification.
+        ''' </summary>
+        Protected Overrides Sub SetRangeItem(index As Integer, newItem As MeasurementItem)
+            SyncLock _lockObject
+                HandleOriginalItem(index)
+                AddToHelper(newItem, index)
+                MyBase.Items(index) = newItem
+            End SyncLock
         End Sub
 
         Public Overrides Function IndexOfItem(itemToReplace As MeasurementItem) As Integer

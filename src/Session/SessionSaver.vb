@@ -224,7 +224,8 @@ Namespace Obdedex.MeasurementFramework.Session
 
 
         ''' <summary>
-        ''' Does nothing when the target file or its directory already exists. Otherwise
+        ''' Does nothing when the target file or its directory already exists, or when the name has no
+        ''' directory part (the current folder). Otherwise
         ''' Directory.CreateDirectory creates every missing parent level too.
         ''' </summary>
         Private Shared Sub CreateDirectory(ByVal fileSystem As System.IO.Abstractions.IFileSystem, ByVal fileName As String)
@@ -234,7 +235,7 @@ Namespace Obdedex.MeasurementFramework.Session
                 End If
 
                 Dim dir As String = IO.Path.GetDirectoryName(fileName)
-                If fileSystem.Directory.Exists(dir) Then
+                If dir = String.Empty OrElse fileSystem.Directory.Exists(dir) Then
                     Return
                 End If
 

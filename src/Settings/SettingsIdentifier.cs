@@ -89,6 +89,13 @@ namespace Obdedex.MeasurementFramework.Settings {
 				  c.Identifier.GetHashCode();
 			}
 		}
+		/// <summary>
+		/// Equal by name and id, as Equals(x, y) compares, so that collections keyed by an
+		/// identifier find a setting through an equal one.
+		/// </summary>
+		public override bool Equals(object obj) {
+			return obj is SettingsIdentifier && Equals(this, obj);
+		}
 		public override int GetHashCode() {
 			return GetHashCode(this);
 		}

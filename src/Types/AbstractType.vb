@@ -59,5 +59,13 @@ Namespace Obdedex.MeasurementFramework.Types
             Return Me._id.GetHashCode()
         End Function
 
+        ''' <summary>
+        ''' The label in the current culture, as FormatForValueOfAbstractType shows types, so a
+        ''' ValueOfItemType shown through the string format prints it.
+        ''' </summary>
+        Public Overrides Function ToString() As String
+            Return Me._labelResource.Label
+        End Function
+
     End Class
 End Namespace
