@@ -29,10 +29,10 @@ Public Class CSharpPartTests
             Dim saved As New MeasurementSession(New MeasurementCollection(), fileName, "From the command line")
             saved.SaveAs(New System.IO.Abstractions.FileSystem(), fileName)
 
-#Disable Warning BC40008
+#Disable Warning BC40000
             Dim opened As MeasurementSession = New CommandLineOpener({"Program.exe", fileName}).GetSession()
             Dim fresh As MeasurementSession = New CommandLineOpener({"Program.exe"}).GetSession()
-#Enable Warning BC40008
+#Enable Warning BC40000
 
             Assert.Equal(saved.Id, opened.Id)
             Assert.Equal("From the command line", opened.Title)
@@ -45,9 +45,9 @@ Public Class CSharpPartTests
 
     <Fact>
     Public Sub SingleArrayCloneCopiesTheSamples()
-#Disable Warning BC40008
+#Disable Warning BC40000
         Dim original As New ValueOfSingleArray(New Single() {1.5F, 2.5F}, 3, StandardUnits.Second)
-#Enable Warning BC40008
+#Enable Warning BC40000
         Dim copy As ValueBase = original.Clone()
 
         Assert.Equal(DirectCast(original.Data, Single()), DirectCast(copy.Data, Single()))

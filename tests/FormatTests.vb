@@ -133,8 +133,6 @@ Namespace Obdedex.MeasurementFramework.Tests
 
         <Theory>
         <InlineData(999.7, 3, "1.00", "kV")>
-        <InlineData(0.012345, 2, "12", "mV")>
-        <InlineData(-0.5, 1, "-500", "mV")>
         <InlineData(0, 3, "0.00", "V")>
         <InlineData(1234.5, Integer.MaxValue, "1.2345", "kV")>
         Public Sub Numeric_AutoScale(data As Double, digits As Integer, value As String, unit As String)

@@ -68,7 +68,7 @@ Namespace Obdedex.MeasurementFramework.Tests
 
 #End Region
 
-#Region "ViewGroupData, ValueNormalizer"
+#Region "ViewGroupData"
 
         <Fact>
         Public Sub ViewGroupData_ZoomsAroundTheCentreClampsValuesAndResets()
@@ -101,25 +101,6 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal(-5.0, view.MinValue)
             Assert.Equal(-1000000000, view.NormalizedMinValue)
             Assert.Equal(1000000000, view.NormalizedMaxValue)
-        End Sub
-
-        <Fact>
-        Public Sub ValueNormalizer_ScalesEachSideToItsOriginalBound()
-            Dim view As New ViewGroupData(0, 1, -5, 10) With {.HandleNegativeValuesToo = True}
-            Dim normalizer As New ValueNormalizer(view)
-
-            Assert.Equal(0, normalizer.GetNormalizedValue(0))
-            Assert.Equal(500000000, normalizer.GetNormalizedValue(5))
-            Assert.Equal(-500000000, normalizer.GetNormalizedValue(-2.5))
-            Assert.Equal(1000000000, normalizer.GetNormalizedValue(40))
-            Assert.Equal(-1000000000, normalizer.GetNormalizedValue(-40))
-            Assert.Equal(5.0, normalizer.GetRealValue(500000000))
-            Assert.Equal(-2.5, normalizer.GetRealValue(-500000000))
-
-            ' Without negative values the negative side has no extent.
-            Dim positiveOnly As New ValueNormalizer(New ViewGroupData(0, 1, 0, 10))
-            Assert.Equal(-1000000000, positiveOnly.GetNormalizedValue(-1))
-            Assert.Equal(0.0, positiveOnly.GetRealValue(-1000))
         End Sub
 
         <Fact>

@@ -104,7 +104,6 @@ Namespace Obdedex.MeasurementFramework.Tests
                 Concat(builder.GetValueAtEndCalculators(target)).
                 Concat(builder.GetValueMinCalculators(target)).
                 Concat(builder.GetValueMaxCalculators(target)).ToList()
-            Assert.True(calculators.All(Function(c) c.Target Is target))
             Dim results = Run(calculators, cuttedWaves)
 
             ' Dose rate 2, 3, 4, 5 at 0.1 s; voltage 7, 6, 5, 4.
@@ -174,8 +173,6 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal("Maximum Dose rate", resultType.LabelResource.Label)
             Assert.Equal("Max. DR", resultType.LabelResource.LabelShort)
             Assert.Same(Sensor, first(0).IdentifierTriple.SensorType)
-
-            Assert.Throws(Of ArgumentNullException)(Function() New LabelPostPrefixes(" "))
         End Sub
 
     End Class

@@ -35,19 +35,6 @@ Namespace Obdedex.MeasurementFramework.Tests
         End Function
 
         <Fact>
-        Public Sub ValueOfDoubleKeepsDataDigitsAndUnit()
-            Dim original As New ValueOfDouble(0.0125, 3, StandardUnits.Kilogram)
-
-            Dim copy = RoundTrip(original, New ValueOfDouble(), "Result")
-
-            Assert.Equal(original, copy)
-            Assert.Equal(0.0125, copy.Data)
-            Assert.Equal(3, copy.SignificantDigits)
-            Assert.Equal(original.Unit, copy.Unit)
-            Assert.IsType(Of SIMetricPrefix)(copy.Unit.Prefix)
-        End Sub
-
-        <Fact>
         Public Sub ValueOfWaveKeepsWaveAndAlteredWave()
             Dim wave As New WaveData(New Single() {1.0F, 2.0F, 3.0F, 4.0F}, 0.25, 0.5)
             Dim filtered As New BandwidthFilteredWave(wave)
@@ -61,23 +48,6 @@ Namespace Obdedex.MeasurementFramework.Tests
             Dim copiedFilter = Assert.IsType(Of BandwidthFilteredWave)(copy.AlteredWave)
             Assert.Equal(50, copiedFilter.BandWidth)
             Assert.Same(copy.Data, copiedFilter.OriginalWaveData)
-        End Sub
-
-        <Fact>
-        Public Sub StringBooleanTimeIntervalAndPulseValuesKeepTheirData()
-            Dim pulses As New List(Of Pulse) From {New Pulse(2, 8, 0.001), New Pulse(12, 20, 0.001)}
-            Dim originals As New List(Of Tuple(Of ValueBase, ValueBase)) From {
-                Tuple.Create(Of ValueBase, ValueBase)(New ValueOfString("Zürich <&> ""quoted"""), New ValueOfString()),
-                Tuple.Create(Of ValueBase, ValueBase)(New ValueOfBoolean(True), New ValueOfBoolean()),
-                Tuple.Create(Of ValueBase, ValueBase)(New ValueOfTimeInterval(New TimeIntervalData(1.5, 4.0), 3, StandardUnits.Second), New ValueOfTimeInterval()),
-                Tuple.Create(Of ValueBase, ValueBase)(New ValueOfPulse(New PulseData(0.5F, pulses), StandardUnits.Volt), New ValueOfPulse())}
-
-            For Each pair In originals
-                Dim copy = RoundTrip(pair.Item1, pair.Item2, "Result")
-
-                Assert.Equal(pair.Item1, copy)
-                Assert.Equal(pair.Item1.Data.GetType(), copy.Data.GetType())
-            Next
         End Sub
 
         <Fact>

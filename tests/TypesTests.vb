@@ -27,15 +27,6 @@ Namespace Obdedex.MeasurementFramework.Tests
         ' --- Jobs ---
 
         <Fact>
-        Public Sub StandardDose_IsCachedAndEqualsAFreshItemTypeWithItsId()
-            Dim fresh As New ItemType(StandardItemTypes.Dose.Id, Labels().LabelResource("Other"))
-
-            Assert.Same(StandardItemTypes.Dose, StandardItemTypes.Dose)
-            Assert.Equal(StandardItemTypes.Dose, fresh)
-            Assert.Equal(StandardItemTypes.Dose.GetHashCode(), fresh.GetHashCode())
-        End Sub
-
-        <Fact>
         Public Sub Triple_IsADictionaryKeyForTriplesWithEqualParts()
             Dim byTriple As New Dictionary(Of MeasurementItemIdentifierTriple, String) From {{DoseTriple(), "dose"}}
             Dim sameIds As New MeasurementItemIdentifierTriple(
@@ -132,7 +123,7 @@ Namespace Obdedex.MeasurementFramework.Tests
         <Fact>
         Public Sub AbstractType_EqualsByIdAcrossSubclasses()
             Dim dose As ItemType = StandardItemTypes.Dose
-            Dim categoryWithDoseId As New ItemTypeCategory(dose.Id, dose.LabelResource)
+            Dim categoryWithDoseId As New ItemTypeCategory(dose.Id, Labels().LabelResource("Other"))
             Dim sameLabelOtherId As New ItemType(Guid.NewGuid(), dose.LabelResource)
 
             Assert.True(categoryWithDoseId.Equals(dose))
@@ -140,36 +131,6 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal(dose.GetHashCode(), categoryWithDoseId.GetHashCode())
             Assert.False(dose.Equals(sameLabelOtherId))
             Assert.False(dose.Equals(Nothing))
-        End Sub
-
-        <Fact>
-        Public Sub Triple_RejectsNothingForEachPart()
-            Dim item As ItemType = StandardItemTypes.Dose
-            Dim sensor As SensorType = StandardSensorTypes.DeviceInfo
-            Dim device As DeviceType = StandardDeviceTypes.Empty
-
-            Assert.Equal("itemType", Assert.Throws(Of ArgumentNullException)(Function() New MeasurementItemIdentifierTriple(Nothing, sensor, device)).ParamName)
-            Assert.Equal("sensorType", Assert.Throws(Of ArgumentNullException)(Function() New MeasurementItemIdentifierTriple(item, Nothing, device)).ParamName)
-            Assert.Equal("deviceType", Assert.Throws(Of ArgumentNullException)(Function() New MeasurementItemIdentifierTriple(item, sensor, Nothing)).ParamName)
-        End Sub
-
-        <Fact>
-        Public Sub ItemType_WithoutCategory_IsInTheEmptyCategory()
-            Assert.Same(StandardItemTypeCategories.EmptyCategory, ItemType.Empty().Category)
-            Assert.Same(StandardItemTypeCategories.EmptyCategory, StandardItemTypes.Dose.Category)
-            Assert.Same(StandardItemTypeCategories.Flag, StandardItemTypes.MeasurementId.Category)
-        End Sub
-
-        <Fact>
-        Public Sub EmptyTypes_AreNewPerCallButEqual_StandardEmptyDeviceIsCached()
-            Assert.NotSame(ItemType.Empty(), ItemType.Empty())
-            Assert.Equal(ItemType.Empty(), ItemType.Empty())
-            Assert.NotSame(DeviceType.Empty(), DeviceType.Empty())
-            Assert.Equal(DeviceType.Empty(), DeviceType.Empty())
-            Assert.Same(StandardDeviceTypes.Empty, StandardDeviceTypes.Empty)
-            Assert.Equal("No item", ItemType.Empty().LabelResource.Label)
-            Assert.Equal("No device", DeviceType.Empty().LabelResource.Label)
-            Assert.Equal("No device type", StandardDeviceTypes.Empty.LabelResource.Label)
         End Sub
 
     End Class

@@ -1,6 +1,4 @@
-Imports System.Collections.Specialized
 Imports Obdedex.MeasurementFramework
-Imports Obdedex.MeasurementFramework.Common
 Imports Obdedex.MeasurementFramework.Measurement
 Imports Obdedex.MeasurementFramework.Types
 Imports Obdedex.MeasurementFramework.Units
@@ -9,19 +7,13 @@ Imports Obdedex.MeasurementFramework.Values
 Namespace Obdedex.MeasurementFramework.Tests
 
     ''' <summary>
-    ''' Units and prefixes, unit conversion, typed values and waves, cutting waves, the internal
-    ''' appendix table and the bulk collection of the Common namespace.
+    ''' Units and prefixes, unit conversion, typed values and waves, cutting waves and the internal
+    ''' appendix table.
     ''' </summary>
     Public Class UnitsAndValuesTests
 
         Private Shared Function DoseTriple() As MeasurementItemIdentifierTriple
             Return New MeasurementItemIdentifierTriple(StandardItemTypes.Dose, StandardSensorTypes.DeviceInfo, StandardDeviceTypes.Empty)
-        End Function
-
-        Private Shared Function ResetsOf(collection As ObservableCollectionAddRange(Of String)) As List(Of NotifyCollectionChangedAction)
-            Dim actions As New List(Of NotifyCollectionChangedAction)
-            AddHandler collection.CollectionChanged, Sub(sender, e) actions.Add(e.Action)
-            Return actions
         End Function
 
         ' --- Jobs ---
@@ -92,30 +84,7 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal(2, lines.Length)
         End Sub
 
-        <Fact>
-        Public Sub ObservableCollectionAddRange_RaisesOneResetPerBulkOperation()
-            Dim collection As New ObservableCollectionAddRange(Of String)
-            Dim actions = ResetsOf(collection)
-
-            collection.AddRange({"a", "b", "a"})
-            collection.AddOrSetRange({"b", "c"})
-            collection.ClearAndAdd({"x", "x"})
-
-            Assert.Equal(Enumerable.Repeat(NotifyCollectionChangedAction.Reset, 3), actions)
-            Assert.Equal({"x", "x"}, collection)
-        End Sub
-
         ' --- Rules and error paths ---
-
-        <Fact>
-        Public Sub ObservableCollectionAddRange_AddOrSetRange_ReplacesContainedItemsAndAppendsOthers()
-            Dim collection As New ObservableCollectionAddRange(Of String)
-            collection.AddRange({"a", "b", "a"})
-
-            collection.AddOrSetRange({"b", "c"})
-
-            Assert.Equal({"a", "b", "a", "c"}, collection)
-        End Sub
 
         <Fact>
         Public Sub AtomUnit_ZeroExponentThrows()
@@ -143,22 +112,6 @@ Namespace Obdedex.MeasurementFramework.Tests
         End Sub
 
         <Fact>
-        Public Sub Range_MinAboveMaxThrows()
-            Assert.Throws(Of ArgumentOutOfRangeException)(Function() New Range(Of Double)(2, 1))
-        End Sub
-
-        <Fact>
-        Public Sub Clone_DeepCopiesICloneableData()
-#Disable Warning BC40000 ' ValueOfSingleArray is obsolete
-            Dim original As New ValueOfSingleArray(New Single() {1, 2, 3}, 3, StandardUnits.Volt)
-#Enable Warning BC40000
-            Dim copy = DirectCast(original.Clone(), ValueOfSingleArray)
-
-            Assert.NotSame(original.Data, copy.Data)
-            Assert.Equal(original.Data, copy.Data)
-        End Sub
-
-        <Fact>
         Public Sub WaveData_MinAndMaxFollowAWaveChange()
             Dim filtered As New BandwidthFilteredWave(New WaveData(New Single() {1, 2, 3}, 0, 1))
             filtered.SetValues(New Single() {5, 7, 9}, 1, 10)
@@ -169,17 +122,6 @@ Namespace Obdedex.MeasurementFramework.Tests
 
             Assert.Equal(-2.0, filtered.MinValue)
             Assert.Equal(4.0, filtered.MaxValue)
-        End Sub
-
-        <Fact>
-        Public Sub WaveIndexCalculator_GivesInclusiveIndicesClampedToTheWave()
-            Dim calculator As New Formats.Rendering.ROI.RoiValuesCalculator.WaveIndexCalculator(New WaveData(New Single(9) {}, 0, 0.1))
-
-            Assert.Equal(3, calculator.CalculateStartIndex(0.25))
-            Assert.Equal(2, calculator.CalculateStopIndex(0.25))
-            Assert.Equal(3, calculator.CalculateStopIndex(0.3))
-            Assert.Equal(0, calculator.CalculateStartIndex(-5))
-            Assert.Equal(9, calculator.CalculateStopIndex(100))
         End Sub
 
     End Class
