@@ -19,13 +19,6 @@ Namespace Obdedex.MeasurementFramework.Common
         Private Const IndexerPropertyName As String = "Item[]"
 
         ''' <summary>
-        ''' Creates an empty collection. Also used by the DataContractSerializer.
-        ''' </summary>
-        Public Sub New()
-            MyBase.New()
-        End Sub
-
-        ''' <summary>
         ''' Adds all items through AddRangeItem and raises one Reset afterwards.
         ''' </summary>
         ''' <param name="items">The items to add.</param>

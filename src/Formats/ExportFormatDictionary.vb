@@ -10,9 +10,6 @@ Namespace Obdedex.MeasurementFramework.Formats
     Public Class ExportFormatDictionary
         Inherits FormatDictionary
 
-        Public Sub New()
-        End Sub
-
         ''' <summary>
         ''' A stored format is returned as it is. Otherwise the result's standard format, a new
         ''' instance per call, set to the fixed scale when it is a format with a unit.

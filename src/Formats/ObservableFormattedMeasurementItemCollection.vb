@@ -6,10 +6,6 @@ Namespace Obdedex.MeasurementFramework.Formats
     Public Class ObservableFormattedMeasurementItemCollection
         Inherits Common.ObservableCollectionAddRange(Of FormattedMeasurementItemForStringRepresentation)
 
-        Public Sub New()
-            MyBase.New()
-        End Sub
-
         Protected Overrides Sub Dispose(disposing As Boolean)
             If disposing Then
                 For Each formattedItem In Me.Items

@@ -49,16 +49,10 @@ Namespace Obdedex.MeasurementFramework.Formats
         End Sub
 
         ''' <summary>
-        ''' Stretches the rectangle from the start point to the mouse. A drag whose button was
-        ''' released unseen (outside the window) ends without a zoom.
+        ''' Stretches the rectangle from the start point to the mouse.
         ''' </summary>
         Public Sub MouseMove(e As MouseEventArgs, p As Point)
             If Not _isDragging Then Return
-
-            If e.LeftButton <> MouseButtonState.Pressed Then
-                EndDrag()
-                Return
-            End If
 
             SetRectangle(p)
             _zoomRectangleVisibility = Visibility.Visible

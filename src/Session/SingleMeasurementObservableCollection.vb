@@ -99,28 +99,16 @@ Namespace Obdedex.MeasurementFramework.Session
         End Sub
 
         Private Sub Attach(ByVal measurement As SingleMeasurement)
-            If measurement Is Nothing Then
-                Return
-            End If
             measurement.Parent = Me._parent
-            If measurement.MeasurementItemCollection IsNot Nothing Then
-                ' Removed first, so a measurement attached twice forwards each change only once.
-                RemoveHandler measurement.MeasurementItemCollection.AnyPropertyInAnyMeasurementItemResultChanged, AddressOf Me.OnResultInAnyMeasurementItemChanged
-                AddHandler measurement.MeasurementItemCollection.AnyPropertyInAnyMeasurementItemResultChanged, AddressOf Me.OnResultInAnyMeasurementItemChanged
-            End If
+            ' Removed first: the deserializer's Add attaches each measurement before OnDeserialized
+            ' attaches it again, and each change is forwarded only once.
+            RemoveHandler measurement.MeasurementItemCollection.AnyPropertyInAnyMeasurementItemResultChanged, AddressOf Me.OnResultInAnyMeasurementItemChanged
+            AddHandler measurement.MeasurementItemCollection.AnyPropertyInAnyMeasurementItemResultChanged, AddressOf Me.OnResultInAnyMeasurementItemChanged
         End Sub
 
         Private Sub Detach(ByVal measurement As SingleMeasurement)
-            If measurement Is Nothing Then
-                Return
-            End If
-            ' A measurement that another collection has taken over keeps that parent.
-            If measurement.Parent Is Me._parent Then
-                measurement.Parent = Nothing
-            End If
-            If measurement.MeasurementItemCollection IsNot Nothing Then
-                RemoveHandler measurement.MeasurementItemCollection.AnyPropertyInAnyMeasurementItemResultChanged, AddressOf Me.OnResultInAnyMeasurementItemChanged
-            End If
+            measurement.Parent = Nothing
+            RemoveHandler measurement.MeasurementItemCollection.AnyPropertyInAnyMeasurementItemResultChanged, AddressOf Me.OnResultInAnyMeasurementItemChanged
         End Sub
 
         Private Sub OnResultInAnyMeasurementItemChanged(ByVal sender As Object, ByVal e As EventArgs)

@@ -70,12 +70,7 @@ Namespace Obdedex.MeasurementFramework.Types
         ''' overflow, which integer multiplication would under the overflow checks.
         ''' </summary>
         Public Overrides Function GetHashCode() As Integer
-            Return HashOf(Me._itemType) Xor (HashOf(Me._sensorType) << 11) Xor (HashOf(Me._deviceType) << 22)
-        End Function
-
-        Private Shared Function HashOf(ByVal part As AbstractType) As Integer
-            If part Is Nothing Then Return 0
-            Return part.GetHashCode()
+            Return Me._itemType.GetHashCode() Xor (Me._sensorType.GetHashCode() << 11) Xor (Me._deviceType.GetHashCode() << 22)
         End Function
 
     End Class

@@ -31,12 +31,6 @@ Namespace Obdedex.MeasurementFramework.Util
             Me._priority = priority
         End Sub
 
-        Public Overrides ReadOnly Property MaximumConcurrencyLevel As Integer
-            Get
-                Return Me._maximumConcurrencyLevel
-            End Get
-        End Property
-
         Protected Overrides Function GetScheduledTasks() As IEnumerable(Of Task)
             Return Me._tasks.ToArray()
         End Function

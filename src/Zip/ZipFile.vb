@@ -17,7 +17,6 @@ Namespace Obdedex.MeasurementFramework.Zip
         Private ReadOnly _stream As Stream
         Private ReadOnly _archive As ZipArchive
         Private ReadOnly _isNewArchive As Boolean
-        Private _isDisposed As Boolean
 
         ''' <summary>
         ''' Starts a new, empty archive that is written into <paramref name="output"/>. The output
@@ -54,16 +53,10 @@ Namespace Obdedex.MeasurementFramework.Zip
 
         ''' <summary>
         ''' True when the stream starts with a zip signature: a local file header ("PK" 3 4) or the
-        ''' end record of an empty archive ("PK" 5 6). Streams shorter than 4 bytes give False. A
-        ''' seekable stream is read from its start and left at the position it had.
+        ''' end record of an empty archive ("PK" 5 6). Streams shorter than 4 bytes give False. The
+        ''' stream is read from its current position.
         ''' </summary>
         Public Shared Function IsZipFile(ByVal s As Stream) As Boolean
-            Dim oldPosition As Long = 0
-            If s.CanSeek Then
-                oldPosition = s.Position
-                s.Position = 0
-            End If
-
             Dim signature(3) As Byte
             Dim count As Integer = 0
             Dim read As Integer
@@ -71,10 +64,6 @@ Namespace Obdedex.MeasurementFramework.Zip
                 read = s.Read(signature, count, signature.Length - count)
                 count += read
             Loop While read > 0 AndAlso count < signature.Length
-
-            If s.CanSeek Then
-                s.Position = oldPosition
-            End If
 
             Return count = signature.Length AndAlso
                    signature(0) = AscW("P"c) AndAlso signature(1) = AscW("K"c) AndAlso
@@ -119,11 +108,6 @@ Namespace Obdedex.MeasurementFramework.Zip
         ''' the output. The output stays open.
         ''' </summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            If Me._isDisposed Then
-                Return
-            End If
-            Me._isDisposed = True
-
             Me._archive.Dispose()
             If Me._isNewArchive AndAlso Not String.IsNullOrEmpty(Me.Comment) Then
                 Me.WriteComment()
