@@ -129,7 +129,8 @@ Namespace Obdedex.MeasurementFramework.Profiles
         ''' </remarks>
         Private Shared Function GetProfileItems(measurementItemCollection As MeasurementItemCollection, profile As ViewingProfile) As MeasurementItemCollection
             With New ItemProfileMapper(measurementItemCollection, profile)
-                ' The result is read before the mapper is disposed.
+                ' The items are copied into a collection of their own before the mapper is
+                ' disposed, since disposing it detaches the handlers of its own collection.
                 GetProfileItems = New MeasurementItemCollection
                 GetProfileItems.AddRange(.ItemsFriend)
                 .Dispose()

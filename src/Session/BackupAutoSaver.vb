@@ -109,15 +109,15 @@ Namespace Obdedex.MeasurementFramework.Session
     Private Shared Function ConvertToMeasurementsList(sessions As List(Of MeasurementSession)) _
       As IEnumerable(Of SingleMeasurement)
       Dim result As New List(Of SingleMeasurement)()
-      For Each s As MeasurementSession In sessions
-        result.AddRange(s.Measurements.Items)
+      For Each session As MeasurementSession In sessions
+        result.AddRange(session.Measurements.Items)
       Next
       Return result
     End Function
 
     Private Sub AddToBackup()
-      For Each s As MeasurementSession In _oldMeasurements.Keys
-        _measurementFileNames.Add(s.Measurements.Items)
+      For Each session As MeasurementSession In _oldMeasurements.Keys
+        _measurementFileNames.Add(session.Measurements.Items)
       Next
     End Sub
 
@@ -126,8 +126,8 @@ Namespace Obdedex.MeasurementFramework.Session
     ''' </summary>
     Public Sub DeleteOldMeasurements()
       If _oldMeasurements IsNot Nothing Then
-        For Each kvp In _oldMeasurements
-          DeleteMeasurementFromDisk(kvp.Value)
+        For Each session As KeyValuePair(Of MeasurementSession, String) In _oldMeasurements
+          DeleteMeasurementFromDisk(session.Value)
         Next
 
         _oldMeasurements.Clear()
@@ -135,12 +135,12 @@ Namespace Obdedex.MeasurementFramework.Session
     End Sub
 
     Private Sub AppendToSession(sessions As Dictionary(Of MeasurementSession, String))
-      For Each kvp In sessions
-        _session.Measurements.Items.AddRange(kvp.Key.Measurements.Items)
+      For Each session As KeyValuePair(Of MeasurementSession, String) In sessions
+        _session.Measurements.Items.AddRange(session.Key.Measurements.Items)
 
         ' Each backup file holds a single measurement, so the first item is the one that file
         ' belongs to.
-        _measurementFileNames.SetFileName(kvp.Key.Measurements.Items.First(), kvp.Value)
+        _measurementFileNames.SetFileName(session.Key.Measurements.Items.First(), session.Value)
       Next
     End Sub
 

@@ -15,8 +15,8 @@ Namespace Obdedex.MeasurementFramework.Session
     ''' time.
     ''' </summary>
     Public Shared Sub BuildHierarchicalIndices(session As MeasurementCollection)
-      For Each m As SingleMeasurement In session.Items
-        BuildAndAddIndex(session.Items, m)
+      For Each measurement As SingleMeasurement In session.Items
+        BuildAndAddIndex(session.Items, measurement)
       Next
     End Sub
 

@@ -36,7 +36,7 @@ Namespace Obdedex.MeasurementFramework.Values
 
         Public Overrides Function Clone() As ValueBase
             Dim clonedData As T
-            ' For a reference-type T, Data must not be Nothing at this point.
+            ' ICloneable data is copied deeply; other data, and Nothing, are taken over as they are.
             If TypeOf Data Is ICloneable Then
                 clonedData = CType(DirectCast(Data, ICloneable).Clone, T)
             Else

@@ -61,7 +61,7 @@ Namespace Obdedex.MeasurementFramework.Obdedex.MeasurementFramework.Formats
         ''' one for a compound unit containing it. Values matching none are returned unchanged.
         ''' </summary>
         Public Function ConvertToDisplayUnit(inputValue As Values.ValueOfDouble) As Values.ValueOfDouble
-            ' Reference comparison against the shared Empty instance.
+            ' Compared by Equals with the shared Empty conversion unit.
             If Not _format.DisplayUnit.Equals(Units.StandardConversionUnits.Empty) Then
                 Return _format.DisplayUnit.ConvertValue(inputValue)
             End If
