@@ -88,6 +88,7 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal({0.0, 10.0, 0.0, 10.0}, {view.MinTime, view.MaxTime, view.MinValue, view.MaxValue})
             Assert.Equal(1.0, view.ZoomFactorValue)
             Assert.Equal(3, changes)
+            Assert.False(view.Equals(Nothing))
 
             Assert.Throws(Of ArgumentException)(Sub() view.ZoomCentered(0, 1))
         End Sub
@@ -96,6 +97,9 @@ Namespace Obdedex.MeasurementFramework.Tests
         Public Sub ViewGroupData_ShowsNegativeValuesOnlyWhenAskedTo()
             Dim view As New ViewGroupData(0, 1, -5, 10)
             Assert.Equal(0.0, view.MinValue)
+            Dim copy = DirectCast(view.Clone(), ViewGroupData)
+            copy.HandleNegativeValuesToo = True
+            Assert.Equal(-5.0, copy.MinValue)
 
             view.HandleNegativeValuesToo = True
             Assert.Equal(-5.0, view.MinValue)

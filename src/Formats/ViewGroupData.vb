@@ -44,7 +44,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' Built from _entireOriginalView by CreateOriginalView. Views created that way have no
         ''' original view of their own, so their value setters do not clamp.
         ''' </summary>
-        Private ReadOnly _entireOriginalView As ViewGroupData
+        Private _entireOriginalView As ViewGroupData
 
         Private _zoomFactorTime As Double = 1
         Private _zoomFactorValue As Double = 1
@@ -369,7 +369,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         End Sub
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            If obj.GetType() IsNot Me.GetType() Then
+            If obj Is Nothing OrElse obj.GetType() IsNot Me.GetType() Then
                 Return False
             End If
 
@@ -596,12 +596,14 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' </summary>
         Public Function Clone() As Object Implements ICloneable.Clone
             ' The initializer runs after the constructor, so the bounds are copied unclamped
-            ' before _originalView is attached. The original view reference is shared, not copied.
-            ' _entireOriginalView and event subscriptions are not carried over.
+            ' before _originalView is attached. The original view references are shared, not
+            ' copied, so a clone can recreate its original view. Event subscriptions are not
+            ' carried over.
             Dim result As New ViewGroupData(Me.MinTime, Me.MaxTime, Me.MinValue, Me.MaxValue, True) With {
                 ._zoomFactorTime = Me.ZoomFactorTime,
                 ._zoomFactorValue = Me.ZoomFactorValue,
-                ._originalView = Me._originalView
+                ._originalView = Me._originalView,
+                ._entireOriginalView = Me._entireOriginalView
             }
 
             Return result
