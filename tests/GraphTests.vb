@@ -177,6 +177,7 @@ Namespace Obdedex.MeasurementFramework.Tests
 
             Dim lists = New WaveRenderDataLoop(data, renderer).Render(New RenderIndices(0, 6, 1))
             Assert.Equal({"0,50 100,-50", "200,-50 300,50 400,-50", "500,-50 600,50"}, lists.Select(Function(l) Points(l)))
+            Assert.Equal(lists.GetHashCode(), New WaveRenderDataLoop(data, renderer).Render(New RenderIndices(0, 6, 1)).GetHashCode())
 
             ' With a step the last index is still taken, and a lone visible point is kept.
             Dim stepped = New WaveRenderDataLoop(data, renderer).Render(New RenderIndices(0, 6, 4))

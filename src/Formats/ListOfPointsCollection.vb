@@ -39,7 +39,7 @@ Public Class ListOfPointsCollection
         If Not Count = 0 AndAlso Me.First IsNot Nothing AndAlso Me.Last IsNot Nothing Then
             Return Me.Count.GetHashCode Xor
                    Me.First.Count.GetHashCode Xor
-                   Me.Last.GetHashCode
+                   Me.Last.Count.GetHashCode
         Else
             Return Me.Count.GetHashCode
         End If
