@@ -89,10 +89,9 @@ Namespace Obdedex.MeasurementFramework.Formats
                     Exit Property
                 End If
 
-                OnGraphChanged(_graph, value)
-
                 ' Some Path objects have null, others System.Windows.Media.Geometry.Empty - bug - we toke this into consideration in the following lines of code
                 If NewGraphIsDifferent(value) Then
+                    OnGraphChanged(_graph, value)
                     _graph = value
                     OnPropertyChanged(New PropertyChangedEventArgs(PropertyNameGraph))
                 End If
