@@ -161,8 +161,9 @@ Friend Class ZoomAdorner
             ' is in a visual tree.
             Throw New NotSupportedException("No Adorner Layer is available.")
         Else
-            ' The Parent check keeps the adorner from being added to the layer twice.
-            If Parent Is Nothing Then
+            ' The layer is the adorner's visual parent, not its logical Parent, so VisualParent
+            ' keeps the adorner from being added to the layer twice.
+            If VisualParent Is Nothing Then
                 Call layer.Add(Me)
                 _isAttachedToAdornerLayer = True
             End If
