@@ -178,12 +178,12 @@ Namespace Obdedex.MeasurementFramework.Formats.Rendering.ROI.RoiValuesCalculator
         End Function
 
         ''' <summary>
-        ''' The window counts as having values when its values are set and it has a nonzero extent
-        ''' in time or in value. For example, start 2.0 and end 2.0 with min 0.5 and max 0.8 still
-        ''' count.
+        ''' The window counts as having values when it exists, its values are set and it has a
+        ''' nonzero extent in time or in value. For example, start 2.0 and end 2.0 with min 0.5 and
+        ''' max 0.8 still count.
         ''' </summary>
         Private Function RoiWindowHasValues() As Boolean
-            Return _roiWindow.ValuesAreSet _
+            Return _roiWindow IsNot Nothing AndAlso _roiWindow.ValuesAreSet _
                 AndAlso (_roiWindow.EndTime <> _roiWindow.StartTime _
                 OrElse _roiWindow.NormalizedMaxValue <> _roiWindow.NormalizedMinValue)
         End Function
