@@ -538,17 +538,20 @@ Namespace Obdedex.MeasurementFramework.Formats
 
         ''' <summary>
         ''' The two points are passed to the ROI logic as two successive clicks, Item1 first and
-        ''' then Item2. IsEnabled must be True, since _adorner is Nothing otherwise.
+        ''' then Item2. Nothing happens unless IsEnabled is True, since _adorner is Nothing
+        ''' otherwise.
         ''' </summary>
         Private Sub OnSetRoi(tuple As Tuple(Of Point, Point))
+            If _adorner Is Nothing Then Return
             _adorner.RoiLogic.MouseClick(tuple.Item1)
             _adorner.RoiLogic.MouseClick(tuple.Item2)
         End Sub
 
         ''' <summary>
-        ''' The same precondition applies: this is only valid while an adorner is attached.
+        ''' The same applies: this does nothing unless an adorner is attached.
         ''' </summary>
         Private Sub OnClearRoi()
+            If _adorner Is Nothing Then Return
             _adorner.RoiLogic.ClearRoi()
         End Sub
 
