@@ -59,9 +59,8 @@ Namespace Obdedex.MeasurementFramework.Converters
         End Function
 
         Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-            ' ConvertBack applies the forward conversion to the incoming value, so any value that
-            ' is not a MeasurementItem comes back as an empty string.
-            Return Convert(value, targetType, parameter, culture)
+            ' One-way converter: the edited text cannot be turned back into a measurement item.
+            Throw New NotSupportedException()
         End Function
     End Class
 End Namespace

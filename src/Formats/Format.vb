@@ -93,8 +93,8 @@ Namespace Obdedex.MeasurementFramework.Formats
         End Function
 
         ''' <summary>
-        ''' Builds a frozen geometry of one open, unfilled polyline per point list, so it can be
-        ''' built on a pool thread and used on the UI thread.
+        ''' Builds a frozen geometry of one open polyline per point list, so it can be built on a
+        ''' pool thread and used on the UI thread.
         ''' </summary>
         Public Overridable Function BuildPathGeometry(pathFigure As ListOfPointsCollection) As Geometry
             Return FormatForValueOfWave.BuildStreamGeometry(pathFigure)

@@ -211,8 +211,9 @@ Public Class FormatForValueOfWave
     End Function
 
     ''' <summary>
-    ''' Null or empty input gives an empty geometry. Each point list becomes one open, unfilled
-    ''' figure. A single-point list starts a figure with no segment.
+    ''' Null or empty input gives an empty geometry. Each point list becomes one open, filled
+    ''' figure, so a path fill brush paints it. A single-point list starts a figure with no
+    ''' segment.
     ''' </summary>
     Friend Shared Function BuildStreamGeometry(ByVal pathFigures As ListOfPointsCollection) As StreamGeometry
         Dim geometry = New StreamGeometry()
@@ -221,7 +222,7 @@ Public Class FormatForValueOfWave
             If pathFigures IsNot Nothing AndAlso pathFigures.Count > 0 Then
                 For Each pathFigure As Collection(Of Point) In pathFigures
                     If pathFigure.Count > 0 Then
-                        ctx.BeginFigure(pathFigure.First(), False, False)
+                        ctx.BeginFigure(pathFigure.First(), True, False)
                         If pathFigure.Count > 1 Then ctx.PolyLineTo(pathFigure.Skip(1).ToList(), True, True)
                     End If
                 Next

@@ -89,7 +89,8 @@ Public Class DipNormalizer
     ''' <returns>The time in seconds.</returns>
     Public Function GetTimePoint(deviceIndependentPixel As Double, actualWidth As Double) As Double
         Dim timeFactor As Double = CalculateTimeFactor(actualWidth)
-        Dim distanceFromMinimum As Double = deviceIndependentPixel / timeFactor
+        ' A zero factor (no time extent) maps every pixel to MinTime.
+        Dim distanceFromMinimum As Double = If(timeFactor = 0, 0, deviceIndependentPixel / timeFactor)
         ' With MinTime 10, MaxTime 20 and width 500, the factor is 50 px/s. Pixel 125 then gives
         ' 2.5 + 10 = 12.5 s.
         Return distanceFromMinimum + _globalViewPortData.MinTime
