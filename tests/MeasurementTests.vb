@@ -216,6 +216,16 @@ Namespace Obdedex.MeasurementFramework.Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub DeviceInformation_EmptyReadsBackThroughItsBaseType()
+            Dim serializer As New Runtime.Serialization.DataContractSerializer(GetType(DeviceConcreteInformation), {GetType(DeviceConcreteInformationEmpty)})
+            Using stream As New IO.MemoryStream()
+                serializer.WriteObject(stream, DeviceConcreteInformation.Empty())
+                stream.Position = 0
+                Assert.Equal(DeviceConcreteInformation.Empty(), serializer.ReadObject(stream))
+            End Using
+        End Sub
+
         ''' <summary>
         ''' A device driving the protected error hooks of <see cref="MeasurementDevice"/>.
         ''' </summary>

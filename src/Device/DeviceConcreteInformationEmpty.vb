@@ -4,7 +4,7 @@ Namespace Obdedex.MeasurementFramework.Device
     ''' <summary>
     ''' Represents an empty concrete device information
     ''' </summary>
-    <DataContract(Name:="DeviceConcreteInformation", Namespace:="http://ns.obdedex.de/MMF/")>
+    <DataContract(Name:="DeviceConcreteInformationEmpty", Namespace:="http://ns.obdedex.de/MMF/")>
     Public Class DeviceConcreteInformationEmpty
         Inherits DeviceConcreteInformation
 
