@@ -80,8 +80,11 @@ Namespace Obdedex.MeasurementFramework.Measurement
         Private Shared Sub ReleaseOldDispatcher()
             If _uiDispatcher Is Nothing Then Exit Sub
             ' The old dispatcher is shut down asynchronously at Background priority, so work
-            ' already queued at higher priority still runs.
-            _uiDispatcher.BeginInvokeShutdown(DispatcherPriority.Background)
+            ' already queued at higher priority still runs. The application's dispatcher and the
+            ' calling thread's own are kept running, because the next read hands them back.
+            If Application.Current Is Nothing AndAlso Not _uiDispatcher.CheckAccess() Then
+                _uiDispatcher.BeginInvokeShutdown(DispatcherPriority.Background)
+            End If
             _uiDispatcher = Nothing
         End Sub
 
