@@ -171,7 +171,8 @@ Public Class MeasurementItem
 		If (measurementItem1 Is Nothing) Then Throw New ArgumentNullException("measurementItem1")
 		If (measurementItem2 Is Nothing) Then Throw New ArgumentNullException("measurementItem2")
 
-		If (IdentifierTriplesAreEqual(measurementItem1, measurementItem2)) Then
+		If (IdentifierTriplesAreEqual(measurementItem1, measurementItem2) AndAlso
+			Object.Equals(measurementItem1._measurementDevice, measurementItem2._measurementDevice)) Then
 			Return True
 		Else
 			Return False
