@@ -334,6 +334,8 @@ Public Class SingleMeasurement
     Private Sub RemoveEventHandler()
         If (_parent IsNot Nothing) Then
             RemoveHandler _parent.CollectionChanged, _parentCollectionChanged
+        End If
+        If (_measurementItemCollectionInternal IsNot Nothing) Then
             RemoveHandler _measurementItemCollectionInternal.CollectionChanged, _measurementItemCollectionChanged
         End If
     End Sub
