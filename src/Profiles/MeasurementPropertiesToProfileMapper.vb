@@ -107,10 +107,10 @@ Namespace Obdedex.MeasurementFramework.Profiles
 
             Private Overloads Function EqualsTupel(other As ModeSensorsTupel) As Boolean Implements IEquatable(Of ModeSensorsTupel).Equals
                 Dim sameMode As Boolean = other.SensorMode = SensorMode
-                ' Equal counts plus containment: {A, A, B} also equals {A, B, B}.
+                ' Equal counts per sensor: {A, B} equals {B, A}, but {A, A, B} differs from {A, B, B}.
                 If sameMode AndAlso other.SensorList.Count = SensorList.Count Then
                     For Each sensor As SensorType In other.SensorList
-                        If Not SensorList.Contains(sensor) Then Return False
+                        If SensorList.Where(Function(s) Object.Equals(s, sensor)).Count() <> other.SensorList.Where(Function(s) Object.Equals(s, sensor)).Count() Then Return False
                     Next
 
                     Return True
