@@ -14,7 +14,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
         Inherits ObservedMeasurementItemCollectionFilter
 
         ''' <summary>
-        ''' Must be set by FilterInclude before UpdateCollection runs.
+        ''' Set by FilterInclude; while it is Nothing, UpdateCollection leaves the filtered list as it is.
         ''' </summary>
         Private _includesViewingProfile As ObservableCollection(Of AbstractType)
 
@@ -42,6 +42,8 @@ Namespace Obdedex.MeasurementFramework.Measurement
         End Function
 
         Protected Overrides Sub UpdateCollection(sender As Object, e As NotifyCollectionChangedEventArgs)
+            ' Until FilterInclude sets the include list, a change of the source has nothing to filter.
+            If _includesViewingProfile Is Nothing Then Return
             ' The lock keeps concurrent change notifications from interleaving their rebuilds of
             ' the filtered list.
             SyncLock LockObject

@@ -55,6 +55,8 @@ Namespace Obdedex.MeasurementFramework.Measurement
         ''' abstract-type filter, this runs without a lock.
         ''' </summary>
         Protected Overrides Sub UpdateCollection(sender As Object, e As NotifyCollectionChangedEventArgs)
+            ' Until FilterInclude sets the include list, a change of the source has nothing to filter.
+            If _includes Is Nothing Then Return
             Dim filtered As New Collection(Of MeasurementItem)
 
             For Each id As MeasurementItemIdentifierTriple In _includes

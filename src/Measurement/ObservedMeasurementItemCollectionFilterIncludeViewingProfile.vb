@@ -57,6 +57,9 @@ Namespace Obdedex.MeasurementFramework.Measurement
         ''' </summary>
         Protected Overrides Sub UpdateCollection(sender As Object, e As NotifyCollectionChangedEventArgs)
 
+            ' Until FilterInclude sets the profile, a change of the source has nothing to filter.
+            If _includesViewingProfile Is Nothing Then Return
+
             Dim filtered = MeasurementItems _
                  .Items _
                  .Where(Function(item As MeasurementItem)
