@@ -62,6 +62,8 @@ Namespace Obdedex.MeasurementFramework.Profiles
         End Property
 
         Private Sub SetProfileMeasurementItemsAndRaiseUpdateNotifications(value As MeasurementItemCollection)
+            ' The replaced collection is disposed, so its items drop their handlers on it.
+            If _profileMeasurementItems IsNot Nothing Then _profileMeasurementItems.Dispose()
             _profileMeasurementItems = value
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ProfileMeasurementItems"))
         End Sub
