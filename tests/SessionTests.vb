@@ -222,6 +222,18 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.False(SessionLoader.IsSessionFile(_fileSystem, otherZip))
             Assert.False(SessionLoader.IsSessionFile(_fileSystem, text))
             Assert.Throws(Of SessionLoaderException)(Function() SessionLoader.IsSessionFile(_fileSystem, TempFile("missing.zip")))
+
+            ' A measurement type of the host is read back only once it is registered as known type.
+            Dim hostXml = TempFile("host.xml")
+            Using session As New MeasurementSession()
+                session.Measurements.Items.Add(New HostMeasurement())
+                Call New SessionSaver().SaveAsXml(_fileSystem, session, hostXml)
+            End Using
+            Assert.Throws(Of AggregateException)(Function() MeasurementSession.Open(_fileSystem, hostXml))
+            KnownTypesLocator.AddKnownType(GetType(HostMeasurement))
+            Using loaded = MeasurementSession.Open(_fileSystem, hostXml)
+                Assert.IsType(Of HostMeasurement)(loaded.Measurements.Items.Single())
+            End Using
         End Sub
 
         <Fact>
@@ -285,6 +297,14 @@ Namespace Obdedex.MeasurementFramework.Tests
             End Try
         End Sub
 
+    End Class
+
+    ''' <summary>
+    ''' A measurement type of a host application.
+    ''' </summary>
+    <System.Runtime.Serialization.DataContract(Name:="HostMeasurement", [Namespace]:="http://ns.example/Tests/")>
+    Public Class HostMeasurement
+        Inherits SingleMeasurement
     End Class
 
 End Namespace

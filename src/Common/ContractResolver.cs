@@ -172,9 +172,11 @@ namespace Obdedex.MeasurementFramework.Common {
 		/// </summary>
 		/// <param name="typeName">FullName of a type that cannot be serialized by Obdedex.MeasurementFramework</param>
 		/// <param name="typeNamespace">FullName of the assembly that contains TypeName</param>
-		/// <returns>Returns the type where typeName points to.</returns>
+		/// <returns>Returns the known type where typeName points to; null for a type not registered in KnownTypesLocator.</returns>
 		private static Type ResolveCommonName(string typeName, string typeNamespace) {
-			var returnValue = Type.GetType(Decode(typeName) + "," + typeNamespace);
+			// Only registered known types are resolved, matched by the name and namespace written for them.
+			var returnValue = Session.KnownTypesLocator.KnownTypes.FirstOrDefault(t =>
+				string.CompareOrdinal(t.FullName, Decode(typeName)) == 0 && string.CompareOrdinal(GenerateCommonNameSpace(t), typeNamespace) == 0);
 			return returnValue;
 		}
 

@@ -168,7 +168,8 @@ Namespace Obdedex.MeasurementFramework.Common
 
         Private Shared Function ResolveCommonName(ByVal typeName As String, ByVal typeNamespace As String) As Type
 
-            Return Type.GetType(Decode(typeName) & "," & typeNamespace)
+            ' Only registered known types are resolved, matched by the name and namespace written for them.
+            Return Session.KnownTypesLocator.KnownTypes.FirstOrDefault(Function(t) t.FullName = Decode(typeName) AndAlso GenerateCommonNameSpace(t) = typeNamespace)
 
         End Function
 
