@@ -279,6 +279,10 @@ Namespace Obdedex.MeasurementFramework.Tests
                     Assert.True(saved.Wait(TimeSpan.FromSeconds(60)))
                     Assert.True(File.Exists(backupFile))
                     Assert.Equal(saver.BackupDirectory, Path.GetDirectoryName(backupFile))
+
+                    ' Replacing a measurement by itself keeps its backup.
+                    session.Measurements.Items(0) = measurement
+                    Assert.True(File.Exists(backupFile))
                 End Using
 
                 Using restoredSession As New MeasurementSession(), restorer As New BackupAutoSaver(_fileSystem, restoredSession)

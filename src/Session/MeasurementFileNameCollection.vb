@@ -99,20 +99,22 @@ Namespace Obdedex.MeasurementFramework.Session
         End Sub
 
         Public Sub Replace(oldItems As IEnumerable(Of Measurement.SingleMeasurement), newItems As IEnumerable(Of Measurement.SingleMeasurement))
-            ' Both sequences are enumerated more than once. If an item appears in both, its saved
-            ' file is deleted and its name is reset to "".
+            ' Both sequences are enumerated more than once. An item that appears in both keeps its
+            ' saved file and its name.
             If oldItems.Count <> newItems.Count Then
                 Throw New ArgumentException("OldItems and NewItems have to have same number of elements.")
             End If
             SyncLock _measurementsLock
-                Remove(oldItems)
+                Remove(oldItems.Except(newItems).ToList())
                 Add(newItems)
             End SyncLock
         End Sub
 
         Public Function ContainsFileName(fileName As String) As Boolean
             ' Uses the default ordinal, case-sensitive string comparison and scans every value.
-            Return _measurements.ContainsValue(fileName)
+            SyncLock _measurementsLock
+                Return _measurements.ContainsValue(fileName)
+            End SyncLock
         End Function
     End Class
 
