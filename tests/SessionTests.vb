@@ -257,6 +257,10 @@ Namespace Obdedex.MeasurementFramework.Tests
 
                 Assert.Equal({"0.1", "0.2", "1"}, indices(collection))
                 Assert.Equal(-1, removed.Index)
+
+                Dim clone = DirectCast(collection.Clone(), MeasurementCollection)
+                clone.Items.Insert(0, NewMeasurement())
+                Assert.Equal({"1", "1.1", "1.2", "2"}, indices(clone))
             End Using
         End Sub
 

@@ -144,11 +144,13 @@ Namespace Obdedex.MeasurementFramework.Session
         Public Shadows Function Clone() As Object Implements System.ICloneable.Clone
             ' Shallow copy: the new items collection has the clone as its parent but holds the
             ' same SingleMeasurement objects. MemberwiseClone also copies the event fields, so the
-            ' clone starts with the original's subscribers.
+            ' clone starts with the original's subscribers. The clone listens to its own items
+            ' collection from then on.
             Dim result As MeasurementCollection = DirectCast(Me.MemberwiseClone(), MeasurementCollection)
 
             result._items = New SingleMeasurementObservableCollection(result)
             result._items.AddRange(Me.Items)
+            result.AddEventHandler()
             Return result
         End Function
 
