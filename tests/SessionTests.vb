@@ -80,6 +80,8 @@ Namespace Obdedex.MeasurementFramework.Tests
         Public Sub SaveAsAndOpenGiveBackTheSession(largeFileSupport As Boolean)
             Dim fileName = TempFile("session.zip")
             Using session = CreateSession()
+                ' A string longer than the default string quota (8192).
+                session.Measurements.Items(1).MeasurementItemCollection.Add(New MeasurementItem(New ValueOfString(New String("x"c, 9000)), Triple(StandardItemTypes.ErrorMessage)))
                 session.SaveAs(_fileSystem, fileName)
 
                 Assert.False(session.SessionHasChanged)

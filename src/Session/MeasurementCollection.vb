@@ -125,9 +125,9 @@ Namespace Obdedex.MeasurementFramework.Session
             Dim serializer As DataContractSerializer
 
             AddKnownTypes()
-            ' A new XmlDictionaryReaderQuotas keeps the library defaults, so documents exceeding
-            ' those limits fail to read.
-            Using reader As XmlDictionaryReader = XmlDictionaryReader.CreateTextReader(stream, New XmlDictionaryReaderQuotas)
+            ' The writer sets no limits, so the reader takes the maximum quotas and reads every
+            ' document SerializeTo writes.
+            Using reader As XmlDictionaryReader = XmlDictionaryReader.CreateTextReader(stream, XmlDictionaryReaderQuotas.Max)
                 serializer = New DataContractSerializer(GetType(MeasurementCollection), KnownTypesLocator.KnownTypes, Integer.MaxValue, False, False, Nothing, New Common.ContractResolver)
                 ' verifyObjectName is True, so the root element must be the MeasurementCollection
                 ' contract in its namespace.
