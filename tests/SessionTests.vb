@@ -187,6 +187,25 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal(fileName, loaderException.Filename)
             Dim versionException = Assert.IsType(Of SessionLoaderException)(loaderException.InnerException)
             Assert.Equal(fileName, versionException.Filename)
+
+            ' Version 1.0 opens where the decimal separator is a comma.
+            Dim current = TempFile("current.zip")
+            Using session = CreateSession()
+                session.SaveAs(_fileSystem, current)
+            End Using
+            Using archive As New ZipArchive(File.Open(current, FileMode.Open), ZipArchiveMode.Update)
+                archive.GetEntry("Info").Delete()
+                Using writer As New StreamWriter(archive.CreateEntry("Info").Open())
+                    writer.Write("1.0" & vbTab & "MeasurementSessionVersion" & vbCrLf)
+                End Using
+            End Using
+            Dim previousCulture = Thread.CurrentThread.CurrentCulture
+            Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                MeasurementSession.Open(_fileSystem, current).Dispose()
+            Finally
+                Thread.CurrentThread.CurrentCulture = previousCulture
+            End Try
         End Sub
 
         <Fact>

@@ -335,11 +335,11 @@ Public Class SessionLoader
     End Function
 
     Private Shared Sub CheckMMFSessionVersion(fileName As String, reader As IO.StreamReader)
-        ' The first line holds the version as its first tab-separated token. An empty info entry
-        ' makes ReadLine return Nothing and fails here.
+        ' The first line holds the version as its first tab-separated token, read with the
+        ' invariant culture. An empty info entry makes ReadLine return Nothing and fails here.
         Dim versionEntry As String = reader.ReadLine()
         Dim versionToken() As String = versionEntry.Split(ControlChars.Tab)
-        Dim version As Double = CDbl(versionToken.First().Trim())
+        Dim version As Double = Double.Parse(versionToken.First().Trim(), CultureInfo.InvariantCulture)
         ' Versions up to 1.0 are accepted; 1.1 is rejected.
         If version > 1.0R Then
             ' there are future measurement framework versions with changes not supported by this version
