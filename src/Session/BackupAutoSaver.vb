@@ -128,6 +128,7 @@ Namespace Obdedex.MeasurementFramework.Session
       If _oldMeasurements IsNot Nothing Then
         For Each session As KeyValuePair(Of MeasurementSession, String) In _oldMeasurements
           DeleteMeasurementFromDisk(session.Value)
+          session.Key.Dispose()
         Next
 
         _oldMeasurements.Clear()

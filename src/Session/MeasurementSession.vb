@@ -20,7 +20,7 @@ Public Class MeasurementSession
     Private _disposedValue As Boolean
     Private _updatedAt As DateTime
     Private ReadOnly _saver As New SessionSaver
-    Private ReadOnly _measurements As New MeasurementCollection
+    Private ReadOnly _measurements As MeasurementCollection
 
     Public Property FileName As String
         Get

@@ -133,6 +133,12 @@ Namespace Obdedex.MeasurementFramework.Session
 
         Protected Sub New(serializationInfo As SerializationInfo, streamingContext As StreamingContext)
             MyBase.New(serializationInfo, streamingContext)
+            _filename = serializationInfo.GetString("Filename")
+        End Sub
+
+        Public Overrides Sub GetObjectData(info As SerializationInfo, context As StreamingContext)
+            MyBase.GetObjectData(info, context)
+            info.AddValue("Filename", _filename)
         End Sub
     End Class
 End Namespace

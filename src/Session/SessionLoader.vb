@@ -247,7 +247,13 @@ Public Class SessionLoader
         ' the real disk, not to the file system passed in.
         Dim tmpPath = CreateTempDirectory()
         Dim tmpFile = IO.Path.Combine(tmpPath, entry.FileName)
-        entry.Extract(tmpPath)
+        Try
+            entry.Extract(tmpPath)
+        Catch ex As Exception
+            ' The caller never gets the name, so the directory and a partial file go here.
+            IO.Directory.Delete(tmpPath, True)
+            Throw
+        End Try
         Return tmpFile
     End Function
 

@@ -92,7 +92,7 @@ Namespace Obdedex.MeasurementFramework.Session
                 For Each file As Tuple(Of String, String) In tmpFiles
                     Try
                         If fileSystem.File.Exists(file.Item2) Then
-                            IO.File.Delete(file.Item2)
+                            fileSystem.File.Delete(file.Item2)
                         End If
                     Catch ioe As System.IO.IOException
                         Log.Log(LogLevel.Warn, ioe, "Could not delete temporary measurement collection file: {0}", file.Item2)
