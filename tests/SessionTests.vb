@@ -80,6 +80,8 @@ Namespace Obdedex.MeasurementFramework.Tests
         Public Sub SaveAsAndOpenGiveBackTheSession(largeFileSupport As Boolean)
             Dim fileName = TempFile("session.zip")
             Using session = CreateSession()
+                ' A string longer than the default string quota (8192).
+                session.Measurements.Items(1).MeasurementItemCollection.Add(New MeasurementItem(New ValueOfString(New String("x"c, 9000)), Triple(StandardItemTypes.ErrorMessage)))
                 session.SaveAs(_fileSystem, fileName)
 
                 Assert.False(session.SessionHasChanged)
@@ -185,6 +187,25 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal(fileName, loaderException.Filename)
             Dim versionException = Assert.IsType(Of SessionLoaderException)(loaderException.InnerException)
             Assert.Equal(fileName, versionException.Filename)
+
+            ' Version 1.0 opens where the decimal separator is a comma.
+            Dim current = TempFile("current.zip")
+            Using session = CreateSession()
+                session.SaveAs(_fileSystem, current)
+            End Using
+            Using archive As New ZipArchive(File.Open(current, FileMode.Open), ZipArchiveMode.Update)
+                archive.GetEntry("Info").Delete()
+                Using writer As New StreamWriter(archive.CreateEntry("Info").Open())
+                    writer.Write("1.0" & vbTab & "MeasurementSessionVersion" & vbCrLf)
+                End Using
+            End Using
+            Dim previousCulture = Thread.CurrentThread.CurrentCulture
+            Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                MeasurementSession.Open(_fileSystem, current).Dispose()
+            Finally
+                Thread.CurrentThread.CurrentCulture = previousCulture
+            End Try
         End Sub
 
         <Fact>
@@ -222,6 +243,18 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.False(SessionLoader.IsSessionFile(_fileSystem, otherZip))
             Assert.False(SessionLoader.IsSessionFile(_fileSystem, text))
             Assert.Throws(Of SessionLoaderException)(Function() SessionLoader.IsSessionFile(_fileSystem, TempFile("missing.zip")))
+
+            ' A measurement type of the host is read back only once it is registered as known type.
+            Dim hostXml = TempFile("host.xml")
+            Using session As New MeasurementSession()
+                session.Measurements.Items.Add(New HostMeasurement())
+                Call New SessionSaver().SaveAsXml(_fileSystem, session, hostXml)
+            End Using
+            Assert.Throws(Of AggregateException)(Function() MeasurementSession.Open(_fileSystem, hostXml))
+            KnownTypesLocator.AddKnownType(GetType(HostMeasurement))
+            Using loaded = MeasurementSession.Open(_fileSystem, hostXml)
+                Assert.IsType(Of HostMeasurement)(loaded.Measurements.Items.Single())
+            End Using
         End Sub
 
         <Fact>
@@ -245,6 +278,10 @@ Namespace Obdedex.MeasurementFramework.Tests
 
                 Assert.Equal({"0.1", "0.2", "1"}, indices(collection))
                 Assert.Equal(-1, removed.Index)
+
+                Dim clone = DirectCast(collection.Clone(), MeasurementCollection)
+                clone.Items.Insert(0, NewMeasurement())
+                Assert.Equal({"1", "1.1", "1.2", "2"}, indices(clone))
             End Using
         End Sub
 
@@ -267,6 +304,10 @@ Namespace Obdedex.MeasurementFramework.Tests
                     Assert.True(saved.Wait(TimeSpan.FromSeconds(60)))
                     Assert.True(File.Exists(backupFile))
                     Assert.Equal(saver.BackupDirectory, Path.GetDirectoryName(backupFile))
+
+                    ' Replacing a measurement by itself keeps its backup.
+                    session.Measurements.Items(0) = measurement
+                    Assert.True(File.Exists(backupFile))
                 End Using
 
                 Using restoredSession As New MeasurementSession(), restorer As New BackupAutoSaver(_fileSystem, restoredSession)
@@ -285,6 +326,14 @@ Namespace Obdedex.MeasurementFramework.Tests
             End Try
         End Sub
 
+    End Class
+
+    ''' <summary>
+    ''' A measurement type of a host application.
+    ''' </summary>
+    <System.Runtime.Serialization.DataContract(Name:="HostMeasurement", [Namespace]:="http://ns.example/Tests/")>
+    Public Class HostMeasurement
+        Inherits SingleMeasurement
     End Class
 
 End Namespace

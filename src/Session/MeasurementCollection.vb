@@ -125,9 +125,9 @@ Namespace Obdedex.MeasurementFramework.Session
             Dim serializer As DataContractSerializer
 
             AddKnownTypes()
-            ' A new XmlDictionaryReaderQuotas keeps the library defaults, so documents exceeding
-            ' those limits fail to read.
-            Using reader As XmlDictionaryReader = XmlDictionaryReader.CreateTextReader(stream, New XmlDictionaryReaderQuotas)
+            ' The writer sets no limits, so the reader takes the maximum quotas and reads every
+            ' document SerializeTo writes.
+            Using reader As XmlDictionaryReader = XmlDictionaryReader.CreateTextReader(stream, XmlDictionaryReaderQuotas.Max)
                 serializer = New DataContractSerializer(GetType(MeasurementCollection), KnownTypesLocator.KnownTypes, Integer.MaxValue, False, False, Nothing, New Common.ContractResolver)
                 ' verifyObjectName is True, so the root element must be the MeasurementCollection
                 ' contract in its namespace.
@@ -144,11 +144,13 @@ Namespace Obdedex.MeasurementFramework.Session
         Public Shadows Function Clone() As Object Implements System.ICloneable.Clone
             ' Shallow copy: the new items collection has the clone as its parent but holds the
             ' same SingleMeasurement objects. MemberwiseClone also copies the event fields, so the
-            ' clone starts with the original's subscribers.
+            ' clone starts with the original's subscribers. The clone listens to its own items
+            ' collection from then on.
             Dim result As MeasurementCollection = DirectCast(Me.MemberwiseClone(), MeasurementCollection)
 
             result._items = New SingleMeasurementObservableCollection(result)
             result._items.AddRange(Me.Items)
+            result.AddEventHandler()
             Return result
         End Function
 
