@@ -106,6 +106,9 @@ Namespace Obdedex.MeasurementFramework.Tests
             Dim map As ReadOnlyItemTypesDictionary = ReadOnlyItemTypesDictionary.Create(source)
 
             Assert.Equal({StandardItemTypes.Dose}, map(StandardSensorTypes.DeviceInfo))
+            ' A set is a collection but no list.
+            Dim fromSet = ReadOnlyItemTypesDictionary.Create(New Dictionary(Of SensorType, ICollection(Of ItemType)) From {{StandardSensorTypes.DeviceInfo, New HashSet(Of ItemType) From {StandardItemTypes.Dose}}})
+            Assert.Equal({StandardItemTypes.Dose}, fromSet(StandardSensorTypes.DeviceInfo))
         End Sub
 
         <Fact>

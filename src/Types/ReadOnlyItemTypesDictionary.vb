@@ -16,7 +16,7 @@ Namespace Obdedex.MeasurementFramework.Types
         End Sub
 
         ''' <summary>
-        ''' Goes through the non-generic overload, so each value must be an IList(Of ItemType).
+        ''' Goes through the non-generic overload, so each value must be an IEnumerable(Of ItemType).
         ''' </summary>
         Public Shared Function Create(dictionary As ItemTypesDictionary) As ReadOnlyItemTypesDictionary
             Return Create(DirectCast(dictionary, IDictionary))
@@ -32,7 +32,7 @@ Namespace Obdedex.MeasurementFramework.Types
             While e.MoveNext()
                 Dim entry As DictionaryEntry = DirectCast(e.Current, DictionaryEntry)
                 ' Throws InvalidCastException when a key is not a SensorType or a value is not an
-                ' IList(Of ItemType).
+                ' IEnumerable(Of ItemType).
                 ToReadonlyAndAdd(DirectCast(entry.Key, SensorType), DirectCast(entry.Value, IEnumerable(Of ItemType)), temporaryDict)
             End While
 
@@ -55,9 +55,9 @@ Namespace Obdedex.MeasurementFramework.Types
         End Function
 
         Private Shared Sub ToReadonlyAndAdd(ByVal key As SensorType, value As IEnumerable(Of ItemType), ByVal dict As Dictionary(Of SensorType, ReadOnlyCollection(Of ItemType)))
-            ' ReadOnlyCollection wraps the given list, so later edits to that list show through. A
-            ' null value throws ArgumentNullException.
-            Dim itemsAsReadonly As ReadOnlyCollection(Of ItemType) = New ReadOnlyCollection(Of ItemType)(DirectCast(value, IList(Of ItemType)))
+            ' ReadOnlyCollection wraps a given list, so later edits to that list show through; other
+            ' collections are copied into a list. A null value throws ArgumentNullException.
+            Dim itemsAsReadonly As ReadOnlyCollection(Of ItemType) = New ReadOnlyCollection(Of ItemType)(If(TryCast(value, IList(Of ItemType)), value.ToList()))
             dict.Add(key, itemsAsReadonly)
         End Sub
 
