@@ -19,8 +19,9 @@ Namespace Obdedex.MeasurementFramework.Tests
         ' --- Jobs ---
 
         <Fact>
-        Public Sub Kilogram_SymbolIsKg()
+        Public Sub UnitSymbols_ShowThePrefixAndTheExponents()
             Assert.Equal("kg", StandardUnits.Kilogram.SymbolForPrefixAndUnit())
+            Assert.Equal("m/s²", New Unit(StandardUnits.Meter.ToUnitWithExponent(), StandardUnits.Second.ToUnitWithExponent(-2)).Symbol)
         End Sub
 
         <Fact>

@@ -193,10 +193,11 @@ Namespace Obdedex.MeasurementFramework.Units
         ''' <param name="unitWithExp">Unit with exponent</param>
         ''' <param name="s">The symbol to extend</param>
         Private Shared Sub AddExponent(unitWithExp As UnitWithExponent, s As StringBuilder)
-            ' Exponents 1 and -1 get no superscript. GetRawSuperscriptNumber accepts only 0 to 9,
-            ' and any other exponent reaching it throws UnitException.
+            ' Exponents 1 and -1 get no superscript. AddFraction has already shown the sign, so only
+            ' the magnitude is passed on. GetRawSuperscriptNumber accepts only 0 to 9, and any
+            ' other magnitude reaching it throws UnitException.
             If unitWithExp.Exponent > 1 OrElse unitWithExp.Exponent < -1 Then
-                s.Append(GetRawSuperscriptNumber(unitWithExp.Exponent))
+                s.Append(GetRawSuperscriptNumber(Math.Abs(unitWithExp.Exponent)))
             End If
         End Sub
 
