@@ -33,12 +33,17 @@ Namespace Obdedex.MeasurementFramework.Tests
         End Sub
 
         <Fact>
-        Public Sub SecondToMinute_Converts120SecondsInTheNumeratorTo2Minutes()
+        Public Sub ConversionUnits_ConvertTheBaseUnitInsideACompoundUnit()
             Dim grayTimesSecond As New Unit(StandardUnits.Gray.ToUnitWithExponent(), StandardUnits.Second.ToUnitWithExponent())
             Dim converted As ValueOfDouble = StandardConversionUnits.SecondToMinute.ConvertValue(New ValueOfDouble(120, 3, grayTimesSecond))
 
             Assert.Equal(2.0, converted.Data, 10)
             Assert.Equal("min", StandardConversionUnits.SecondToMinute.SymbolForPrefixAndUnit())
+            ' Only the factor takes the exponent: 3 Gy² = 3 * 100² rad², 2 Gy/s² = 2 * 60² Gy/min².
+            Dim squareGray As New Unit(StandardUnits.Gray.ToUnitWithExponent(2))
+            Assert.Equal(30000.0, StandardConversionUnits.Rad.ConvertValue(New ValueOfDouble(3, 3, squareGray)).Data, 6)
+            Dim grayPerSquareSecond As New Unit(StandardUnits.Gray.ToUnitWithExponent(), StandardUnits.Second.ToUnitWithExponent(-2))
+            Assert.Equal(7200.0, StandardConversionUnits.SecondToMinute.ConvertValue(New ValueOfDouble(2, 3, grayPerSquareSecond)).Data, 6)
         End Sub
 
         <Fact>

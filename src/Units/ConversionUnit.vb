@@ -8,16 +8,16 @@ Namespace Obdedex.MeasurementFramework.Units
         End Sub
 
         ''' <summary>
-        ''' Used when the base unit sits inside a compound unit. Computes (Data·Factor + Summand)
-        ''' raised to the base unit's exponent; for example, 4 with factor 100, summand 0 and
-        ''' exponent 2 gives 160000.
+        ''' Used when the base unit sits inside a compound unit. Computes Data·Factor^Exponent +
+        ''' Summand with the base unit's exponent; for example, 4 with factor 100, summand 0 and
+        ''' exponent 2 gives 40000.
         ''' </summary>
         Protected Overrides Function ConvertNestedUnit(value As Values.ValueOfDouble) As Values.ValueOfDouble
             Dim unitResult As UnitResult = GetUnits(value)
             Dim neuUnit As New Unit(unitResult.Units.ToArray())
 
-            Dim convertedValue As Double = value.Data * Me.Factor
-            convertedValue = (convertedValue + Summand) ^ unitResult.Exponent
+            Dim convertedValue As Double = value.Data * Me.Factor ^ unitResult.Exponent
+            convertedValue = convertedValue + Summand
             Return New Values.ValueOfDouble(convertedValue, value.SignificantDigits, neuUnit)
         End Function
 

@@ -18,9 +18,9 @@ Namespace Obdedex.MeasurementFramework.Units
 
             ' The direction follows the sign of the exponent. With prefix factor 1 and Factor 10,
             ' a numerator value of 50 gives 5, and a denominator value of 0.5 with exponent -1
-            ' gives (0.5·10)^1 = 5.
+            ' gives 0.5·10^1 = 5.
             If UnitToConvertIsInDenominator(unitResult) Then
-                convertedValue = (value.Data * value.Unit.Prefix.Factor * Me.Factor + Me.Summand) ^ (unitResult.Exponent * -1)
+                convertedValue = value.Data * value.Unit.Prefix.Factor * Me.Factor ^ (unitResult.Exponent * -1) + Me.Summand
             Else
                 convertedValue = value.Data * value.Unit.Prefix.Factor / Me.Factor + Me.Summand
             End If
