@@ -381,6 +381,8 @@ Public Class AlgorithmTests
         Assert.Equal(4, pulses.PulseCount)
         Dim width As New PulseAverageWidthAlgorithm(typical)
         Assert.False(IsValid(width, width.Calculate(input)))
+        ' The same measured wave with another trigger wave gives that trigger wave's pulses.
+        Assert.Equal(10, typical.Calculate(PulseInput(input.Wave, 1.0, SquareWave(10, 10))).Data.PulseCount)
     End Sub
 
 End Class

@@ -27,11 +27,11 @@ Public Class PulseTypicalDetectionAlgorithm
 
     Protected Overrides Function CalculateInternal(input As Management.WaveTriggerWaveAndDoubleAlgorithmInput) As ValueOfPulse
         Dim result As ValueBase = Nothing
-        ' Results are cached per wave. A Nothing result is not cached, so it is recalculated on
-        ' the next call.
-        If (Not Cache.TryGetValue(input.Wave, result)) Then
+        ' Results are cached per trigger wave, as the pulse detection caches them. A Nothing
+        ' result is not cached, so it is recalculated on the next call.
+        If (Not Cache.TryGetValue(input.TriggerWave, result)) Then
             result = CalculateResult(input)
-            If (result IsNot Nothing) Then Cache.Add(input.Wave, result)
+            If (result IsNot Nothing) Then Cache.Add(input.TriggerWave, result)
         End If
         Return CType(result, ValueOfPulse)
     End Function
