@@ -47,12 +47,21 @@ Namespace Obdedex.MeasurementFramework.Tests
         End Sub
 
         <Fact>
-        Public Sub ValueOfDouble_CloneEqualsTheOriginalAndIsAnotherObject()
+        Public Sub Values_CloneEqualsTheOriginalAndEqualityIsSymmetric()
             Dim original As New ValueOfDouble(1.5, 3, StandardUnits.Meter)
             Dim copy As ValueBase = original.Clone()
 
             Assert.NotSame(original, copy)
             Assert.Equal(original, copy)
+
+            ' Equal waves, but only one has an altered wave that differs from its data.
+            Dim plain As New ValueOfWave(New WaveData(New Single() {1, 2}, 0, 1), 3, StandardUnits.Gray)
+            Dim altered As New ValueOfWave(New WaveData(New Single() {1, 2}, 0, 1), 3, StandardUnits.Gray)
+            Dim filtered As New BandwidthFilteredWave(altered.Data)
+            filtered.SetValues(New Single() {1, 1}, 1, 10)
+            altered.AlteredWave = filtered
+            Assert.False(altered.Equals(plain))
+            Assert.False(plain.Equals(altered))
         End Sub
 
         <Fact>

@@ -130,8 +130,10 @@ Public Class ValueOfWave
     End Sub
 
     Public Overrides Function Equals(ByVal valueBase As Object) As Boolean
-        ' The altered wave is compared only when this instance has one set.
-        If _alteredWave Is Nothing Then
+        ' The altered waves are compared when either value has one set, so that both sides give
+        ' the same answer.
+        Dim other As ValueOfWave = TryCast(valueBase, ValueOfWave)
+        If _alteredWave Is Nothing AndAlso (other Is Nothing OrElse other._alteredWave Is Nothing) Then
             Return MyBase.Equals(valueBase)
         End If
         Return MyBase.Equals(valueBase) AndAlso AlteredWave.Equals(DirectCast(valueBase, ValueOfWave).AlteredWave)
