@@ -90,7 +90,8 @@ Namespace Obdedex.MeasurementFramework.Algorithms
             Return result
         End Function
         Protected Overrides Function GetResultUnitInternal(ByVal input As WaveTriggerWaveAndDoubleAlgorithmInput) As AtomUnit
-            Return input.Wave.Unit
+            ' The pulses and their threshold are read from the trigger wave, so its unit is reported.
+            Return input.TriggerWave.Unit
         End Function
         Protected Overrides Function IsValidResultInternal(ByVal value As ValueOfPulse) As Boolean
             ' Nothing and the empty pulse data both count as a failed detection.
