@@ -51,6 +51,7 @@ Namespace Obdedex.MeasurementFramework
 
         Protected Sub New(ByVal se As SerializationInfo, ByVal st As StreamingContext)
             MyBase.New(se, st)
+            _identifier = se.GetString("identifier")
         End Sub
     End Class
 
