@@ -19,8 +19,9 @@ Namespace Obdedex.MeasurementFramework.Tests
         ' --- Jobs ---
 
         <Fact>
-        Public Sub Kilogram_SymbolIsKg()
+        Public Sub UnitSymbols_ShowThePrefixAndTheExponents()
             Assert.Equal("kg", StandardUnits.Kilogram.SymbolForPrefixAndUnit())
+            Assert.Equal("m/s²", New Unit(StandardUnits.Meter.ToUnitWithExponent(), StandardUnits.Second.ToUnitWithExponent(-2)).Symbol)
         End Sub
 
         <Fact>
@@ -32,21 +33,35 @@ Namespace Obdedex.MeasurementFramework.Tests
         End Sub
 
         <Fact>
-        Public Sub SecondToMinute_Converts120SecondsInTheNumeratorTo2Minutes()
+        Public Sub ConversionUnits_ConvertTheBaseUnitInsideACompoundUnit()
             Dim grayTimesSecond As New Unit(StandardUnits.Gray.ToUnitWithExponent(), StandardUnits.Second.ToUnitWithExponent())
             Dim converted As ValueOfDouble = StandardConversionUnits.SecondToMinute.ConvertValue(New ValueOfDouble(120, 3, grayTimesSecond))
 
             Assert.Equal(2.0, converted.Data, 10)
             Assert.Equal("min", StandardConversionUnits.SecondToMinute.SymbolForPrefixAndUnit())
+            ' Only the factor takes the exponent: 3 Gy² = 3 * 100² rad², 2 Gy/s² = 2 * 60² Gy/min².
+            Dim squareGray As New Unit(StandardUnits.Gray.ToUnitWithExponent(2))
+            Assert.Equal(30000.0, StandardConversionUnits.Rad.ConvertValue(New ValueOfDouble(3, 3, squareGray)).Data, 6)
+            Dim grayPerSquareSecond As New Unit(StandardUnits.Gray.ToUnitWithExponent(), StandardUnits.Second.ToUnitWithExponent(-2))
+            Assert.Equal(7200.0, StandardConversionUnits.SecondToMinute.ConvertValue(New ValueOfDouble(2, 3, grayPerSquareSecond)).Data, 6)
         End Sub
 
         <Fact>
-        Public Sub ValueOfDouble_CloneEqualsTheOriginalAndIsAnotherObject()
+        Public Sub Values_CloneEqualsTheOriginalAndEqualityIsSymmetric()
             Dim original As New ValueOfDouble(1.5, 3, StandardUnits.Meter)
             Dim copy As ValueBase = original.Clone()
 
             Assert.NotSame(original, copy)
             Assert.Equal(original, copy)
+
+            ' Equal waves, but only one has an altered wave that differs from its data.
+            Dim plain As New ValueOfWave(New WaveData(New Single() {1, 2}, 0, 1), 3, StandardUnits.Gray)
+            Dim altered As New ValueOfWave(New WaveData(New Single() {1, 2}, 0, 1), 3, StandardUnits.Gray)
+            Dim filtered As New BandwidthFilteredWave(altered.Data)
+            filtered.SetValues(New Single() {1, 1}, 1, 10)
+            altered.AlteredWave = filtered
+            Assert.False(altered.Equals(plain))
+            Assert.False(plain.Equals(altered))
         End Sub
 
         <Fact>
