@@ -119,7 +119,7 @@ Namespace Obdedex.BuildingBlocks.Serializator
         End Function
 
         Private Function CreateSerializer(ByVal type As Type, ByVal key As String) As DataContractSerializer
-            Return New DataContractSerializer(type, key, Me._namespace, Me._knownTypes, Integer.MaxValue, False, False, Nothing, New AssemblyQualifiedNameResolver())
+            Return New DataContractSerializer(type, key, Me._namespace, Me._knownTypes, Integer.MaxValue, False, False, Nothing, New AssemblyQualifiedNameResolver(Me._knownTypes))
         End Function
 
     End Class

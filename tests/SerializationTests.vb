@@ -62,8 +62,32 @@ Namespace Obdedex.MeasurementFramework.Tests
             Assert.Equal(MeasurementHealth.Faulted, copy.MeasurementItemHealth)
             Assert.Equal(triple.ItemType.LabelResource.Label, copy.IdentifierTriple.ItemType.LabelResource.Label)
             Assert.Equal(StandardUnits.Gray, DirectCast(copy.Result, ValueOfDouble).Unit)
+
+            ' A value type of the host is read back only once it is registered as known type.
+            Dim hostItem As New MeasurementItem(New Global.HostApplication.HostValue("host"), triple)
+            Assert.ThrowsAny(Of Runtime.Serialization.SerializationException)(Function() RoundTrip(hostItem, MeasurementItem.Empty(), "MeasurementItem"))
+            Session.KnownTypesLocator.AddKnownType(GetType(Global.HostApplication.HostValue))
+            Assert.Equal(hostItem.Result, RoundTrip(hostItem, MeasurementItem.Empty(), "MeasurementItem").Result)
         End Sub
 
+    End Class
+
+End Namespace
+
+Namespace Global.HostApplication
+
+    ''' <summary>
+    ''' A value type of a host application, outside the Obdedex namespaces.
+    ''' </summary>
+    Public Class HostValue
+        Inherits ValueOfString
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal data As String)
+            MyBase.New(data)
+        End Sub
     End Class
 
 End Namespace
