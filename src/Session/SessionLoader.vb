@@ -347,7 +347,7 @@ Public Class SessionLoader
         Dim versionToken() As String = versionEntry.Split(ControlChars.Tab)
         Dim version As Double = Double.Parse(versionToken.First().Trim(), CultureInfo.InvariantCulture)
         ' Versions up to 1.0 are accepted; 1.1 is rejected.
-        If version > 1.0R Then
+        If version > MeasurementSessionVersion Then
             ' there are future measurement framework versions with changes not supported by this version
             Throw New SessionLoaderException("Loaded file is a valid Session file but in a version cannot be handled (MMF session version of file too high).", fileName)
         End If

@@ -148,7 +148,7 @@ Namespace Obdedex.MeasurementFramework.Session
             ' Each line is "value<TAB>key", for example "1<TAB>MeasurementSessionVersion". The
             ' save time uses the invariant culture, so its format does not depend on the user's
             ' settings.
-            w.WriteLine(1 & vbTab & "MeasurementSessionVersion")
+            w.WriteLine(MeasurementSessionVersion & vbTab & "MeasurementSessionVersion")
             w.WriteLine(Now.ToString(CultureInfo.InvariantCulture) & vbTab & "SaveDate")
             w.WriteLine(session.Id.ToString & vbTab & "Id")
             w.WriteLine(session.Title & vbTab & "Title")
