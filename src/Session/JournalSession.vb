@@ -12,13 +12,13 @@ Namespace Obdedex.MeasurementFramework.Session
                    ByVal title As String, ByVal id As Guid)
       ' The file path comes only from the workspace and the id, giving "<workspace>\<id>.agold3".
       ' The same id always maps to the same file.
-      MyBase.New(measurements, Path.Combine(workspacePath, id.ToString() & ".agold3"), title, id, DateTime.Now)
+      MyBase.New(measurements, Path.Combine(workspacePath, id.ToString() & SessionFileHandling.AGold3FileExtension), title, id, DateTime.Now)
     End Sub
 
     Public Sub New(ByVal measurements As MeasurementCollection, ByVal workspacePath As String,
                    ByVal title As String, ByVal id As Guid,
                    ByVal updatedAt As DateTime)
-      MyBase.New(measurements, Path.Combine(workspacePath, id.ToString() & ".agold3"), title, id, updatedAt)
+      MyBase.New(measurements, Path.Combine(workspacePath, id.ToString() & SessionFileHandling.AGold3FileExtension), title, id, updatedAt)
     End Sub
   End Class
 
