@@ -179,7 +179,7 @@ Namespace Obdedex.MeasurementFramework.Session
 
     Private Sub OnPropertyChangedInSession(sender As Object, e As PropertyChangedEventArgs)
       ' Once the session reports that nothing is unsaved, every backup file is dropped.
-      If e.PropertyName = "SessionHasChanged" Then
+      If e.PropertyName = MeasurementSession.SessionHasChangedProperty Then
         If Not _session.SessionHasChanged Then
           _measurementFileNames.RemoveAll()
         End If
