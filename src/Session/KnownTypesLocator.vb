@@ -20,7 +20,7 @@ Namespace Obdedex.MeasurementFramework.Session
                 CheckIfInited()
                 ' The wrapper does not copy the list, so types added later also appear in
                 ' collections returned earlier.
-                Return New ObjectModel.ReadOnlyCollection(Of Type)(CType(_knownTypes, IList(Of Type)))
+                Return New ObjectModel.ReadOnlyCollection(Of Type)(_knownTypes)
             End Get
         End Property
 
