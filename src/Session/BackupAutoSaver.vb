@@ -230,9 +230,8 @@ Namespace Obdedex.MeasurementFramework.Session
     End Sub
 
     Private Shared Function ToGenericIEnumerable(items As IList) As IEnumerable(Of SingleMeasurement)
-      ' IList is non-generic, so it is cast through Object first. ToList takes a snapshot of the
-      ' items.
-      Return items.Cast(Of Object)().Cast(Of SingleMeasurement)().ToList().AsEnumerable()
+      ' ToList takes a snapshot of the items.
+      Return items.Cast(Of SingleMeasurement)().ToList().AsEnumerable()
     End Function
 
     Private Sub DeleteMeasurementFromDisk(fileName As String)
