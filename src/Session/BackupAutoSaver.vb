@@ -307,11 +307,11 @@ Namespace Obdedex.MeasurementFramework.Session
     End Function
 
     Private Sub SaveToDiskWorker(inputMeasurementAndFileName As Object)
-      Dim inputMeasurement =
+      Dim measurementAndFileName =
         DirectCast(inputMeasurementAndFileName, Tuple(Of SingleMeasurement, String))
 
-      Dim originalMeasurement = inputMeasurement.Item1
-      Dim fileName = inputMeasurement.Item2
+      Dim originalMeasurement = measurementAndFileName.Item1
+      Dim fileName = measurementAndFileName.Item2
       Try
         ' The clone is taken on the worker thread, so it reflects the items at that moment.
         Dim clonedMeasurement = GetClonedMeasurement(originalMeasurement)
