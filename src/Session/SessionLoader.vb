@@ -314,20 +314,18 @@ Public Class SessionLoader
                     Dim id = reader.ReadLine()
                     If String.IsNullOrWhiteSpace(id) = False Then
                         Dim tokens = id.Split(ControlChars.Tab)
-                        Dim ogId As Guid
-                        If tokens.Last().Trim() = IdLabel AndAlso Guid.TryParse(tokens.First().Trim(), ogId) Then
-                            infoDictionary(IdLabel) = ogId
+                        Dim parsedId As Guid
+                        If tokens.Last().Trim() = IdLabel AndAlso Guid.TryParse(tokens.First().Trim(), parsedId) Then
+                            infoDictionary(IdLabel) = parsedId
                         End If
                     End If
                     Dim title = reader.ReadLine()
                     If String.IsNullOrWhiteSpace(title) = False Then
                         Dim tokens = title.Split(ControlChars.Tab)
                         If tokens.Last().Trim() = TitleLabel Then
-                            Dim ogTitle = ""
                             ' All tokens but the label form the title, so tabs inside it survive:
                             ' "Run<Tab>A<Tab>Title" gives "Run<Tab>A".
-                            ogTitle = String.Join(ControlChars.Tab, tokens.Take(tokens.Length - 1))
-                            infoDictionary(TitleLabel) = ogTitle
+                            infoDictionary(TitleLabel) = String.Join(ControlChars.Tab, tokens.Take(tokens.Length - 1))
                         End If
                     End If
                 End If
