@@ -175,9 +175,7 @@ Namespace Obdedex.MeasurementFramework.Session
                 Dim it As MeasurementItem = item.MeasurementItemCollection.Item(triple)
 
                 Try
-                    Dim s As String = ""
-                    s = CStr(ItemToValueConverter.Convert(it, Nothing, Nothing, _culture))
-                    _currentLine.Add(s)
+                    _currentLine.Add(CStr(ItemToValueConverter.Convert(it, Nothing, Nothing, _culture)))
                 Catch ex As Exception
                     Log.Error("conversionerror", ex)
                     _currentLine.Add(String.Empty)
