@@ -130,8 +130,7 @@ Namespace Obdedex.MeasurementFramework.Session
         Private Shared Function CreateContent(ByVal session As MeasurementSession) As List(Of Tuple(Of String, IO.Stream))
             CreateContent = New List(Of Tuple(Of String, IO.Stream))
 
-            Dim t As New Tuple(Of String, IO.Stream)(ContentIdInfo, GetInfo(session))
-            CreateContent.Add(t)
+            CreateContent.Add(New Tuple(Of String, IO.Stream)(ContentIdInfo, GetInfo(session)))
         End Function
 
         ''' <summary>
