@@ -18,9 +18,7 @@ namespace Obdedex.MeasurementFramework.Settings {
 		}
 
 		private static IDictionary<SettingsIdentifier, XSettingsItem> Convert(SettingsCollection list) {
-			Dictionary<SettingsIdentifier, XSettingsItem> _dictionary =
-				list.ToDictionary(p => p.SettingsIdentifier);
-			return _dictionary;
+			return list.ToDictionary(p => p.SettingsIdentifier);
 		}
 	}
 }
