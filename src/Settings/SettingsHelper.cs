@@ -9,10 +9,7 @@ namespace Obdedex.MeasurementFramework.Settings {
 		}
 
 		internal static XSettingsItem ToSetting(object instance, SettingsIdentifier settingId) {
-			XSettingsItem returnValue;
-			XElement tmp = Serialize(instance);
-			returnValue = new XSettingsItem(settingId, tmp);
-			return returnValue;
+			return new XSettingsItem(settingId, Serialize(instance));
 		}
 
 		private static XElement Serialize(object instance) {
