@@ -208,7 +208,7 @@ namespace Obdedex.MeasurementFramework.Common {
 
 				var subName = "";
 				if (fullName.Length > NamespaceMMFRoot.Length + 1) {
-				  subName = fullName.ToString().Substring(
+				  subName = fullName.Substring(
 					  0, NamespaceMMFRoot.Length);
 				}
 				if (string.CompareOrdinal(subName, NamespaceMMFRoot) == 0) {

@@ -193,7 +193,7 @@ Namespace Obdedex.MeasurementFramework.Common
                 Dim namespaceTemp As String = ""
                 If typeName.Length > NamespaceMMFRoot.Length + 1 Then
 
-                    namespaceTemp = typeName.ToString.Substring(0, NamespaceMMFRoot.Length)
+                    namespaceTemp = typeName.Substring(0, NamespaceMMFRoot.Length)
 
                 End If
 
