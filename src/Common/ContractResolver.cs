@@ -331,7 +331,7 @@ namespace Obdedex.MeasurementFramework.Common {
 
 				// second try 
 				 assemblyString = GetAssemblyString(
-					"Obdedex.MeasurementFramework." + typeName, genericTypeName, assemblyFullName, genericAssemblyName);
+					NamespaceMMFRoot + "." + typeName, genericTypeName, assemblyFullName, genericAssemblyName);
 
 				tmp = Type.GetType(assemblyString);
 				if (tmp != null) {

@@ -327,7 +327,7 @@ Namespace Obdedex.MeasurementFramework.Common
 
                 End If
 
-                valueType = Type.GetType(GetAssemblyString("Obdedex.MeasurementFramework." + typeName, genericTypeName, assemblyName, genericAssemblyName))
+                valueType = Type.GetType(GetAssemblyString(NamespaceMMFRoot + "." + typeName, genericTypeName, assemblyName, genericAssemblyName))
                 If valueType IsNot Nothing Then
 
                     Return valueType
