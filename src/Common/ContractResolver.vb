@@ -193,7 +193,7 @@ Namespace Obdedex.MeasurementFramework.Common
                 Dim namespaceTemp As String = ""
                 If typeName.Length > NamespaceMMFRoot.Length + 1 Then
 
-                    namespaceTemp = typeName.ToString.Substring(0, NamespaceMMFRoot.Length)
+                    namespaceTemp = typeName.Substring(0, NamespaceMMFRoot.Length)
 
                 End If
 
@@ -327,7 +327,7 @@ Namespace Obdedex.MeasurementFramework.Common
 
                 End If
 
-                valueType = Type.GetType(GetAssemblyString("Obdedex.MeasurementFramework." + typeName, genericTypeName, assemblyName, genericAssemblyName))
+                valueType = Type.GetType(GetAssemblyString(NamespaceMMFRoot + "." + typeName, genericTypeName, assemblyName, genericAssemblyName))
                 If valueType IsNot Nothing Then
 
                     Return valueType

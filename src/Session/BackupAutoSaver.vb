@@ -179,7 +179,7 @@ Namespace Obdedex.MeasurementFramework.Session
 
     Private Sub OnPropertyChangedInSession(sender As Object, e As PropertyChangedEventArgs)
       ' Once the session reports that nothing is unsaved, every backup file is dropped.
-      If e.PropertyName = "SessionHasChanged" Then
+      If e.PropertyName = MeasurementSession.SessionHasChangedProperty Then
         If Not _session.SessionHasChanged Then
           _measurementFileNames.RemoveAll()
         End If
@@ -230,9 +230,8 @@ Namespace Obdedex.MeasurementFramework.Session
     End Sub
 
     Private Shared Function ToGenericIEnumerable(items As IList) As IEnumerable(Of SingleMeasurement)
-      ' IList is non-generic, so it is cast through Object first. ToList takes a snapshot of the
-      ' items.
-      Return items.Cast(Of Object)().Cast(Of SingleMeasurement)().ToList().AsEnumerable()
+      ' ToList takes a snapshot of the items.
+      Return items.Cast(Of SingleMeasurement)().ToList().AsEnumerable()
     End Function
 
     Private Sub DeleteMeasurementFromDisk(fileName As String)
@@ -308,11 +307,11 @@ Namespace Obdedex.MeasurementFramework.Session
     End Function
 
     Private Sub SaveToDiskWorker(inputMeasurementAndFileName As Object)
-      Dim inputMeasurement =
+      Dim measurementAndFileName =
         DirectCast(inputMeasurementAndFileName, Tuple(Of SingleMeasurement, String))
 
-      Dim originalMeasurement = inputMeasurement.Item1
-      Dim fileName = inputMeasurement.Item2
+      Dim originalMeasurement = measurementAndFileName.Item1
+      Dim fileName = measurementAndFileName.Item2
       Try
         ' The clone is taken on the worker thread, so it reflects the items at that moment.
         Dim clonedMeasurement = GetClonedMeasurement(originalMeasurement)

@@ -130,8 +130,7 @@ Namespace Obdedex.MeasurementFramework.Session
         Private Shared Function CreateContent(ByVal session As MeasurementSession) As List(Of Tuple(Of String, IO.Stream))
             CreateContent = New List(Of Tuple(Of String, IO.Stream))
 
-            Dim t As New Tuple(Of String, IO.Stream)(ContentIdInfo, GetInfo(session))
-            CreateContent.Add(t)
+            CreateContent.Add(New Tuple(Of String, IO.Stream)(ContentIdInfo, GetInfo(session)))
         End Function
 
         ''' <summary>
@@ -148,7 +147,7 @@ Namespace Obdedex.MeasurementFramework.Session
             ' Each line is "value<TAB>key", for example "1<TAB>MeasurementSessionVersion". The
             ' save time uses the invariant culture, so its format does not depend on the user's
             ' settings.
-            w.WriteLine(1 & vbTab & "MeasurementSessionVersion")
+            w.WriteLine(MeasurementSessionVersion & vbTab & "MeasurementSessionVersion")
             w.WriteLine(Now.ToString(CultureInfo.InvariantCulture) & vbTab & "SaveDate")
             w.WriteLine(session.Id.ToString & vbTab & "Id")
             w.WriteLine(session.Title & vbTab & "Title")
