@@ -240,8 +240,7 @@ Namespace Obdedex.MeasurementFramework.Device
 			reader.ReadStartElement()
 			If Not isEmptyElement Then
 				Dim serial As New XmlSerializator([NameSpace], KnownTypesLocator.KnownTypes)
-				Dim _dic = serial.ReadXml(reader)
-				HandleReadDictionary(_dic)
+				HandleReadDictionary(serial.ReadXml(reader))
 				If reader.IsEmptyElement = False Then
 					reader.ReadEndElement()
 				End If
@@ -275,10 +274,10 @@ Namespace Obdedex.MeasurementFramework.Device
 
 		Public Sub WriteXml(writer As System.Xml.XmlWriter) Implements System.Xml.Serialization.IXmlSerializable.WriteXml
 
-			Dim _serial As New XmlSerializator([NameSpace], KnownTypesLocator.KnownTypes)
-			Dim _dic As New XmlElementDictionary()
-			AddToWriteDictionary(_dic)
-			_serial.WriteXml(writer, _dic)
+			Dim serial As New XmlSerializator([NameSpace], KnownTypesLocator.KnownTypes)
+			Dim dictionary As New XmlElementDictionary()
+			AddToWriteDictionary(dictionary)
+			serial.WriteXml(writer, dictionary)
 
 		End Sub
 
