@@ -122,8 +122,7 @@ Public Class MeasurementItem
 			SensorType.Empty(),
 			DeviceType.Empty())
 
-		Dim result As New MeasurementItem(idTriple)
-		Return result
+		Return New MeasurementItem(idTriple)
 	End Function
 
 	Public Sub New(result As ValueBase,
@@ -237,15 +236,15 @@ Public Class MeasurementItem
 	End Sub
 
 	Public Sub WriteXml(writer As XmlWriter) Implements IXmlSerializable.WriteXml
-		Dim typedictionary = New XmlElementDictionary()
+		Dim dictionary = New XmlElementDictionary()
 
-		typedictionary.Add(PropertyNameIdentifierTriple, IdentifierTriple)
-		typedictionary.Add(PropertyNameMeasurementDevice, Me._measurementDevice)
-		typedictionary.Add(PropertyNameMeasurementItemHealth, Me.MeasurementItemHealth)
-		typedictionary.Add(PropertyNameResult, Me.Result)
+		dictionary.Add(PropertyNameIdentifierTriple, IdentifierTriple)
+		dictionary.Add(PropertyNameMeasurementDevice, Me._measurementDevice)
+		dictionary.Add(PropertyNameMeasurementItemHealth, Me.MeasurementItemHealth)
+		dictionary.Add(PropertyNameResult, Me.Result)
 
 		Dim serializer = New XmlSerializator("http://ns.vendor.example/MMF/", KnownTypesLocator.KnownTypes)
-		serializer.WriteXml(writer, typedictionary)
+		serializer.WriteXml(writer, dictionary)
 
 	End Sub
 
@@ -318,10 +317,9 @@ Public Class MeasurementItem
 	Public Function Clone() As MeasurementItem
 		' Result is cloned, the identifier triple is passed as the same reference, and the device
 		' is reset to an EmptyMeasurementDevice by the constructor. Event handlers are not copied.
-		Dim clon As New MeasurementItem(Me.Result.Clone(), Me.IdentifierTriple) With {
+		Return New MeasurementItem(Me.Result.Clone(), Me.IdentifierTriple) With {
 			.MeasurementItemHealth = Me.MeasurementItemHealth
 		}
-		Return clon
 	End Function
 
 	Private Function CloneIt() As Object Implements ICloneable.Clone
