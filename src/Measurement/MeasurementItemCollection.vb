@@ -69,28 +69,28 @@ Namespace Obdedex.MeasurementFramework.Measurement
                 ' From collection all items
                 ' Combine both results
 
-                Dim lhList As New List(Of MeasurementItem)
+                Dim matchingItems As New List(Of MeasurementItem)
 
                 If abstractType.GetType() Is GetType(SensorType) AndAlso _sensorTypeDictionary.ContainsKey(CType(abstractType, SensorType)) Then
-                    lhList.AddRange(_sensorTypeDictionary(CType(abstractType, SensorType)))
+                    matchingItems.AddRange(_sensorTypeDictionary(CType(abstractType, SensorType)))
                 End If
 
                 If abstractType.GetType() Is GetType(ItemType) AndAlso _itemTypeDictionary.ContainsKey(CType(abstractType, ItemType)) Then
-                    lhList.AddRange(_itemTypeDictionary(CType(abstractType, ItemType)))
+                    matchingItems.AddRange(_itemTypeDictionary(CType(abstractType, ItemType)))
                 End If
 
                 If abstractType.GetType() Is GetType(DeviceType) AndAlso _deviceTypeDictionary.ContainsKey(CType(abstractType, DeviceType)) Then
-                    lhList.AddRange(_deviceTypeDictionary(CType(abstractType, DeviceType)))
+                    matchingItems.AddRange(_deviceTypeDictionary(CType(abstractType, DeviceType)))
                 End If
 
-                Dim lh = From i In MyBase.Items
-                         Where i.IdentifierTriple.ItemType.Category IsNot Nothing AndAlso i.IdentifierTriple.ItemType.Category.Equals(abstractType)
+                Dim categoryItems = From i In MyBase.Items
+                                    Where i.IdentifierTriple.ItemType.Category IsNot Nothing AndAlso i.IdentifierTriple.ItemType.Category.Equals(abstractType)
 
-                If lh IsNot Nothing Then
-                    lhList.AddRange(lh)
+                If categoryItems IsNot Nothing Then
+                    matchingItems.AddRange(categoryItems)
                 End If
 
-                Return New ReadOnlyCollection(Of MeasurementItem)(lhList)
+                Return New ReadOnlyCollection(Of MeasurementItem)(matchingItems)
             End Get
         End Property
 
@@ -128,13 +128,13 @@ Namespace Obdedex.MeasurementFramework.Measurement
         ''' </summary>
         Default Public Overloads ReadOnly Property Item(itemType As ItemType, sensorType As SensorType) As ReadOnlyCollection(Of MeasurementItem)
             Get
-                Dim lh = From x In Item(itemType)
-                         Where x.IdentifierTriple.SensorType Is sensorType
+                Dim matches = From x In Item(itemType)
+                              Where x.IdentifierTriple.SensorType Is sensorType
 
-                If Not lh.Any() Then
+                If Not matches.Any() Then
                     Return New ReadOnlyCollection(Of MeasurementItem)(New Collection(Of MeasurementItem))
                 End If
-                Return New ReadOnlyCollection(Of MeasurementItem)(lh.ToList)
+                Return New ReadOnlyCollection(Of MeasurementItem)(matches.ToList)
             End Get
         End Property
 #End Region
@@ -221,14 +221,14 @@ Namespace Obdedex.MeasurementFramework.Measurement
             Return Me(CType(itemType, AbstractType)).Count > 0
         End Function
 
-        Public ReadOnly Property IndexOf(i As MeasurementItem) As Integer
+        Public ReadOnly Property IndexOf(measurementItem As MeasurementItem) As Integer
             Get
                 ' Returns -1 for Nothing or for an identifier that is not present. Lookup is by
                 ' identifier, not by reference.
-                If i Is Nothing OrElse Not _indexDictionary.ContainsKey(i.IdentifierTriple) Then
+                If measurementItem Is Nothing OrElse Not _indexDictionary.ContainsKey(measurementItem.IdentifierTriple) Then
                     Return -1
                 End If
-                Return _indexDictionary.Item(i.IdentifierTriple)
+                Return _indexDictionary.Item(measurementItem.IdentifierTriple)
             End Get
         End Property
 
@@ -252,33 +252,33 @@ Namespace Obdedex.MeasurementFramework.Measurement
         ''' <summary>
         ''' Goes through InsertItem, so an identifier already present throws DuplicateItemException.
         ''' </summary>
-        Friend Sub Add(i As MeasurementItem)
-            MyBase.Add(i)
+        Friend Sub Add(measurementItem As MeasurementItem)
+            MyBase.Add(measurementItem)
         End Sub
 
-        Friend Sub AddOrSet(i As MeasurementItem)
+        Friend Sub AddOrSet(measurementItem As MeasurementItem)
             SyncLock _lockObject
 
                 ' Throws ArgumentNullException for Nothing. An existing item is replaced at its
                 ' current position instead of being appended.
-                If Contains(i) Then
-                    SetItem(_indexDictionary(i.IdentifierTriple), i)
+                If Contains(measurementItem) Then
+                    SetItem(_indexDictionary(measurementItem.IdentifierTriple), measurementItem)
                     Return
                 End If
 
-                MyBase.Add(i)
+                MyBase.Add(measurementItem)
             End SyncLock
         End Sub
 
-        Public Shadows Sub Remove(i As MeasurementItem)
-            If i Is Nothing Then
-                Throw New ArgumentNullException(NameOf(i))
+        Public Shadows Sub Remove(measurementItem As MeasurementItem)
+            If measurementItem Is Nothing Then
+                Throw New ArgumentNullException(NameOf(measurementItem))
             End If
 
             ' The stored instance is looked up by identifier, because the argument may be a
             ' different object with the same identifier. An unknown identifier throws
             ' KeyNotFoundException.
-            Dim original = Item(i.IdentifierTriple)
+            Dim original = Item(measurementItem.IdentifierTriple)
 
             If Not MyBase.Remove(original) Then
                 Throw New Exception("Deletion of item in 'MeasurementItemCollection' was not successful.")
@@ -326,14 +326,14 @@ Namespace Obdedex.MeasurementFramework.Measurement
 
 #Region "Insert Item"
 
-        Protected Overrides Sub InsertItem(index As Integer, i As MeasurementItem)
+        Protected Overrides Sub InsertItem(index As Integer, measurementItem As MeasurementItem)
 
             ' Duplicates are detected by identifier triple, not by reference.
-            If Contains(i) Then
+            If Contains(measurementItem) Then
                 Throw New DuplicateItemException(String.Format(CultureInfo.InvariantCulture, "An item with this item identifier triple already exists in the collection."))
             End If
 
-            InsertItemMethod(index, i)
+            InsertItemMethod(index, measurementItem)
         End Sub
 
         ''' <summary>
@@ -345,15 +345,15 @@ Namespace Obdedex.MeasurementFramework.Measurement
             RebuildHelperDictionaries()
         End Sub
 
-        Private Sub InsertItemMethod(index As Integer, i As MeasurementItem)
+        Private Sub InsertItemMethod(index As Integer, measurementItem As MeasurementItem)
             ' The lookup tables are filled before the base insert, so CollectionChanged handlers
             ' raised by the base already find the new item. AddToHelper records the new item's
             ' index, but every item after it shifts by one, so the index table is rebuilt unless
             ' the item went to the end. For example, inserting at 1 into 3 items gives Count 4 and
             ' 1 < 3, so it rebuilds; inserting at 3 does not.
             SyncLock _lockObject
-                AddToHelper(i, index)
-                MyBase.InsertItem(index, i)
+                AddToHelper(measurementItem, index)
+                MyBase.InsertItem(index, measurementItem)
 
                 If index < Count - 1 Then
                     RebuildIndexDictionary()
@@ -561,8 +561,8 @@ Namespace Obdedex.MeasurementFramework.Measurement
         End Sub
 
         Private Sub RemoveAllEventHandler()
-            For Each i As MeasurementItem In Items
-                RemoveEventHandler(i)
+            For Each measurementItem As MeasurementItem In Items
+                RemoveEventHandler(measurementItem)
             Next
         End Sub
 
@@ -596,8 +596,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
                 ResetHelper()
 
                 For index As Integer = 0 To Count - 1
-                    Dim i As MeasurementItem = Item(index)
-                    AddToHelper(i, index)
+                    AddToHelper(Item(index), index)
                 Next
             End SyncLock
         End Sub
