@@ -585,7 +585,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
         ''' collection.
         ''' </summary>
         Private Sub OnPropertyResultChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
-            If e.PropertyName = "Result" Then
+            If e.PropertyName = MeasurementItem.PropertyNameResult Then
                 RaiseEvent AnyPropertyInAnyMeasurementItemResultChanged(sender, e)
             End If
         End Sub
