@@ -96,8 +96,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
         End Sub
 
         Private Shared Sub AddVirtualMeasurementFlag(measurement As SingleMeasurement)
-            Dim item As MeasurementItem = GetVirtualMeasurementFlag()
-            measurement.SetOrAddMeasurementItem(item)
+            measurement.SetOrAddMeasurementItem(GetVirtualMeasurementFlag())
         End Sub
 
         Private Shared Function GetVirtualMeasurementFlag() As MeasurementItem
@@ -107,14 +106,11 @@ Namespace Obdedex.MeasurementFramework.Measurement
                                                                         Types.StandardSensorTypes.EmptySensor, _
                                                                         Types.StandardDeviceTypes.Empty)
             Dim value As New Values.ValueOfBoolean(True)
-            Dim item As New MeasurementItem(value, identifier)
-
-            Return item
+            Return New MeasurementItem(value, identifier)
         End Function
 
         Private Sub LinkToOrigin(measurement As SingleMeasurement)
-            Dim mi As MeasurementItem = GetLinkToOrigin()
-            measurement.SetOrAddMeasurementItem(mi)
+            measurement.SetOrAddMeasurementItem(GetLinkToOrigin())
         End Sub
 
         ''' <summary>
@@ -123,11 +119,11 @@ Namespace Obdedex.MeasurementFramework.Measurement
         ''' item, the link item is still added, but without a value.
         ''' </summary>
         Private Function GetLinkToOrigin() As MeasurementItem
-            Dim miti As New Types.MeasurementItemIdentifierTriple(Types.StandardItemTypes.MeasurementLink, _
-                                                                 Types.StandardSensorTypes.EmptySensor, _
-                                                                 Types.StandardDeviceTypes.Empty)
+            Dim identifier As New Types.MeasurementItemIdentifierTriple(Types.StandardItemTypes.MeasurementLink, _
+                                                                        Types.StandardSensorTypes.EmptySensor, _
+                                                                        Types.StandardDeviceTypes.Empty)
 
-            Dim mi As New MeasurementItem(miti)
+            Dim link As New MeasurementItem(identifier)
 
             Dim originIdItems As ReadOnlyCollection(Of MeasurementItem)
             If IsOriginAlsoExtracted() Then
@@ -137,10 +133,10 @@ Namespace Obdedex.MeasurementFramework.Measurement
             End If
 
             If originIdItems.Count = 1 Then
-                GetAndSetLinkValue(originIdItems, mi)
+                GetAndSetLinkValue(originIdItems, link)
             End If
 
-            Return mi
+            Return link
         End Function
 
         Private Function IsOriginAlsoExtracted() As Boolean
@@ -200,9 +196,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             Dim identifier As New Types.MeasurementItemIdentifierTriple(_configuration.DurationItemType, originalDuration.IdentifierTriple.SensorType, originalDuration.IdentifierTriple.DeviceType)
             ' For example, start 12.25 and end 30.0 gives 17.75 seconds.
             Dim value As New Values.ValueOfDouble(endTimeInSeconds - startTimeInSeconds, 4, Units.StandardUnits.Second)
-            Dim item As New MeasurementItem(value, identifier)
-
-            Return item
+            Return New MeasurementItem(value, identifier)
         End Function
 
         Private Sub AddExtractionTimes(startTimeInSeconds As Double, endTimeInSeconds As Double, newMeasurement As SingleMeasurement)
@@ -218,14 +212,12 @@ Namespace Obdedex.MeasurementFramework.Measurement
             End If
         End Sub
 
-        Private Shared Function GetExtractionTime(time As Double, itemType As Types.ItemType, originalStartTime As MeasurementItem) As MeasurementItem
+        Private Shared Function GetExtractionTime(time As Double, itemType As Types.ItemType, originalDuration As MeasurementItem) As MeasurementItem
             ' The identity borrows the sensor and device types of the item passed in, which every
             ' caller gets from GetOriginalDuration.
-            Dim identifier As New Types.MeasurementItemIdentifierTriple(itemType, originalStartTime.IdentifierTriple.SensorType, originalStartTime.IdentifierTriple.DeviceType)
+            Dim identifier As New Types.MeasurementItemIdentifierTriple(itemType, originalDuration.IdentifierTriple.SensorType, originalDuration.IdentifierTriple.DeviceType)
             Dim value As New Values.ValueOfDouble(time, 3, Units.StandardUnits.Second)
-            Dim item As New MeasurementItem(value, identifier)
-
-            Return item
+            Return New MeasurementItem(value, identifier)
         End Function
 
         Private Sub AddExtractionEndTime(time As Double, newMeasurement As SingleMeasurement)
