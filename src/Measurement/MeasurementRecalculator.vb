@@ -28,10 +28,10 @@ Namespace Obdedex.MeasurementFramework.Measurement
             If matches.Count > 0 Then
                 Dim appendixInformation As String = Values.InternalAppendixBuilder.GetAppendix(matches)
                 Dim value As New ValueOfString(appendixInformation)
-                Dim iiti As New MeasurementItemIdentifierTriple(StandardItemTypes.InternalAppendix, StandardSensorTypes.EmptySensor, DeviceType.Empty())
-                Dim mi As New MeasurementItem(value, iiti)
+                Dim identifier As New MeasurementItemIdentifierTriple(StandardItemTypes.InternalAppendix, StandardSensorTypes.EmptySensor, DeviceType.Empty())
+                Dim appendixItem As New MeasurementItem(value, identifier)
 
-                originalMeasurement.MeasurementItemCollection.AddOrSet(mi)
+                originalMeasurement.MeasurementItemCollection.AddOrSet(appendixItem)
             End If
         End Sub
 
