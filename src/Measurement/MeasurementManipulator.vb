@@ -358,20 +358,18 @@ Public NotInheritable Class MeasurementManipulator
     ''' </summary>
     Private Shared Function CheckAndReplaceIfValueType(ByVal valueType As Type, ByVal item As MeasurementItem, ByVal ParamArray constructorParameters As Object()) As MeasurementItem
 
-        Dim itemAsValueOfType As MeasurementItem = item
         Dim result As ValueBase = item.Result
 
         Dim actualType As Type = If(result Is Nothing, Nothing, result.GetType())
-        Dim expectedType As Type = valueType
 
         ' This is an exact type comparison, so a subclass of valueType counts as different. For
         ' example, a Result of ValueOfFloat with valueType ValueOfDouble gets a new ValueOfDouble
         ' built from constructorParameters.
-        If result Is Nothing OrElse Not actualType Is expectedType Then
+        If result Is Nothing OrElse Not actualType Is valueType Then
             item.Result = CreateValue(valueType, constructorParameters)
         End If
 
-        Return itemAsValueOfType
+        Return item
     End Function
 
 #End Region
