@@ -16,7 +16,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
         ''' <summary>
         ''' Set by FilterInclude; while it is Nothing, UpdateCollection leaves the filtered list as it is.
         ''' </summary>
-        Private _includesViewingProfile As ObservableCollection(Of AbstractType)
+        Private _includes As ObservableCollection(Of AbstractType)
 
         Public Sub New(measurementItems As MeasurementItemCollection)
             MyBase.New(measurementItems)
@@ -31,10 +31,10 @@ Namespace Obdedex.MeasurementFramework.Measurement
                 Throw New ArgumentNullException(NameOf(includes))
             End If
 
-            RemoveHandlerIncludesViewingProfileCollectionChanged()
+            RemoveHandlerIncludesCollectionChanged()
 
-            _includesViewingProfile = includes
-            AddHandler _includesViewingProfile.CollectionChanged, AddressOf IncludesViewingProfileCollectionChanged
+            _includes = includes
+            AddHandler _includes.CollectionChanged, AddressOf IncludesCollectionChanged
 
             UpdateCollection(Me, Nothing)
 
@@ -43,14 +43,14 @@ Namespace Obdedex.MeasurementFramework.Measurement
 
         Protected Overrides Sub UpdateCollection(sender As Object, e As NotifyCollectionChangedEventArgs)
             ' Until FilterInclude sets the include list, a change of the source has nothing to filter.
-            If _includesViewingProfile Is Nothing Then Return
+            If _includes Is Nothing Then Return
             ' The lock keeps concurrent change notifications from interleaving their rebuilds of
             ' the filtered list.
             SyncLock LockObject
                 Dim filtered As New List(Of MeasurementItem)
 
                 ' Bulk opeation with multiple collection change events eventually
-                For Each type As AbstractType In _includesViewingProfile
+                For Each type As AbstractType In _includes
                     ' Items are appended per type in include-list order, so a type listed twice
                     ' contributes its items twice.
                     filtered.AddRange(MeasurementItems(type))
@@ -60,7 +60,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             End SyncLock
         End Sub
 
-        Private Sub IncludesViewingProfileCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
+        Private Sub IncludesCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
             ' Any change to the include list rebuilds everything; the event details are ignored.
             UpdateCollection(Me, Nothing)
         End Sub
@@ -72,14 +72,14 @@ Namespace Obdedex.MeasurementFramework.Measurement
         Protected Overrides Sub Dispose(disposing As Boolean)
             MyBase.Dispose(disposing)
 
-            RemoveHandlerIncludesViewingProfileCollectionChanged()
+            RemoveHandlerIncludesCollectionChanged()
         End Sub
 
 #End Region
 
-        Private Sub RemoveHandlerIncludesViewingProfileCollectionChanged()
-            If _includesViewingProfile IsNot Nothing Then
-                RemoveHandler _includesViewingProfile.CollectionChanged, AddressOf IncludesViewingProfileCollectionChanged
+        Private Sub RemoveHandlerIncludesCollectionChanged()
+            If _includes IsNot Nothing Then
+                RemoveHandler _includes.CollectionChanged, AddressOf IncludesCollectionChanged
             End If
         End Sub
     End Class
