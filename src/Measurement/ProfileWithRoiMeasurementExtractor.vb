@@ -95,14 +95,14 @@ Namespace Obdedex.MeasurementFramework.Measurement
                 Dim startTime As Double = (CType(startTimeItem.Result, ValueOfDouble)).Data
                 Dim endTime As Double = (CType(endTimeItem.Result, ValueOfDouble)).Data
 
-                Dim acutalRoi = creator.CreateFromRoi(startTime, endTime)
-                MapRoiResultsToMainResults(originalMeasurement, acutalRoi, itemTypesMap)
+                Dim roiMeasurement = creator.CreateFromRoi(startTime, endTime)
+                MapRoiResultsToMainResults(originalMeasurement, roiMeasurement, itemTypesMap)
                 If (originalCollection.OnlyContainsItemOfCategory(Me._configuration.IsExtendedMeasurementItemType) AndAlso
                     originalCollection(Me._configuration.PreMainSignalIntervalItemType).FirstOrDefault IsNot Nothing) Then
-                    acutalRoi.SetOrAddMeasurementItem(originalCollection(Me._configuration.PreMainSignalIntervalItemType).First)
+                    roiMeasurement.SetOrAddMeasurementItem(originalCollection(Me._configuration.PreMainSignalIntervalItemType).First)
 
                 End If
-                resultRois.Add(acutalRoi)
+                resultRois.Add(roiMeasurement)
             End If
         End Sub
 
@@ -154,11 +154,11 @@ Namespace Obdedex.MeasurementFramework.Measurement
             End If
 
             If originalMeasurement.MeasurementItemCollection.ItemTypes.Contains(Me._configuration.IsExtendedMeasurementItemType) Then
-                Dim extendedMmeasurement As MeasurementItem = originalMeasurement.MeasurementItemCollection(Me._configuration.IsExtendedMeasurementItemType).First
+                Dim extendedItem As MeasurementItem = originalMeasurement.MeasurementItemCollection(Me._configuration.IsExtendedMeasurementItemType).First
 
                 ' OrElse means the extended item's value is not read when the profile ROI flag is
                 ' already True.
-                hasExtendedItems = profileContainsRoi OrElse (CType(extendedMmeasurement.Result,
+                hasExtendedItems = profileContainsRoi OrElse (CType(extendedItem.Result,
                                                                         ValueOfBoolean)).Data
             End If
 
