@@ -43,18 +43,18 @@ Namespace Obdedex.MeasurementFramework.Measurement
         Public Overridable Function GetCharacteristic(measurements As IEnumerable(Of SingleMeasurement)) _
             As MeasurementCharacteristic
 
-            Dim defaultResult = MeasurementCharacteristic.Rad
+            Dim characteristic = MeasurementCharacteristic.Rad
             For Each measurement As SingleMeasurement In measurements
                 If IsFluoro(measurement) Then
-                    defaultResult = MeasurementCharacteristic.Fluoro
+                    characteristic = MeasurementCharacteristic.Fluoro
                 End If
                 If IsMammo(measurement) Then
-                    defaultResult = MeasurementCharacteristic.Mammo
+                    characteristic = MeasurementCharacteristic.Mammo
                     Exit For
                 End If
             Next
 
-            Return defaultResult
+            Return characteristic
         End Function
 
         Protected Overridable Function IsFluoro(measurement As SingleMeasurement) As Boolean
@@ -101,17 +101,17 @@ Namespace Obdedex.MeasurementFramework.Measurement
 
         Protected Overridable Function IsMammo(measurement As SingleMeasurement) As Boolean
 
-            Dim measurementCollection As ReadOnlyCollection(Of MeasurementItem) =
+            Dim modalityItems As ReadOnlyCollection(Of MeasurementItem) =
                                  measurement.MeasurementItemCollection(Me._modalityItemType)
 
             ' Exactly one modality item is required. Two items give False even if both match.
-            If measurementCollection.Count = 0 OrElse
-               measurementCollection.Count > 1 Then
+            If modalityItems.Count = 0 OrElse
+               modalityItems.Count > 1 Then
 
                 Return False
             End If
 
-            Dim dataString As ValueOfString = TryCast(measurementCollection.First.Result, ValueOfString)
+            Dim dataString As ValueOfString = TryCast(modalityItems.First.Result, ValueOfString)
             If dataString Is Nothing Then
                 Return False
             End If
