@@ -39,12 +39,11 @@ Namespace Obdedex.MeasurementFramework.Profiles
         ''' </summary>
         Private Function CollectionsAreEqual(left As IEnumerable(Of MeasurementItemIdentifierTriple),
                                              right As IEnumerable(Of MeasurementItemIdentifierTriple)) As Boolean
-            Dim allEqual As Boolean = True
             If left.Count <> right.Count Then Return False
             For index = 0 To left.Count - 1
                 If Not left.ElementAtOrDefault(index).Equals(right.ElementAtOrDefault(index)) Then Return False
             Next
-            Return allEqual
+            Return True
         End Function
     End Class
 End Namespace
