@@ -104,8 +104,7 @@ Namespace Obdedex.MeasurementFramework.Profiles
             Dim toAdd As New List(Of MeasurementItemIdentifierTriple)
 
             For i = 1 To absentItemCount
-                Dim triple As MeasurementItemIdentifierTriple = GetNewEmpty()
-                toAdd.Add(triple)
+                toAdd.Add(GetNewEmpty())
             Next
 
             InternalItems.AddRange(toAdd)
@@ -113,10 +112,10 @@ Namespace Obdedex.MeasurementFramework.Profiles
 
         Private Shared Function GetNewEmpty() As MeasurementItemIdentifierTriple
             ' A new Guid per placeholder means no two empty items share an item type id.
-            Dim result As New ItemType(Guid.NewGuid,
-                                       StandardItemTypes.Empty.LabelResource,
-                                       StandardItemTypeCategories.EmptyCategory)
-            Return New MeasurementItemIdentifierTriple(result,
+            Dim emptyItemType As New ItemType(Guid.NewGuid,
+                                              StandardItemTypes.Empty.LabelResource,
+                                              StandardItemTypeCategories.EmptyCategory)
+            Return New MeasurementItemIdentifierTriple(emptyItemType,
                                                        StandardSensorTypes.EmptySensor,
                                                        StandardDeviceTypes.Empty)
         End Function
