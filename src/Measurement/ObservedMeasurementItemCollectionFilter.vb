@@ -21,10 +21,10 @@ Namespace Obdedex.MeasurementFramework.Measurement
             Get
                 Return _filteredMeasurementItems
             End Get
-            Protected Set(mic As MeasurementItemCollection)
+            Protected Set(value As MeasurementItemCollection)
                 ' Replacing the collection neither disposes the previous one nor raises
                 ' PropertyChanged.
-                _filteredMeasurementItems = mic
+                _filteredMeasurementItems = value
             End Set
         End Property
 
