@@ -27,12 +27,12 @@ Namespace Obdedex.MeasurementFramework.Measurement
             Dim stopwatch As Stopwatch = New Stopwatch()
             Dim resultList As List(Of MeasurementItem) = New List(Of MeasurementItem)()
 
-            For Each item In configuration.ParametrizedAlgorithms
+            For Each algorithmFactory In configuration.ParametrizedAlgorithms
                 stopwatch.Start()
-                Dim calculatedResults = item.MakeResults(measurement, resultList, waves)
+                Dim calculatedResults = algorithmFactory.MakeResults(measurement, resultList, waves)
                 stopwatch.Stop()
                 resultList.AddRange(calculatedResults)
-                Log.Trace("Calculation Time for Algorithm {0} is {1} ms", item.Algorithm.GetType().Name, stopwatch.ElapsedMilliseconds)
+                Log.Trace("Calculation Time for Algorithm {0} is {1} ms", algorithmFactory.Algorithm.GetType().Name, stopwatch.ElapsedMilliseconds)
                 ' The reset makes each logged time cover a single MakeResults call, excluding the
                 ' AddRange.
                 stopwatch.Reset()
