@@ -32,7 +32,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
 
             ' Both old handlers must be removed while _includesViewingProfile still points at the
             ' old profile. HandleHandlerForProfiles therefore runs before the assignment below.
-            RemoveHandlerIncludesViwingProfilePropertyChanged()
+            RemoveHandlerIncludesViewingProfilePropertyChanged()
 
             HandleHandlerForProfiles(includes)
 
@@ -44,7 +44,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
             Return FilteredMeasurementItems
         End Function
 
-        Private Sub RemoveHandlerIncludesViwingProfilePropertyChanged()
+        Private Sub RemoveHandlerIncludesViewingProfilePropertyChanged()
             If _includesViewingProfile IsNot Nothing Then
                 RemoveHandler _includesViewingProfile.PropertyChanged, AddressOf IncludesViewingProfilePropertyChanged
             End If
@@ -101,7 +101,7 @@ Namespace Obdedex.MeasurementFramework.Measurement
 
             MyBase.Dispose(disposing)
 
-            RemoveHandlerIncludesViwingProfilePropertyChanged()
+            RemoveHandlerIncludesViewingProfilePropertyChanged()
             RemoveHandlerViewingProfileItemsCollectionChanged()
         End Sub
 
