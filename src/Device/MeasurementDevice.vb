@@ -122,7 +122,7 @@ Namespace Obdedex.MeasurementFramework.Device
 		Private Delegate Sub CurrentMeasurementRenewedDelegate(sender As Object, e As EventArgs)
 		Private Delegate Sub ConnectionStateChangedDelegate(sender As Object, e As DeviceConnectionStateChangedEventArgs)
 		Private Delegate Sub DeviceStateChangedDelegate(sender As Object, e As DeviceStateChangedEventArgs)
-		Private Delegate Sub ExceptionOccouredDelegate(sender As Object, e As ExceptionEventArgs)
+		Private Delegate Sub ExceptionOccurredDelegate(sender As Object, e As ExceptionEventArgs)
 
 		''' <summary>
 		''' Events are raised with BeginInvoke, so handlers run on a thread-pool thread after the
@@ -132,7 +132,7 @@ Namespace Obdedex.MeasurementFramework.Device
 		Private _raiseCurrentMeasurementRenewed As New CurrentMeasurementRenewedDelegate(Sub(sender As Object, e As EventArgs) RaiseEvent CurrentMeasurementRenewed(sender, e))
 		Private _raiseConnectionStateChanged As New ConnectionStateChangedDelegate(Sub(sender As Object, e As DeviceConnectionStateChangedEventArgs) RaiseEvent ConnectionStateChanged(sender, e))
 		Private _raiseDeviceStateChanged As New DeviceStateChangedDelegate(Sub(sender As Object, e As DeviceStateChangedEventArgs) RaiseEvent DeviceStateChanged(sender, e))
-		Private _raiseExceptionOccoured As New ExceptionOccouredDelegate(Sub(sender As Object, e As ExceptionEventArgs) RaiseEvent ExceptionOccurred(sender, e))
+		Private _raiseExceptionOccurred As New ExceptionOccurredDelegate(Sub(sender As Object, e As ExceptionEventArgs) RaiseEvent ExceptionOccurred(sender, e))
 
 		Protected Sub SetErrorText(ByVal text As String)
 			' The first error wins: later texts are ignored until ResetErrorText empties the
@@ -194,7 +194,7 @@ Namespace Obdedex.MeasurementFramework.Device
 
 
 		Protected Sub OnExceptionOccurred(ByVal sender As Object, ByVal e As ExceptionEventArgs)
-			_raiseExceptionOccoured.BeginInvoke(sender, e, Nothing, Nothing)
+			_raiseExceptionOccurred.BeginInvoke(sender, e, Nothing, Nothing)
 		End Sub
 
 		Public Overrides Function Equals(obj As Object) As Boolean
