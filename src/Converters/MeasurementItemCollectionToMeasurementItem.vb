@@ -28,8 +28,7 @@ Namespace Obdedex.MeasurementFramework.Converters
                         If Not measurementItemCollection.Contains(mit) Then
                             Return MeasurementItem.Empty()
                         End If
-                        Dim mi = measurementItemCollection.Item(mit)
-                        Return mi
+                        Return measurementItemCollection.Item(mit)
                     End If
                 End If
                 Return MeasurementItem.Empty()
