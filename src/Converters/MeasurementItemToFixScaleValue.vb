@@ -31,11 +31,11 @@ Namespace Obdedex.MeasurementFramework.Converters
                     End If
                     If format.SupportsStringRepresentation Then
                         Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, culture)
-                        Dim value1 = formattedMeasurementItemForStringRepresentation.Value
+                        Dim formattedValue = formattedMeasurementItemForStringRepresentation.Value
                         ' The value is read before Dispose, so the returned string outlives the
                         ' formatted object.
                         formattedMeasurementItemForStringRepresentation.Dispose()
-                        Return value1
+                        Return formattedValue
                     End If
                 End If
             End If

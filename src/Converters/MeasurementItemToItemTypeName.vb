@@ -19,9 +19,9 @@ Namespace Obdedex.MeasurementFramework.Converters
         ''' </summary>
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
             If value IsNot Nothing Then
-                Dim v = TryCast(value, MeasurementItem)
-                If v IsNot Nothing Then
-                    Return v.IdentifierTriple.ItemType.LabelResource.Label
+                Dim measurementItem = TryCast(value, MeasurementItem)
+                If measurementItem IsNot Nothing Then
+                    Return measurementItem.IdentifierTriple.ItemType.LabelResource.Label
                 End If
             End If
 

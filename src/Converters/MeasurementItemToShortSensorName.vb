@@ -17,9 +17,9 @@ Namespace Obdedex.MeasurementFramework.Converters
         ''' </summary>
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
             If value IsNot Nothing Then
-                Dim m As MeasurementItem = TryCast(value, MeasurementItem)
-                If m IsNot Nothing Then
-                    Return m.IdentifierTriple.SensorType.LabelResource.LabelShort
+                Dim measurementItem As MeasurementItem = TryCast(value, MeasurementItem)
+                If measurementItem IsNot Nothing Then
+                    Return measurementItem.IdentifierTriple.SensorType.LabelResource.LabelShort
                 End If
             End If
             Return ""

@@ -34,11 +34,11 @@ Namespace Obdedex.MeasurementFramework.Converters
                         ' Number formatting follows the thread's CurrentCulture. The culture
                         ' argument of the binding is not used.
                         Dim formattedMeasurementItemForStringRepresentation = format.FormatToStringRepresentation(measurementItem, System.Threading.Thread.CurrentThread.CurrentCulture)
-                        Dim value1 = formattedMeasurementItemForStringRepresentation.Value
+                        Dim formattedValue = formattedMeasurementItemForStringRepresentation.Value
                         ' The value is read before Dispose, so the returned string outlives the
                         ' formatted object.
                         formattedMeasurementItemForStringRepresentation.Dispose()
-                        Return value1
+                        Return formattedValue
                     End If
                 End If
             End If
