@@ -16,11 +16,11 @@ Namespace Obdedex.MeasurementFramework.Converters
             Dim para As Double()  = GetParameters(parameter)
             ' Values need at least four entries, in Thickness order left, top, right, bottom;
             ' fewer throws IndexOutOfRangeException.
-            Dim part1 As Double = GetValue(0, values, para)
-            Dim part2 As Double = GetValue(1, values, para)
-            Dim part3 As Double = GetValue(2, values, para)
-            Dim part4 As Double = GetValue(3, values, para)
-            Return New Thickness(part1, part2, part3, part4)
+            Dim left As Double = GetValue(0, values, para)
+            Dim top As Double = GetValue(1, values, para)
+            Dim right As Double = GetValue(2, values, para)
+            Dim bottom As Double = GetValue(3, values, para)
+            Return New Thickness(left, top, right, bottom)
         End Function
 
         Public Function ConvertBack(value As Object, targetTypes() As Type, parameter As Object, culture As CultureInfo) As Object() Implements IMultiValueConverter.ConvertBack
@@ -31,7 +31,7 @@ Namespace Obdedex.MeasurementFramework.Converters
             ' The parameter is an invariant-culture list of four defaults, e.g. "5,0,5,0"; any
             ' other count gives all zeros, and a non-number entry throws.
             Dim paraSplit As String()  = If(parameter Is Nothing, New String() {}, parameter.ToString().Split(","c))
-            Dim paras As Double() = New [Double](3) {}
+            Dim paras As Double() = New Double(3) {}
 
             If parameter Is Nothing OrElse paraSplit.Count() <> 4 Then
                 paras(0) = 0
@@ -47,15 +47,15 @@ Namespace Obdedex.MeasurementFramework.Converters
         End Function
 
         Private Shared Function GetValue(index As Integer, values As Object(), para As Double()) As Double
-            Dim part1 As Double
+            Dim value As Double
             ' A value that is Nothing or of a reference type, such as a string, falls back to the
             ' default at the same index.
             If values(index) Is Nothing OrElse Not values(index).[GetType]().IsValueType() Then
-                part1 = para(index)
+                value = para(index)
             Else
-                part1 = System.Convert.ToDouble(values(index), CultureInfo.InvariantCulture)
+                value = System.Convert.ToDouble(values(index), CultureInfo.InvariantCulture)
             End If
-            Return part1
+            Return value
         End Function
     End Class
 End Namespace
