@@ -41,7 +41,7 @@ Namespace Obdedex.MeasurementFramework.Obdedex.MeasurementFramework.Formats
                 Return inputValue
             End If
 
-            Dim value As ValueOfDouble = CType(inputValue, ValueWithPrecisionAndUnit(Of Double)).Clone
+            Dim value As ValueOfDouble = inputValue.Clone
 
 
             For Each tmpUnit In conversionUnits
