@@ -44,12 +44,12 @@ Namespace Obdedex.MeasurementFramework.Obdedex.MeasurementFramework.Formats
             Dim value As ValueOfDouble = inputValue.Clone
 
 
-            For Each tmpUnit In conversionUnits
-                Dim converter = TryCast(tmpUnit.Unit, Units.ConversionUnitBase)
+            For Each conversionUnit In conversionUnits
+                Dim converter = TryCast(conversionUnit.Unit, Units.ConversionUnitBase)
                 If converter IsNot Nothing Then
                     value = converter.ConvertValue(value)
                 Else
-                    Throw New NotSupportedException(String.Format("Unit is no Conversion-Unit: {0}", tmpUnit))
+                    Throw New NotSupportedException(String.Format("Unit is no Conversion-Unit: {0}", conversionUnit))
                 End If
             Next
 
