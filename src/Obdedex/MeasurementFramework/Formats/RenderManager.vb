@@ -121,16 +121,16 @@ Namespace Obdedex.MeasurementFramework.Obdedex.MeasurementFramework.Formats
 
         End Sub
 
-        Private Shared Sub SetCancellationSignaled(ByVal i As KeyValuePair(Of Guid, CancellationToken))
-            Dim renderingTask As Task = i.Value.RenderingTask
+        Private Shared Sub SetCancellationSignaled(ByVal taskKeyValue As KeyValuePair(Of Guid, CancellationToken))
+            Dim renderingTask As Task = taskKeyValue.Value.RenderingTask
             If (renderingTask IsNot Nothing) Then
                 ' Only a task that is still running is flagged. The task reference is cleared in
                 ' either case, so a second abort never flags it again.
                 If (Not renderingTask.IsCompleted AndAlso Not renderingTask.IsFaulted) Then
-                    i.Value.IsCanceled = True
-                    Log.Debug($"Render task cancellation signaled. #{i.Value.RenderLoopId}")
+                    taskKeyValue.Value.IsCanceled = True
+                    Log.Debug($"Render task cancellation signaled. #{taskKeyValue.Value.RenderLoopId}")
                 End If
-                i.Value.RenderingTask = Nothing
+                taskKeyValue.Value.RenderingTask = Nothing
             End If
         End Sub
 
