@@ -104,7 +104,7 @@ Friend Class ZoomAdorner
             .Height = 10
         }
         grid.Children.Add(zoomRectangle)
-        Return CType(grid, FrameworkElement)
+        Return grid
     End Function
 
     Private Function MakeZoomControl() As FrameworkElement
