@@ -59,7 +59,7 @@ Public Class LogicalRoiMarker
 
         Dim ViewPortData As GlobalViewPortData = _scrollViewer.RenderedWaves.GlobalViewPortData
 
-        Dim YPosition = _scrollViewer.ConvertNormalizedValueToDeviceIndependendPixel(1000000000 + ViewPortData.ExtendNormalizedValueMax)
+        Dim YPosition = _scrollViewer.ConvertNormalizedValueToDeviceIndependendPixel(ValueNormalizer.NormalizedBound + ViewPortData.ExtendNormalizedValueMax)
         Dim XPosition = _scrollViewer.ConvertTimeToDeviceIndependentPixel(ViewPortData.ExtendMinTime - (ViewPortData.ExtendMaxTime - ViewPortData.ExtendMinTime))
         Point = New Point(XPosition, YPosition)
         Return Point

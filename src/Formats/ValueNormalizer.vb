@@ -9,7 +9,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' <summary>
         ''' The normalized value of the original maximum (and, negated, of the original minimum).
         ''' </summary>
-        Private Const NormalizedBound As Integer = 1000000000
+        Friend Const NormalizedBound As Integer = 1000000000
 
         Private ReadOnly _view As ViewGroupData
 

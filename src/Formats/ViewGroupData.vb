@@ -150,7 +150,7 @@ Namespace Obdedex.MeasurementFramework.Formats
                     End If
 
                     If Me.MaxValue > Me._originalView.MaxValue Then
-                        Return 1000000000
+                        Return ValueNormalizer.NormalizedBound
                     End If
                 End If
 
@@ -176,7 +176,7 @@ Namespace Obdedex.MeasurementFramework.Formats
                     End If
 
                     If Me.MinValue < Me._originalView.MinValue Then
-                        Return -1000000000
+                        Return -ValueNormalizer.NormalizedBound
                     End If
                 End If
 
