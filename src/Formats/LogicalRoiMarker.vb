@@ -51,8 +51,6 @@ Public Class LogicalRoiMarker
     ''' lies far above the largest normalized value.
     ''' </summary>
     Public Function GetNeutralPoint() As Point
-        Dim Point As Point
-
         ' Without a scroll viewer or rendered waves, a fixed off-screen DIP point is used instead.
         If _scrollViewer Is Nothing Then Return New Point(-25, -25)
         If _scrollViewer.RenderedWaves Is Nothing Then Return New Point(-25, -25)
@@ -61,8 +59,7 @@ Public Class LogicalRoiMarker
 
         Dim YPosition = _scrollViewer.ConvertNormalizedValueToDeviceIndependendPixel(ValueNormalizer.NormalizedBound + ViewPortData.ExtendNormalizedValueMax)
         Dim XPosition = _scrollViewer.ConvertTimeToDeviceIndependentPixel(ViewPortData.ExtendMinTime - (ViewPortData.ExtendMaxTime - ViewPortData.ExtendMinTime))
-        Point = New Point(XPosition, YPosition)
-        Return Point
+        Return New Point(XPosition, YPosition)
     End Function
 
     Public Sub New(scrollViewer As ScrollViewerViewModel)
@@ -101,30 +98,27 @@ Public Class LogicalRoiMarker
         ' cached set-time position.
         Dim xDiff = Math.Pow(otherPositionInDip.X - PositionInDip.X, 2)
         Dim yDiff = Math.Pow(otherPositionInDip.Y - PositionInDip.Y, 2)
-        Dim distance As Double = xDiff + yDiff
-        Return distance
+        Return xDiff + yDiff
     End Function
 
     ''' <summary>
     ''' Point in time and value, easy used for render
     ''' </summary>
     Private Function GetTimeAndNormalizedValue(positionInDip As Point) As Point
-        Dim position = New Point With {
+        Return New Point With {
             .X = _scrollViewer.ConvertDeviceIndependentPixelToTime(positionInDip.X),
             .Y = _scrollViewer.ConvertDeviceIndependentPixelValueToNormalizedValue(positionInDip.Y)
         }
-        Return position
     End Function
 
     Private Function GetRoiMarkerPointInDipFromTimeAndValue(positionInTimeAndNormalizedValue As Point) As Point
         ' A marker with either coordinate still NaN is drawn at the neutral point.
         If HasRealValues(positionInTimeAndNormalizedValue) Then
             'Position in Dip for current zoom and last changed size of TV
-            Dim position = New Point With {
+            Return New Point With {
                 .X = _scrollViewer.ConvertTimeToDeviceIndependentPixel(positionInTimeAndNormalizedValue.X),
                 .Y = _scrollViewer.ConvertNormalizedValueToDeviceIndependendPixel(CInt(positionInTimeAndNormalizedValue.Y))
             }
-            Return position
         End If
         Return GetNeutralPoint()
     End Function
