@@ -440,7 +440,7 @@ Namespace Obdedex.MeasurementFramework.Formats
             ' Values are clamped to the original range, but time is not. For example, with an
             ' original value range of 0..10, zooming by 0.5 asks for -5..15 but stores 0..10,
             ' while the value zoom factor still records 0.5.
-            Me.SetThings(finalZoomFactorValue, finalZoomFactorTime, newTimeMinMax, newValueMinMax)
+            Me.SetZoomFactorsAndRanges(finalZoomFactorValue, finalZoomFactorTime, newTimeMinMax, newValueMinMax)
 
             RaiseEvent ViewPortChanged(Me, New EventArgs())
         End Sub
@@ -459,7 +459,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' Each value bound is clamped independently, so clipping one side does not shift the
         ''' other.
         ''' </summary>
-        Private Sub SetThings(ByVal newZoomFactorValue As Double, ByVal newZoomFactorTime As Double, ByVal time As MinMax, ByVal value As MinMax)
+        Private Sub SetZoomFactorsAndRanges(ByVal newZoomFactorValue As Double, ByVal newZoomFactorTime As Double, ByVal time As MinMax, ByVal value As MinMax)
             'set values to be painted
             Me._minTime = time.Min
             Me._maxTime = time.Max
