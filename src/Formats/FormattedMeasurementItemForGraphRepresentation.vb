@@ -351,28 +351,28 @@ Namespace Obdedex.MeasurementFramework.Formats
         ''' an empty value. Anything else gives an empty value.
         ''' </summary>
         Public Function GetMeasurementValue(time As Double) As MeasurementItem
-            Dim AValue2 As ValueBase
+            Dim resultValue As ValueBase
 
             If Item.Result.GetType Is GetType(ValueOfWave) Then
 
-                Dim AValueOfWave = DirectCast(Item.Result, ValueOfWave)
-                Dim value As Double = AValueOfWave.GetValueByTime(time)
-                AValue2 = New ValueOfDouble(value, AValueOfWave.SignificantDigits, AValueOfWave.Unit)
+                Dim valueOfWave = DirectCast(Item.Result, ValueOfWave)
+                Dim value As Double = valueOfWave.GetValueByTime(time)
+                resultValue = New ValueOfDouble(value, valueOfWave.SignificantDigits, valueOfWave.Unit)
 
             ElseIf Item.Result.GetType Is GetType(ValueOfTimeInterval) Then
 
-                Dim AValueOfDistance = DirectCast(Item.Result, ValueOfTimeInterval)
+                Dim valueOfTimeInterval = DirectCast(Item.Result, ValueOfTimeInterval)
 
-                Dim stopTime As Double = AValueOfDistance.Data.StopTimeInSeconds
+                Dim stopTime As Double = valueOfTimeInterval.Data.StopTimeInSeconds
                 If 0 < time And time < stopTime Then
-                    AValue2 = New ValueOfDouble(AValueOfDistance.Data.StopTimeInSeconds, AValueOfDistance.SignificantDigits, Units.StandardUnits.Second)
+                    resultValue = New ValueOfDouble(valueOfTimeInterval.Data.StopTimeInSeconds, valueOfTimeInterval.SignificantDigits, Units.StandardUnits.Second)
                 Else
-                    AValue2 = ValueBase.Empty()
+                    resultValue = ValueBase.Empty()
                 End If
             Else
-                AValue2 = ValueBase.Empty()
+                resultValue = ValueBase.Empty()
             End If
-            Return New MeasurementItem(AValue2, Item.IdentifierTriple)
+            Return New MeasurementItem(resultValue, Item.IdentifierTriple)
         End Function
 
         Private Sub ReFormatPathFigures()
