@@ -433,7 +433,7 @@ Namespace Obdedex.MeasurementFramework.Formats
             Dim waveValue = TryCast(value, Values.ValueOfWave)
             If waveValue IsNot Nothing Then
 
-                rslt = CType((e.MaxTime - e.MinTime), Double) / waveValue.Data.SampleInterval
+                rslt = (e.MaxTime - e.MinTime) / waveValue.Data.SampleInterval
                 If rslt > Integer.MaxValue Then rslt = Integer.MaxValue
                 Return CType(rslt, Integer)
 
