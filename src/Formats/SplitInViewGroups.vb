@@ -41,13 +41,13 @@ Namespace Obdedex.MeasurementFramework.Formats
                 End If
 
                 Dim listOfSameItems = GetCorrespondingItemTypes(_itemsForSameGroups, item)
-                Dim listOfDefiferentItems = GetCorrespondingItemTypes(_itemsForDifferentGroups, item)
+                Dim listOfDifferentItems = GetCorrespondingItemTypes(_itemsForDifferentGroups, item)
 
                 ' Must run before the collection is chosen, because a same-group match would
                 ' otherwise win silently over a conflicting different-group rule.
-                CheckForIllegalOverlapping(listOfSameItems, listOfDefiferentItems)
+                CheckForIllegalOverlapping(listOfSameItems, listOfDifferentItems)
 
-                Dim collectionToAdd = GetCollectionToAdd(dict, unit, listOfSameItems, listOfDefiferentItems)
+                Dim collectionToAdd = GetCollectionToAdd(dict, unit, listOfSameItems, listOfDifferentItems)
                 collectionToAdd.AddOrSet(item)
             Next
 
