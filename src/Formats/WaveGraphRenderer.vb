@@ -298,9 +298,9 @@ Namespace Obdedex.MeasurementFramework.Formats
             Dim offLineDataCollectionList As New ListOfPointsCollection
 
             For Each offLineDataCollection As ListOfPointsCollection In sortedList.Values
-                For Each align In offLineDataCollection
+                For Each pointList In offLineDataCollection
 
-                    offLineDataCollectionList.Add(align)
+                    offLineDataCollectionList.Add(pointList)
                 Next
             Next
 
