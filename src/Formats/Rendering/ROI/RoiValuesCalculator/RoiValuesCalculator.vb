@@ -227,9 +227,9 @@ Namespace Obdedex.MeasurementFramework.Formats.Rendering.ROI.RoiValuesCalculator
         End Sub
 
         Private Shared Function GetTimeItem(itemType As ItemType, time As Double) As MeasurementItem
-            Dim onSetTimeExceptionValue = New ValueOfDouble(time, 3,
+            Dim timeValue = New ValueOfDouble(time, 3,
                                                                          StandardUnits.Second)
-            Return New MeasurementItem(onSetTimeExceptionValue,
+            Return New MeasurementItem(timeValue,
                                        New MeasurementItemIdentifierTriple _
                                            (itemType, StandardSensorTypes.EmptySensor, StandardDeviceTypes.Empty))
         End Function
