@@ -32,23 +32,23 @@ Namespace Obdedex.MeasurementFramework.Formats.Rendering.ROI.RoiValuesCalculator
             Dim startIndex = waveIndexCalculator.CalculateStartIndex(startTime)
             Dim length = GetLength(waveIndexCalculator, endTime, startIndex)
 
-            Dim waveData = GetWaveDate(value, startTime, startIndex, length)
+            Dim waveData = GetWaveData(value, startTime, startIndex, length)
             item.Result.SetData(waveData)
             Return item
         End Function
 
-        Private Shared Function GetWaveDate(value As ValueOfWave, startTime As Double, startIndex As Long, length As Long) As WaveData
+        Private Shared Function GetWaveData(value As ValueOfWave, startTime As Double, startIndex As Long, length As Long) As WaveData
             ' A length of 0, including a start index equal to the stop index, gives an empty wave
             ' rather than a single sample.
             If length > 0 Then
-                Return GetWaveDateFromCopiedArray(value, startTime, startIndex, length)
+                Return GetWaveDataFromCopiedArray(value, startTime, startIndex, length)
             End If
 
             ' An empty wave keeps the sample interval and has start time 0.
             Return New WaveData(New Single() {}, 0, value.Data.SampleInterval)
         End Function
 
-        Private Shared Function GetWaveDateFromCopiedArray(value As ValueOfWave, startTime As Double, startIndex As Long, length As Long) As WaveData
+        Private Shared Function GetWaveDataFromCopiedArray(value As ValueOfWave, startTime As Double, startIndex As Long, length As Long) As WaveData
             ' In Visual Basic, an array bound of length gives length + 1 elements, so both the
             ' start and stop samples are kept. For example, start index 10 and stop index 14 give
             ' length 4 and copy samples 10 to 14.
