@@ -208,8 +208,7 @@ Partial Friend Class RoiLogic
     End Sub
 
     Private Function GetRoiPort() As RoiPort
-        Dim roiPort = New RoiPort(_firstRoiMarker, _secondRoiMarker)
-        Return roiPort
+        Return New RoiPort(_firstRoiMarker, _secondRoiMarker)
     End Function
 
     ''' <summary>
