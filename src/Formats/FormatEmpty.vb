@@ -50,8 +50,7 @@ Namespace Obdedex.MeasurementFramework.Formats
         Protected Overrides Function BuildPath(
             ByVal geometry As Geometry, item As FormattedMeasurementItemForGraphRepresentation) As Path
             ' No Stroke or Fill is set, so this path draws nothing visible.
-            Dim result = New Path() With {.Data = geometry}
-            Return result
+            Return New Path() With {.Data = geometry}
         End Function
 
     End Class
