@@ -599,14 +599,12 @@ Namespace Obdedex.MeasurementFramework.Formats
             ' before _originalView is attached. The original view references are shared, not
             ' copied, so a clone can recreate its original view. Event subscriptions are not
             ' carried over.
-            Dim result As New ViewGroupData(Me.MinTime, Me.MaxTime, Me.MinValue, Me.MaxValue, True) With {
+            Return New ViewGroupData(Me.MinTime, Me.MaxTime, Me.MinValue, Me.MaxValue, True) With {
                 ._zoomFactorTime = Me.ZoomFactorTime,
                 ._zoomFactorValue = Me.ZoomFactorValue,
                 ._originalView = Me._originalView,
                 ._entireOriginalView = Me._entireOriginalView
             }
-
-            Return result
         End Function
 
         ''' <summary>
