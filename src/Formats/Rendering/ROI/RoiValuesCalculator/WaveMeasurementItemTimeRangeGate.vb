@@ -57,8 +57,7 @@ Namespace Obdedex.MeasurementFramework.Formats.Rendering.ROI.RoiValuesCalculator
             ' The start time is the later of the requested start and the recording start. A range
             ' that begins before the recording keeps the recording's own start time.
             Dim trueStartTime = If(value.Data.StartTime < startTime, startTime, value.Data.StartTime)
-            Dim waveData = New WaveData(waveArray, trueStartTime, value.Data.SampleInterval)
-            Return waveData
+            Return New WaveData(waveArray, trueStartTime, value.Data.SampleInterval)
         End Function
 
         ''' <summary>
