@@ -226,24 +226,24 @@ Namespace Obdedex.MeasurementFramework.Formats
 
             Dim tasks As Task() = New Task(threadCount - 1) {}
 
-            For x = 0 To threadCount - 1
+            For taskIndex = 0 To threadCount - 1
                 ' Neighbouring segments meet at the same index: one segment's stop is the next
                 ' segment's start.
-                Dim localStartIndex As Integer = startIndex + indexWidth * x
-                Dim localStopIndex As Integer = GetLocalStopIndex(stopIndex, threadCount, indexWidth, x, localStartIndex)
+                Dim localStartIndex As Integer = startIndex + indexWidth * taskIndex
+                Dim localStopIndex As Integer = GetLocalStopIndex(stopIndex, threadCount, indexWidth, taskIndex, localStartIndex)
 
-                tasks(x) = GetAndStartTask(wave, localStartIndex, localStopIndex, stepCounter, threadSafeList)
+                tasks(taskIndex) = GetAndStartTask(wave, localStartIndex, localStopIndex, stepCounter, threadSafeList)
             Next
 
             Return tasks
         End Function
 
-        Private Shared Function GetLocalStopIndex(globalStopIndex As Integer, threadCount As Integer, indexWidth As Integer, x As Integer, ByVal localStartIndex As Integer) As Integer
+        Private Shared Function GetLocalStopIndex(globalStopIndex As Integer, threadCount As Integer, indexWidth As Integer, taskIndex As Integer, ByVal localStartIndex As Integer) As Integer
             Dim localStopIndex As Integer = localStartIndex + indexWidth
 
             ' The last task always takes the remainder that rounding left over, and no segment may
             ' run past the global stop index.
-            If x = threadCount - 1 OrElse localStopIndex >= globalStopIndex Then
+            If taskIndex = threadCount - 1 OrElse localStopIndex >= globalStopIndex Then
                 localStopIndex = globalStopIndex
             End If
 
