@@ -44,11 +44,11 @@ Public Class ScrollViewerViewModellZoomBehaviour
     End Property
 
     Private Shared Sub OnIsVisibleChanged(ByVal sender As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-        Dim ctrl = TryCast(sender, ScrollViewerViewModellZoomBehaviour)
+        Dim behaviour = TryCast(sender, ScrollViewerViewModellZoomBehaviour)
         ' Changes before attachment are ignored here; OnAttached applies the current IsVisible
         ' once the viewer is known.
-        If ctrl._scrollViewer Is Nothing Then Return
-        ctrl.HandleVisibility(e.NewValue)
+        If behaviour._scrollViewer Is Nothing Then Return
+        behaviour.HandleVisibility(e.NewValue)
     End Sub
 
 #End Region
