@@ -16,6 +16,7 @@ Namespace Obdedex.MeasurementFramework.Formats
 		Public Shared ReadOnly Property StandardFormats As FormatDictionary
 			Get
 				If _formats Is Nothing Then
+					' Page 11
 					_formats = New ExportFormatDictionary()
 				End If
 				Return _formats

@@ -13,6 +13,7 @@ Namespace Obdedex.MeasurementFramework.Formats
 		Public Shared ReadOnly Property ListFormats As FormatDictionary
 			Get
 				If _formats Is Nothing Then
+					' Page 12
 					_formats = New ExportFormatDictionary()
 				End If
 				Return _formats
