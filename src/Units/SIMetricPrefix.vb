@@ -37,8 +37,7 @@ Namespace Obdedex.MeasurementFramework.Units
         Public Overrides ReadOnly Property Factor As Double
             Get
                 ' The enum value is the power of ten. A value of 3 gives 1000, and -3 gives 0.001.
-                Dim factor__1 = 10 ^ Me._prefix
-                Return factor__1
+                Return 10 ^ Me._prefix
             End Get
         End Property
 

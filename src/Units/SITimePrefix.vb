@@ -39,8 +39,7 @@ Namespace Obdedex.MeasurementFramework.Units
             Get
                 ' Zero and negative values are powers of ten; positive values are the factor
                 ' itself. For example, -3 gives 0.001, and a positive value n gives n.
-                Dim factor__1 As Double = If(Me._prefix <= 0, 10 ^ Me._prefix, CType(Me._prefix, Integer))
-                Return factor__1
+                Return If(Me._prefix <= 0, 10 ^ Me._prefix, CType(Me._prefix, Integer))
             End Get
         End Property
 
