@@ -95,10 +95,9 @@ Namespace Obdedex.MeasurementFramework.Units
         Public Sub New(name As String, symbol As String)
             ' A missing prefix becomes the metric None prefix rather than Nothing.
             ' SymbolForPrefixAndUnit and GetHashCode read Prefix without a null check.
-            Dim prefix = New SIMetricPrefix(MetricPrefix.None)
             Me._name = name
             Me._symbol = symbol
-            Me._prefix = prefix
+            Me._prefix = New SIMetricPrefix(MetricPrefix.None)
         End Sub
 
         ''' <summary>

@@ -21,7 +21,7 @@ Namespace Obdedex.MeasurementFramework.Units
 
         Public Overrides ReadOnly Property Prefix As [Enum]
             Get
-                Return CType(_prefix, [Enum])
+                Return _prefix
             End Get
         End Property
 
