@@ -154,10 +154,10 @@ Namespace Obdedex.MeasurementFramework.Values
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            ' The product is taken as Long and reduced with Mod 2147483647, so CInt cannot
+            ' The product is taken as Long and reduced with Mod Integer.MaxValue, so CInt cannot
             ' overflow; a hash of 10 gives 3970. Leaving out the maximum value still agrees with
             ' Equals.
-            Return CInt((ZeroRangeTime.GetHashCode * 397L) Mod 2147483647L) Xor ThresholdRangeTime.GetHashCode Xor DurationRangeTime.GetHashCode
+            Return CInt((ZeroRangeTime.GetHashCode * 397L) Mod Integer.MaxValue) Xor ThresholdRangeTime.GetHashCode Xor DurationRangeTime.GetHashCode
         End Function
 
         Public Shared Operator =(left As Pulse, right As Pulse) As Boolean

@@ -63,7 +63,7 @@ Namespace Obdedex.MeasurementFramework.Values
         Public Overrides Function GetHashCode() As Integer
             ' Long arithmetic with Mod keeps the value inside Integer range before CInt. A Max
             ' hash of 7 gives 2779, which is then Xor-ed with Min's hash.
-            Return CInt((_max.GetHashCode * 397L) Mod 2147483647L) Xor _min.GetHashCode
+            Return CInt((_max.GetHashCode * 397L) Mod Integer.MaxValue) Xor _min.GetHashCode
         End Function
 
         Public Shared Operator =(left As Range(Of T), right As Range(Of T)) As Boolean
