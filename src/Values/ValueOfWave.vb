@@ -136,7 +136,7 @@ Public Class ValueOfWave
         If _alteredWave Is Nothing AndAlso (other Is Nothing OrElse other._alteredWave Is Nothing) Then
             Return MyBase.Equals(valueBase)
         End If
-        Return MyBase.Equals(valueBase) AndAlso AlteredWave.Equals(DirectCast(valueBase, ValueOfWave).AlteredWave)
+        Return MyBase.Equals(valueBase) AndAlso AlteredWave.Equals(other.AlteredWave)
     End Function
 
     Public Overrides Function GetHashCode() As Integer
