@@ -49,8 +49,7 @@ namespace Obdedex.MeasurementFramework.Values {
 		}
 
 		protected override ValueBase CreateInstanceCore() {
-			var value = new ValueOfSingleArray();
-			return value;
+			return new ValueOfSingleArray();
 		}
 	}
 }
