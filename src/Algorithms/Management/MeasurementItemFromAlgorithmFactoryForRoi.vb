@@ -19,7 +19,7 @@ Public Class MeasurementItemFromAlgorithmFactoryForRoi : Inherits MeasurementIte
     ''' </summary>
     Protected Overrides Function GetResultIdentifierTriple(resultItemType As ItemType, resultSensorAndDevice As ResultSensorAndDevice) As MeasurementItemIdentifierTriple
         Dim itemForResult = Formats.Rendering.ROI.RoiValuesCalculator.ItemTypeCacher.GetOrCreateItemType(
-            CType(Formats.Rendering.ROI.RoiValuesCalculator.ItemTypeCacher.GetLabel(resultSensorAndDevice.SourceItemType, resultItemType.LabelResource), LabelResource),
+            Formats.Rendering.ROI.RoiValuesCalculator.ItemTypeCacher.GetLabel(resultSensorAndDevice.SourceItemType, resultItemType.LabelResource),
             GetIdCategoryForWave(resultSensorAndDevice.SourceItemType))
         Return MyBase.GetResultIdentifierTriple(itemForResult, resultSensorAndDevice)
     End Function
