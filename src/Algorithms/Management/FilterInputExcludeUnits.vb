@@ -29,10 +29,10 @@ Public Class FilterInputExcludeUnits
 
     Private Sub IncludeAllExceptExcludeUnits(items As IEnumerable(Of MeasurementItem), ByVal result As List(Of MeasurementItem))
         For Each item In items
-            Dim structItem = TryCast(item.Result, IHaveAUnit)
+            Dim resultWithUnit = TryCast(item.Result, IHaveAUnit)
             ' Items whose result carries no unit are always kept; only results with a unit in the
             ' excluded list are dropped. With no units given, every item passes.
-            If (Not structItem Is Nothing AndAlso Not Me._excludeUnits.Contains(structItem.Unit)) OrElse structItem Is Nothing Then
+            If (Not resultWithUnit Is Nothing AndAlso Not Me._excludeUnits.Contains(resultWithUnit.Unit)) OrElse resultWithUnit Is Nothing Then
                 result.Add(item)
             End If
         Next

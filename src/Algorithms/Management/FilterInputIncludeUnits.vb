@@ -29,10 +29,10 @@ Public Class FilterInputIncludeUnits
 
     Private Sub IncludeAllIncludeUnits(items As IEnumerable(Of MeasurementItem), ByVal result As List(Of MeasurementItem))
         For Each item In items
-            Dim structItem = TryCast(item.Result, IHaveAUnit)
+            Dim resultWithUnit = TryCast(item.Result, IHaveAUnit)
             ' Unlike the exclude filter, items whose result carries no unit are always dropped.
             ' With no units given, nothing passes.
-            If (Not structItem Is Nothing AndAlso Me._includeUnits.Contains(structItem.Unit)) Then
+            If (Not resultWithUnit Is Nothing AndAlso Me._includeUnits.Contains(resultWithUnit.Unit)) Then
                 result.Add(item)
             End If
         Next
