@@ -22,8 +22,8 @@ Public Class PulseFrequencyAlgorithm
         If _pulseAveragePeriodDuration.CanCalculate(input) Then
             Dim pulsePeriodDuration = _pulseAveragePeriodDuration.Calculate(input).Data
             ' Frequency is the reciprocal of the mean period; 0.02 s gives 50 Hz.
-            Dim period = 1 / pulsePeriodDuration
-            result.SetData(period)
+            Dim frequency = 1 / pulsePeriodDuration
+            result.SetData(frequency)
         End If
 
         Return result
