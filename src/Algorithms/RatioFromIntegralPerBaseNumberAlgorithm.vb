@@ -33,10 +33,10 @@ Public Class RatioFromIntegralPerBaseNumberAlgorithm
     End Function
 
     Protected Overrides Function CanCalculateInternal(input As WaveAndDoubleAlgorithmInput) As Boolean
-        Dim projectorType = input.Number.Unit
-        Dim waveType = input.Wave.Unit
+        Dim numberUnit = input.Number.Unit
+        Dim waveUnit = input.Wave.Unit
         ' A missing unit on either input makes the ratio not computable instead of throwing.
-        If projectorType Is Nothing OrElse waveType Is Nothing Then
+        If numberUnit Is Nothing OrElse waveUnit Is Nothing Then
 
             Return False
 
@@ -45,7 +45,7 @@ Public Class RatioFromIntegralPerBaseNumberAlgorithm
         ' integral is asked first, because GetResultUnit throws for a wave it cannot compute.
         Return _integralAlgorithm.CanCalculate(
                    New WaveAlgorithmInput(input.Wave)) AndAlso
-               projectorType.Equals(_integralAlgorithm.GetResultUnit(New WaveAlgorithmInput(input.Wave)))
+               numberUnit.Equals(_integralAlgorithm.GetResultUnit(New WaveAlgorithmInput(input.Wave)))
     End Function
 
     Protected Overrides Function GetResultUnitInternal(input As WaveAndDoubleAlgorithmInput) As AtomUnit
