@@ -53,7 +53,7 @@ Public Class DoseRatioAlgorithm
     End Function
 
     Protected Overrides Function GetResultUnitInternal(input As TwoWavesAlgorithmInput) As AtomUnit
-        Dim nu As AtomUnit
+        Dim resultUnit As AtomUnit
         ' Only Wave2's unit carries PrefixForWave2. This matches the scaling done in
         ' CalculateInternal.
         Dim unitWave1 = Me.GetIntegralUnit(input.Wave1, New SIMetricPrefix(MetricPrefix.None))
@@ -62,14 +62,14 @@ Public Class DoseRatioAlgorithm
         ' Equal units cancel, which leaves a unitless ratio. Otherwise the unit is unit1 times
         ' unit2 to the power -1.
         If Not unitWave1.Equals(unitWave2) Then
-            nu = New Unit(New UnitWithExponent() {
+            resultUnit = New Unit(New UnitWithExponent() {
                 unitWave1.ToUnitWithExponent(1),
                 unitWave2.ToUnitWithExponent(-1)
             })
         Else
-            nu = StandardUnits.Empty
+            resultUnit = StandardUnits.Empty
         End If
-        Return nu
+        Return resultUnit
     End Function
 
     Private Function GetIntegralUnit(wave As ValueOfWave, prefix As IUnitPrefix) As Unit
