@@ -74,10 +74,9 @@ Public Class DoseRatioAlgorithm
 
     Private Function GetIntegralUnit(wave As ValueOfWave, prefix As IUnitPrefix) As Unit
         Dim measurementItemInput = New WaveAlgorithmInput(wave)
-        Dim integraUnit As AtomUnit = Me._waveIntegralAlgorithm.GetResultUnit(measurementItemInput)
-        Dim x = New Unit(integraUnit.Prefix.GetPrefixForFactor(Convert.ToInt32(prefix.Prefix)),
-                             New UnitWithExponent() {integraUnit.ToUnitWithExponent()})
-        Return x
+        Dim integralUnit As AtomUnit = Me._waveIntegralAlgorithm.GetResultUnit(measurementItemInput)
+        Return New Unit(integralUnit.Prefix.GetPrefixForFactor(Convert.ToInt32(prefix.Prefix)),
+                             New UnitWithExponent() {integralUnit.ToUnitWithExponent()})
     End Function
 
     ''' <summary>
