@@ -13,9 +13,7 @@ Public Class FullIntervalAlgorithm
     Protected Overrides Function CalculateInternal(input As WaveAlgorithmInput) As ValueOfTimeInterval
         Dim data = New TimeIntervalData(input.Wave.Data.StartTime, input.Wave.Data.EndTime)
 
-        Dim result = New ValueOfTimeInterval(data, input.Wave.SignificantDigits, StandardUnits.Second)
-
-        Return result
+        Return New ValueOfTimeInterval(data, input.Wave.SignificantDigits, StandardUnits.Second)
     End Function
 
     Protected Overrides Function CanCalculateInternal(input As WaveAlgorithmInput) As Boolean

@@ -79,9 +79,7 @@ Public Class PulseEvaluator
 
         Dim pulses = ConvertToPulses(filteredPulses, pulseThreshold)
 
-        Dim pulseData = New PulseData(pulseThreshold, pulses)
-
-        Return pulseData
+        Return New PulseData(pulseThreshold, pulses)
     End Function
 
     Private Function ConvertToRawPulsesFromZeroToZero(rawPulses As IEnumerable(Of Tuple(Of Integer, Integer))) As IEnumerable(Of Tuple(Of Integer, Integer))
@@ -210,8 +208,7 @@ Public Class PulseEvaluator
         Dim zeroRange = New IndexRange(zeroThresholdIdx.Item1, halfThresholdIdx.Item1)
         Dim halfRange = New IndexRange(zeroThresholdIdx.Item2, halfThresholdIdx.Item2)
 
-        Dim pulse = New Pulse(pulseRange, zeroRange, halfRange, _sampleIntervalInSeconds, maximumValue)
-        Return pulse
+        Return New Pulse(pulseRange, zeroRange, halfRange, _sampleIntervalInSeconds, maximumValue)
     End Function
 
     Private Function GetMaximumValue(i As Tuple(Of Integer, Integer)) As Single

@@ -81,8 +81,7 @@ Namespace Obdedex.MeasurementFramework.Algorithms
         Private Shared Function GetAverage(thisValue As Single, nextValue As Single) As Double
             ' Both operands are Single, so the sum and the halving happen in Single precision
             ' before widening to Double.
-            Dim tmp = (thisValue + nextValue) / 2
-            Return tmp
+            Return (thisValue + nextValue) / 2
         End Function
 
         ''' <summary>Checks if the specified value is valid.</summary>

@@ -46,8 +46,7 @@ Namespace Obdedex.MeasurementFramework.Algorithms
 
         ''' <summary>Gives back the biggest value of the wave.</summary>
         Protected Overridable Function GetExtremum(wave As IEnumerable(Of Single)) As Single
-            Dim result = wave.Max()
-            Return result
+            Return wave.Max()
         End Function
 
         ''' <inheritdoc cref="Algorithm{TInput,TResult}.CanCalculateInternal" />

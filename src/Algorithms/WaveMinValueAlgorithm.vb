@@ -7,8 +7,7 @@ Namespace Obdedex.MeasurementFramework.Algorithms
 
         ''' <summary>Gives back the smallest value of the wave.</summary>
         Protected Overrides Function GetExtremum(wave As IEnumerable(Of Single)) As Single
-            Dim result = wave.Min()
-            Return result
+            Return wave.Min()
         End Function
 
     End Class
