@@ -196,25 +196,25 @@ Public Class PulseEvaluator
         Return pulses
     End Function
 
-    Private Function BuildPulse(i As Tuple(Of Integer, Integer), pulseThreshold As Single) As Pulse
-        Dim maximumValue = GetMaximumValue(i)
+    Private Function BuildPulse(rawPulse As Tuple(Of Integer, Integer), pulseThreshold As Single) As Pulse
+        Dim maximumValue = GetMaximumValue(rawPulse)
 
         ' Item1 of each scan is the first sample reaching the pulse threshold and Item2 the first
         ' reaching half the maximum. This call scans left to right; the next scans right to left.
-        Dim zeroThresholdIdx = GetThresholdIndices(i.Item1, i.Item2, maximumValue, pulseThreshold)
-        Dim halfThresholdIdx = GetThresholdIndices(i.Item2, i.Item1, maximumValue, pulseThreshold)
+        Dim zeroThresholdIdx = GetThresholdIndices(rawPulse.Item1, rawPulse.Item2, maximumValue, pulseThreshold)
+        Dim halfThresholdIdx = GetThresholdIndices(rawPulse.Item2, rawPulse.Item1, maximumValue, pulseThreshold)
 
-        Dim pulseRange = New IndexRange(i.Item1, i.Item2)
+        Dim pulseRange = New IndexRange(rawPulse.Item1, rawPulse.Item2)
         Dim zeroRange = New IndexRange(zeroThresholdIdx.Item1, halfThresholdIdx.Item1)
         Dim halfRange = New IndexRange(zeroThresholdIdx.Item2, halfThresholdIdx.Item2)
 
         Return New Pulse(pulseRange, zeroRange, halfRange, _sampleIntervalInSeconds, maximumValue)
     End Function
 
-    Private Function GetMaximumValue(i As Tuple(Of Integer, Integer)) As Single
+    Private Function GetMaximumValue(rawPulse As Tuple(Of Integer, Integer)) As Single
         ' Starting at Single.MinValue lets all-negative ranges still report their largest sample.
         Dim maximumValue As Single = Single.MinValue
-        For idx = i.Item1 To i.Item2
+        For idx = rawPulse.Item1 To rawPulse.Item2
             Dim value = _wave(idx)
             If (value > maximumValue) Then maximumValue = value
         Next
