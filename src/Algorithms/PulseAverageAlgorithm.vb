@@ -127,8 +127,8 @@ Namespace Obdedex.MeasurementFramework.Algorithms
         Public Sub New(ByVal pulseDetection As PulseDetectionBase)
             MyBase.New(pulseDetection)
         End Sub
-        Protected Overrides Function GetParameter(ByVal i As Pulse) As Range(Of Double)
-            Return i.DurationRangeTime
+        Protected Overrides Function GetParameter(ByVal pulse As Pulse) As Range(Of Double)
+            Return pulse.DurationRangeTime
         End Function
         ''' <summary>
         ''' One sample interval is added to each span, because both end samples belong to the pulse.

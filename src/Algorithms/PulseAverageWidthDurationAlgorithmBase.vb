@@ -14,7 +14,7 @@ Namespace Obdedex.MeasurementFramework.Algorithms
         ''' cut by the wave edges.
         ''' </summary>
         Private Const SuppressFirstAndLastPulseCountThreshold As Integer = 3
-        Protected MustOverride Function GetParameter(ByVal i As Pulse) As Range(Of Double)
+        Protected MustOverride Function GetParameter(ByVal pulse As Pulse) As Range(Of Double)
         Protected MustOverride Function GetShiftCount() As Integer
         Public Sub New(ByVal pulseDetection As PulseDetectionBase)
             MyBase.New(pulseDetection)
