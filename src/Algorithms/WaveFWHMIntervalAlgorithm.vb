@@ -56,14 +56,14 @@ Public Class WaveFWHMIntervalAlgorithm
         Return GetWeightedAverage(dataSamples, index, 2)
     End Function
 
-    Private Shared Function GetWeightedAverage(w() As Single, maxIndex As Integer, halfFrame As Integer) As Double
+    Private Shared Function GetWeightedAverage(samples() As Single, maxIndex As Integer, halfFrame As Integer) As Double
         Dim value As Double
         ' This equals the weight sum (halfFrame+1)^2 only for halfFrame 1 or 2. For halfFrame 2 it
         ' is 9 = 1+2+3+2+1.
         Dim denominator As Integer = halfFrame * 5 - 1
         For i = halfFrame * -1 To halfFrame
             ' For example, samples 2,4,10,4,2 give (2+8+30+8+2)/9 ≈ 5.56.
-            value += ((w(maxIndex + i) * (halfFrame + 1 - Math.Abs(i))) / denominator)
+            value += ((samples(maxIndex + i) * (halfFrame + 1 - Math.Abs(i))) / denominator)
         Next
         Return value
     End Function
