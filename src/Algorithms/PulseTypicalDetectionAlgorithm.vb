@@ -124,7 +124,7 @@ Public Class PulseTypicalDetectionAlgorithm
         Next
 
         ' On a tie, the earliest longest run wins.
-        Return (From pulse In typicalInLine Where pulse.Count = maxCount).First
+        Return (From pulses In typicalInLine Where pulses.Count = maxCount).First
     End Function
 
     ''' <summary>
