@@ -78,8 +78,7 @@ Public Class WaveCutter
         Dim resultValueOfWave As ValueOfWave = DirectCast(waveValue.Clone(), ValueOfWave)
         ' The cut wave starts at the requested time, not at the time of the sample at startIndex.
         ' The sample interval is kept from the source.
-        Dim startTime As Double = startTimeInSeconds
-        Dim waveData As New WaveData(waveItems, startTime, waveValue.Data.SampleInterval)
+        Dim waveData As New WaveData(waveItems, startTimeInSeconds, waveValue.Data.SampleInterval)
 
         resultValueOfWave.SetData(waveData)
         Return resultValueOfWave
