@@ -49,9 +49,9 @@ Namespace Obdedex.MeasurementFramework
             MyBase.New(message, ex)
         End Sub
 
-        Protected Sub New(ByVal se As SerializationInfo, ByVal st As StreamingContext)
-            MyBase.New(se, st)
-            _identifier = se.GetString("identifier")
+        Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
+            MyBase.New(info, context)
+            _identifier = info.GetString("identifier")
         End Sub
     End Class
 
