@@ -64,8 +64,7 @@ Namespace Obdedex.MeasurementFramework.Algorithms
             Dim oneSample = firstPulse.SampleInterval * 1
             ' Adding one sample interval makes a single-sample pulse one interval wide instead of
             ' zero.
-            Dim result As Double = firstPulse.ZeroRangeTime.Max - firstPulse.ZeroRangeTime.Min + oneSample
-            Return result
+            Return firstPulse.ZeroRangeTime.Max - firstPulse.ZeroRangeTime.Min + oneSample
         End Function
 
         ''' <summary>Calculates the overall with of all pulses.</summary>
